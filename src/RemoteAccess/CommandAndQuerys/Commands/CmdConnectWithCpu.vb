@@ -1,0 +1,34 @@
+Imports EvreFen.RemoteAccess.Rpc
+
+Namespace RemoteAccess.CommandAndQuerys.Commands
+
+    Public Class CmdConnectWithCpu
+        Inherits Command
+
+        Public Sub New(appKey As String, userClientId As String, cpuClientId As String, serial As String)
+            MyBase.New(appKey)
+
+            If String.IsNullOrEmpty(userClientId) Then
+                Throw New ArgumentNullException("userClientId")
+            End If
+            If String.IsNullOrEmpty(cpuClientId) Then
+                Throw New ArgumentNullException("cpuClientId")
+            End If
+            If String.IsNullOrEmpty(serial) Then
+                Throw New ArgumentNullException("serial")
+            End If
+            Me.RpcMessage = Me.CreateMessage(New String() {userClientId, cpuClientId})
+        End Sub
+
+        Private Function CreateMessage(obj As Object) As JsonRpcMessage
+            Dim msg As New JsonRpcMessage With {
+                .Method = "TryConnectWithCpu",
+                .Params = obj,
+                .Id = Me.Id.ToString().ToUpper()
+            }
+            Return msg
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,26 @@
+Imports EvreFen.RemoteAccess.Rpc
+
+Namespace RemoteAccess.CommandAndQuerys.Commands
+
+    Public Class CmdLogoutUser
+        Inherits Command
+
+        Public Sub New(appKey As String, clientId As String)
+            MyBase.New(appKey)
+
+            If String.IsNullOrEmpty(clientId) Then Throw New ArgumentNullException("clientId")
+            MyBase.RpcMessage = Me.CreateMessage(New String() {clientId, appKey})
+        End Sub
+
+        Private Function CreateMessage(obj As Object) As JsonRpcMessage
+            Dim msg As New JsonRpcMessage With {
+                .Method = "TryLogoutSqlUser",
+                .Params = obj,
+                .Id = Me.Id.ToString().ToUpper()
+            }
+            Return msg
+        End Function
+
+    End Class
+
+End Namespace

@@ -1,0 +1,27 @@
+Imports EvreFen.RemoteAccess.Rpc
+
+Namespace RemoteAccess.CommandAndQuerys.Commands
+
+    Public Class CmdValidateSecurityId
+        Inherits Command
+
+
+        Public Sub New(appKey As String, securityStamp As String, userKey As String)
+            MyBase.New(appKey)
+
+            If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
+            If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
+            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, userKey, securityStamp})
+        End Sub
+
+        Private Function CreateMessage(obj As Object) As JsonRpcMessage
+            Dim msg As New JsonRpcMessage With {
+                .Method = "ValidateSecurityId",
+                .Params = obj,
+                .Id = Me.Id.ToString().ToUpper()
+            }
+            Return msg
+        End Function
+
+    End Class
+End Namespace
