@@ -2,7 +2,7 @@ Imports System.Threading
 Imports System.Runtime.InteropServices
 Imports EvreFen.IPParams
 Imports Rebex.Security.Certificates
-Imports EvreFen.IIPProtocol
+
 
 ''' <summary>IPClient handles multiple connection to servers using a network independent, 
 ''' protocol independent interface and threading model.

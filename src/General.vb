@@ -1,0 +1,2 @@
+Public Class General
+End Class

@@ -1,0 +1,4 @@
+Public Class IPListenerThread
+End Class
+Public Interface IPServerDelegate
+End Interface

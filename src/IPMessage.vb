@@ -1,0 +1,4 @@
+Public Class IPMessage
+End Class
+Public Class IPMessageParams
+End Class

@@ -1,0 +1,2 @@
+Public Class LorvitorEncoding
+End Class

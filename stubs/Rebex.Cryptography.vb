@@ -1,0 +1,4 @@
+Namespace Global.Rebex.Security.Cryptography
+    Public Class HashingAlgorithm
+    End Class
+End Namespace
