@@ -20,12 +20,12 @@ Public Class Encryption
    Public Function AES_Encrypt_toBase64bytes(ByVal stringToEncrypt As String, ByVal password As String) As Byte()
       Dim bytes As Byte() = LorvitorEncoding.StringToBytes(stringToEncrypt)
       Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytes, password)
-      Return EvreFenEncoding().EncodeToBase64Bytes2Bytes(encryptedBytes)
+      Return FAFLStatic.EvreFenEncoding().EncodeToBase64Bytes2Bytes(encryptedBytes)
    End Function
    Public Function AES_Encrypt_toBase64(ByVal stringToEncrypt As String, ByVal password As String) As String
       Dim bytes As Byte() = LorvitorEncoding.StringToBytes(stringToEncrypt)
       Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytes, password)
-      Return EvreFenEncoding().EncodeToBase64Bytes2String(encryptedBytes)
+      Return FAFLStatic.EvreFenEncoding().EncodeToBase64Bytes2String(encryptedBytes)
    End Function
    Public Function AES_Encrypt_fromBytesToBytes(ByRef bytesToEncrypt As Byte(), ByVal password As String) As Byte()
       Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytesToEncrypt, password)
@@ -37,7 +37,7 @@ Public Class Encryption
    End Function
    Public Function AES_Decrypt_fromBase64(ByVal stringToDecrypt As String, ByVal password As String) As String
       Try
-         Dim bytes() As Byte = EvreFenEncoding().DecodeFromBase64Bytes(stringToDecrypt)
+         Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64Bytes(stringToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
          Dim returnString As String = LorvitorEncoding.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
          Return returnString
@@ -47,7 +47,7 @@ Public Class Encryption
    End Function
    Public Function AES_Decrypt_fromBase64bytes(ByRef bytesToDecrypt As Byte(), ByVal password As String) As String
       Try
-         Dim bytes() As Byte = EvreFenEncoding().DecodeFromBase64BytesToBytes(bytesToDecrypt)
+         Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64BytesToBytes(bytesToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
          Dim returnString As String = LorvitorEncoding.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
          Return returnString
@@ -64,7 +64,7 @@ Public Class Encryption
 
    Public Function SHA512_GetSHA512fromFile(ByVal fileName As String) As String
       Dim algorithm As New HashingAlgorithm(HashingAlgorithmId.SHA512)   '' init the algorithm
-      Return Me.BuildHashString(algorithm.ComputeHash(EvreFenFileIO().ReadBytesFromFile(fileName)))
+      Return Me.BuildHashString(algorithm.ComputeHash(FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName)))
    End Function
    Public Function SHA512_GetSHA512fromString(ByVal stringToHash As String) As String
       Dim algorithm As New HashingAlgorithm(HashingAlgorithmId.SHA512)   '' init the algorithm
@@ -88,7 +88,7 @@ Public Class Encryption
          For Each file As String In fileList
             If Not IsNothing(file) AndAlso Not exceptFiles.Contains(file) Then
 
-               bytes = EvreFenFileIO().XMLReadBytesFromUTF8File(file, password)
+               bytes = FAFLStatic.EvreFenFileIO().XMLReadBytesFromUTF8File(file, password)
 
                Dim tempHash As Byte() = md5.ComputeHash(bytes)
                For i As Integer = 0 To UBound(tempHash)
@@ -97,7 +97,7 @@ Public Class Encryption
             End If
          Next
 
-         md5String = EvreFenEncryption().BuildHashString(hash)
+         md5String = FAFLStatic.EvreFenEncryption().BuildHashString(hash)
          Return md5String
       Catch ex As Exception
          Return ""
@@ -117,7 +117,7 @@ Public Class Encryption
    '****************************************************************************
    Public Function GetMD5FromFile(ByVal fileName As String, Optional ByVal password As String = "") As String
       If fileName.ToUpper.EndsWith(".XML") Then
-         Return GetMD5FromBytes(EvreFenFileIO().XMLReadBytesFromUTF8File(fileName, password))
+         Return GetMD5FromBytes(FAFLStatic.EvreFenFileIO().XMLReadBytesFromUTF8File(fileName, password))
       Else
          If IsNothing(myMD5) Then
             myMD5 = New MD5CryptoServiceProvider
@@ -129,7 +129,7 @@ Public Class Encryption
             s.Close()
             s = Nothing
 
-            Return EvreFenEncryption().BuildHashString(produzierteBytes)
+            Return FAFLStatic.EvreFenEncryption().BuildHashString(produzierteBytes)
          Catch ex As Exception
             myMD5 = Nothing
             myMD5 = New MD5CryptoServiceProvider
@@ -139,7 +139,7 @@ Public Class Encryption
                s.Close()
                s = Nothing
 
-               Return EvreFenEncryption().BuildHashString(produzierteBytes)
+               Return FAFLStatic.EvreFenEncryption().BuildHashString(produzierteBytes)
             Catch ex1 As Exception
                Return ""
             End Try
@@ -148,7 +148,7 @@ Public Class Encryption
    End Function
 
    Public Function GetMD5FromAESEncryptedFile(ByVal fileName As String, ByVal password As String) As String
-      Dim bytes() As Byte = EvreFenFileIO().ReadBytesFromFile(fileName)
+      Dim bytes() As Byte = FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName)
       bytes = Me.AES_Decrypt_fromBytesToBytes(bytes, password)
       Return GetMD5FromBytes(bytes)
    End Function
@@ -156,7 +156,7 @@ Public Class Encryption
    Public Shared Function GetMD5FromBytes(ByRef inputString As Byte()) As String
       Dim md5 As New MD5CryptoServiceProvider
       Dim produzierteBytes() As Byte = md5.ComputeHash(inputString)
-      Return EvreFenEncryption().BuildHashString(produzierteBytes)
+      Return FAFLStatic.EvreFenEncryption().BuildHashString(produzierteBytes)
    End Function
 
    Public Class LORVITORCryptor

@@ -77,7 +77,7 @@ Public Class FileIO
 
    Public Function ReadBytesFromFileWithSystemKey(ByVal fileName As String, ByVal systemKey As String) As Byte()
       Dim fileBytes() As Byte = ReadBytesFromFile(fileName)
-      Return EvreFenEncryption().AES_Decrypt_fromBytesToBytes(fileBytes, systemKey)
+      Return FAFLStatic.EvreFenEncryption().AES_Decrypt_fromBytesToBytes(fileBytes, systemKey)
    End Function
 
    '****************************************************************************
@@ -191,7 +191,7 @@ Public Class FileIO
    '* Erstellt:      13.03.2007
    '****************************************************************************
    Public Sub WriteBytesToFileEncrypted(ByVal fileName As String, ByVal bytes() As Byte, ByVal systemKey As String)
-      Me.WriteBytesToFile(EvreFenEncryption().AES_Encrypt_fromBytesToBytes(bytes, systemKey), fileName)
+      Me.WriteBytesToFile(FAFLStatic.EvreFenEncryption().AES_Encrypt_fromBytesToBytes(bytes, systemKey), fileName)
    End Sub
 
    '****************************************************************************
@@ -211,7 +211,7 @@ Public Class FileIO
 
       Dim xml As Byte() = System.Text.Encoding.UTF8.GetBytes("<?xml version")
       If Me.FindByteSequence(fileBytes, xml, 5) < 0 Then
-         fileBytes = EvreFenEncryption().AES_Decrypt_fromBytesToBytes(fileBytes, systemKey)
+         fileBytes = FAFLStatic.EvreFenEncryption().AES_Decrypt_fromBytesToBytes(fileBytes, systemKey)
          myLastXMLFileWasEncrypted = True
       Else
          myLastXMLFileWasEncrypted = False

@@ -139,17 +139,17 @@ Public Class IPCertificate
             myCertificate = certificate
             myCertificateChain = Rebex.Security.Certificates.CertificateChain.BuildFrom(myCertificate)
         Else
-            myDERCertStream = New MemoryStream(LoadCertificate())
-            myDERPKStream = New MemoryStream(LoaderPrivateKey())
             Try
+                myDERCertStream = New MemoryStream(LoadCertificate())
+                myDERPKStream = New MemoryStream(LoaderPrivateKey())
                 myCertificate = Certificate.LoadDerWithKey(myDERCertStream, myDERPKStream, "")
                 myCertificateChain = Rebex.Security.Certificates.CertificateChain.BuildFrom(myCertificate)
             Catch ex As Exception
                 myCertificateChain = Nothing
                 result = ex.ToString
             Finally
-                myDERCertStream.Close()
-                myDERPKStream.Close()
+                If myDERCertStream IsNot Nothing Then myDERCertStream.Close()
+                If myDERPKStream IsNot Nothing Then myDERPKStream.Close()
             End Try
         End If
         Return result

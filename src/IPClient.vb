@@ -249,7 +249,7 @@ Imports Rebex.Security.Certificates
         ' An alternate key direction is applied only when the key is exactly 12 characters and the
         ' direction is not NONE. In every other case the direction is reset to NONE.
         If (altKey.Length = 12 And altKeyDirection <> IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.NONE) Then
-            myAltKey = ""
+            myAltKey = altKey
             myAltKeyDirection = altKeyDirection
 
             If Not IPBlowfish.SetAltKey(myAltKey) Then
@@ -300,6 +300,8 @@ Imports Rebex.Security.Certificates
         End If
 
         EventLogMessage(-1, "IP Client stopping StopSystemTickCounter done")
+
+        myIsStopping = False
 
     End Sub
 
@@ -416,8 +418,8 @@ Imports Rebex.Security.Certificates
         Dim contains As Boolean
         Dim thisSession As IPSession
 
-        ' Logged only when the debug type is above DEBUG_TYPE_STANDARD.
-        If myDebugType > DEBUG_TYPE.DEBUG_TYPE_STANDARD Then
+        ' Logged only when the debug type is above DEBUG_DEFAULT.
+        If myDebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
             EventLogMessage(connectionID, "Disconnect ")
         End If
 
@@ -962,18 +964,18 @@ Imports Rebex.Security.Certificates
         ' messageToSend must not be Nothing. This check is outside the Try, so a Nothing message
         ' throws to the caller.
         If IsNothing(messageToSend.Session) Then
-            Return IPPROTOCOL_STATUS_CODE.SESSION_MISSING
+            Return IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_MISSING
         End If
 
-        Dim ret As IPPROTOCOL_STATUS_CODE
-        ret = IPPROTOCOL_STATUS_CODE.SESSION_INVALID
+        Dim ret As IIPProtocol.IPPROTOCOL_STATUS_CODE
+        ret = IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_INVALID
         Try
             ' The session must still be in the list under its ID, but the send goes to
             ' messageToSend.Session itself. SESSION_ACCEPTED only means that call returned without
             ' an exception.
             If mySessions.Contains(CStr(messageToSend.Session.ID)) Then
                 messageToSend.Session.SendMessage(messageToSend, waitUntilBufferEmpty)
-                ret = IPPROTOCOL_STATUS_CODE.SESSION_ACCEPTED
+                ret = IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_ACCEPTED
             End If
         Catch ex As Exception
             EventExceptionError(-1, "Exception SendMessage:" & ex.ToString)
@@ -1066,6 +1068,21 @@ Imports Rebex.Security.Certificates
 #End Region
 
     ''' <summary>
+    ''' Starts the watchdog thread unless it is already running. A watchdog that has ended is
+    ''' started again on a new thread.
+    ''' </summary>
+    Private Sub StartWatchdog()
+        If Not IsNothing(myWatchdogThread) AndAlso myWatchdogThread.IsAlive Then
+            If myWatchDog.ThreadState < THREAD_STATE.THREAD_ENDED Then Return
+            myWatchdogThread.Join(1000)
+        End If
+        myWatchDog.ThreadState = THREAD_STATE.THREAD_STARTING
+        myWatchdogThread = New Thread(AddressOf myWatchDog.StartWatchDog)
+        myWatchdogThread.IsBackground = True
+        myWatchdogThread.Start()
+    End Sub
+
+    ''' <summary>
     '''Stop watchdog process and therefore stop monitoring connectionthreads. 
     ''' </summary> 
     Public Sub StopWatchDog()
@@ -1085,7 +1102,7 @@ Imports Rebex.Security.Certificates
                 If CType(myWatchDog.ThreadState, Integer) >= 1 Then
 
                     ' After RequestStop, the loop below polls the watchdog state every 100 ms
-                    ' until it reaches THREAD_STOPPED or a later value.
+                    ' until it reaches THREAD_ENDED or a later value.
                     myWatchDog.RequestStop()
 
                     Dim initialEnd As Date
@@ -1093,8 +1110,8 @@ Imports Rebex.Security.Certificates
                     EventLogMessage(-1, "Waiting for Watchdog stopped")
 
                     ' Relies on THREAD_STATE being ordered so that every running state is below
-                    ' THREAD_STOPPED. Reordering that enum changes when this loop ends.
-                    While (CType(myWatchDog.ThreadState, Integer) < THREAD_STATE.THREAD_STOPPED)
+                    ' THREAD_ENDED. Reordering that enum changes when this loop ends.
+                    While (CType(myWatchDog.ThreadState, Integer) < THREAD_STATE.THREAD_ENDED)
                         Thread.Sleep(100)
                         ' One log event is raised per 100 ms poll, so a full timeout produces
                         ' roughly 50 to 60 of these messages.
@@ -1215,42 +1232,42 @@ Imports Rebex.Security.Certificates
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property DebugType() As DEBUG_TYPE
+    Public ReadOnly Property DebugType() As DEBUG_TYPE Implements IPConnectionDelegate.DebugType
         Get
             Return myDebugType
         End Get
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property IPSessions() As IPCollection
+    Public ReadOnly Property IPSessions() As IPCollection Implements IPConnectionDelegate.IPSessions
         Get
             Return mySessions
         End Get
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property IPSystemTime() As IPSystemTime
+    Public ReadOnly Property IPSystemTime() As IPSystemTime Implements IPConnectionDelegate.IPSystemTime
         Get
             Return mySystemTime
         End Get
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property CertificateVerifier() As IPCertificateVerifier
+    Public ReadOnly Property CertificateVerifier() As IPCertificateVerifier Implements IPConnectionDelegate.CertificateVerifier
         Get
             Return myIPCertificateVerifier
         End Get
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property IsServer() As Boolean
+    Public ReadOnly Property IsServer() As Boolean Implements IPConnectionDelegate.IsServer
         Get
             Return myIsServer
         End Get
     End Property
 
     <ComVisible(False)> _
-    Public ReadOnly Property IsStopping() As Boolean
+    Public ReadOnly Property IsStopping() As Boolean Implements IPConnectionDelegate.IsStopping
         Get
             Return myIsStopping
         End Get

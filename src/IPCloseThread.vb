@@ -70,7 +70,7 @@ Public Class IPCloseThread
 
             socketWasRemovedFromIPThread = mySession.ShouldSendConnectionClosed
 
-            If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Closing session")
+            If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Closing session")
 
             ' Done first, so the workers below are waited on with their connection already
             ' closed. Socket errors are reported inside CloseSocket, and the waits still run.
@@ -83,7 +83,7 @@ Public Class IPCloseThread
                 mySession.ConnectThread.RequestStop()
 
                 If mySession.ConnectThread.ThreadState < THREAD_STATE.THREAD_ENDED Then
-                    If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Connection Thread end")
+                    If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Connection Thread end")
                     ' Each wait ends when the thread reaches THREAD_ENDED, when RequestStop
                     ' sets myShouldStop, or once IPSystemTime is more than 10 ticks past this
                     ' start value. It polls every 100 ms, so a thread that never ends delays
@@ -101,7 +101,7 @@ Public Class IPCloseThread
                 mySession.SendThread.RequestStop()
 
                 If mySession.SendThread.ThreadState < THREAD_STATE.THREAD_ENDED Then
-                    If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Send Thread end")
+                    If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Send Thread end")
                     Dim timeout As Integer = myIPDelegate.IPSystemTime.Ticks
                     While Not mySession.SendThread.ThreadState = THREAD_STATE.THREAD_ENDED And Not myShouldStop
                         System.Threading.Thread.Sleep(100)
@@ -115,7 +115,7 @@ Public Class IPCloseThread
                 mySession.ReceiveThread.RequestStop()
 
                 If mySession.ReceiveThread.ThreadState < THREAD_STATE.THREAD_ENDED Then
-                    If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Receive Thread end")
+                    If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Receive Thread end")
                     Dim timeout As Integer = myIPDelegate.IPSystemTime.Ticks
                     While Not mySession.ReceiveThread.ThreadState = THREAD_STATE.THREAD_ENDED And Not myShouldStop
                         System.Threading.Thread.Sleep(100)
@@ -124,7 +124,7 @@ Public Class IPCloseThread
                 End If
             End If
 
-            If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Session closed")
+            If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Session closed")
 
         Catch ex As Exception
 
@@ -186,12 +186,12 @@ Public Class IPCloseThread
             ' When a SecureStream exists, only it is closed here. Socket and TcpClient are
             ' left as they are.
             If Not IsNothing(mySession.SecureStream) Then
-                If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Closing socket")
+                If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Closing socket")
 
                 mySession.SecureStream.Close()
 
             ElseIf Not IsNothing(mySession.Socket) Then
-                If myIPDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPDelegate.EventLogMessage(mySession.ID, "Closing socket")
+                If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Closing socket")
 
                 If Not IsNothing(mySession.TcpClient) Then
                     If Not IsNothing(mySession.TcpClient.Client) AndAlso Not IsNothing(mySession.Socket) Then

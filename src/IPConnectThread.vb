@@ -74,7 +74,7 @@ Public Class IPConnectThread
             If myThreadState < THREAD_STATE.THREAD_STARTED Then
 
                 ThreadState = THREAD_STATE.THREAD_STARTED
-                If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread started: Connect")
+                If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread started: Connect")
             End If
 
             ' When this is skipped, the Finally block still reports the attempt as failed.
@@ -89,15 +89,15 @@ Public Class IPConnectThread
                 mySession.IsClosing = False
                 mySession.CanRemove = False
 
-                If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then
+                If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "Begin Connecting")
                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "Connect IP:" & mySession.IPAddress & " Port:" & mySession.Port)
                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "Using security level:" & mySession.ConnectSecurityLevel)
                 End If
 
                 ' it could take a while until the TcpClient.Connect() returns
-                If mySession.ConnectSecurityLevel > ENUM_CONNECT_TYPE.Connect_tls_over_tcpip Then
-                    ' Security levels above Connect_tls_over_tcpip use IPSecureStream. That
+                If mySession.ConnectSecurityLevel > SECURITY_LEVEL.LEVEL2_STATIC_KEY_USERCODE Then
+                    ' Security levels above LEVEL2_STATIC_KEY_USERCODE use IPSecureStream. That
                     ' level and lower use a plain TcpClient.
                     mySession.SecureStream = New IPSecureStream(myIPConnectionDelegate, mySession.ID)
                     ' A CUSTOM protocol type is kept; any other type is set to V3 for a secure
@@ -124,11 +124,11 @@ Public Class IPConnectThread
 
             ' No exception leaves this method. Success or failure is decided in the Finally
             ' block from IsSocketConnected.
-            If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Error connecting:" & ex.ToString)
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Error connecting:" & ex.ToString)
             myIPConnectionDelegate.EventExceptionError(mySession.ID, "Connect:" & ex.ToString)
 
         Finally
-            If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "End Connecting")
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "End Connecting")
 
             ' Runs for every outcome, including the path where no connect was tried.
             If Not myShouldStop Then
@@ -167,7 +167,7 @@ Public Class IPConnectThread
             ' end only after they have run.
             ThreadState = THREAD_STATE.THREAD_ENDED
 
-            If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread ended: Connect")
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread ended: Connect")
         End Try
 
     End Sub 'Connect
@@ -178,7 +178,7 @@ Public Class IPConnectThread
     ''' <remarks>.</remarks>
     '''
     Public Sub RequestStop()
-        If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "RequestStop:" & myThreadState)
+        If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "RequestStop:" & myThreadState)
         ' Compares against THREAD_ENDING, so a second call does nothing and Close is requested
         ' at most once from here.
         If myThreadState < THREAD_STATE.THREAD_ENDING Then
@@ -204,7 +204,7 @@ Public Class IPConnectThread
         ' Only the first character is tested. Any non-empty string starting with a digit
         ' counts as an address and goes to IPAddress.Parse instead of DNS.
         If Len(whichString) > 0 Then
-            If NoxEncoding.noxAsc(Microsoft.VisualBasic.Left(whichString, 1)) >= NoxEncoding.noxAsc("0") And NoxEncoding.noxAsc(Microsoft.VisualBasic.Left(whichString, 1)) <= NoxEncoding.noxAsc("9") Then
+            If NOXclass.lorvitorAsc(Microsoft.VisualBasic.Left(whichString, 1)) >= NOXclass.lorvitorAsc("0") And NOXclass.lorvitorAsc(Microsoft.VisualBasic.Left(whichString, 1)) <= NOXclass.lorvitorAsc("9") Then
                 IsIPaddress = True
             Else
                 IsIPaddress = False
@@ -268,7 +268,7 @@ Public Class IPConnectThread
             End If
 
         Catch ex As Exception
-            If myIPConnectionDelegate.DebugType > DEBUGTYPE.DEBUGLOW Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Error GetIPEndPoint:" & ex.ToString)
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(mySession.ID, "Error GetIPEndPoint:" & ex.ToString)
 
             Return Nothing
         End Try
@@ -286,7 +286,7 @@ Public Class IPConnectThread
 
         ' Same test as the public IsIPaddress, applied to the session address.
         If Len(mySession.IPAddress) > 0 Then
-            If NoxEncoding.noxAsc(Microsoft.VisualBasic.Left(mySession.IPAddress, 1)) >= NoxEncoding.noxAsc("0") And NoxEncoding.noxAsc(Microsoft.VisualBasic.Left(mySession.IPAddress, 1)) <= NoxEncoding.noxAsc("9") Then
+            If NOXclass.lorvitorAsc(Microsoft.VisualBasic.Left(mySession.IPAddress, 1)) >= NOXclass.lorvitorAsc("0") And NOXclass.lorvitorAsc(Microsoft.VisualBasic.Left(mySession.IPAddress, 1)) <= NOXclass.lorvitorAsc("9") Then
                 IsIPaddress = True
             Else
                 IsIPaddress = False

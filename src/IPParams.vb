@@ -196,7 +196,7 @@ Public Class IPParams
         ' Init goes through the ConnectSecurityLevel property rather than the field, so
         ' ConnectionType and ProtocolType are derived from the level here. All other values
         ' are written straight to their fields.
-        ConnectSecurityLevel = connectsecurityLevel
+        Me.ConnectSecurityLevel = connectsecurityLevel
         myUpgradeSecurityLevel = upgradesecurityLevel
         myReceiveByteArray = receiveByteArray
         myResponseTimeout = responseTimeout

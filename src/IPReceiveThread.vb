@@ -59,7 +59,7 @@ Public Class IPReceiveThread
 
                     If mySession.SecureStream.Socket.Connected Then
                         so.TLSSocket = mySession.SecureStream.Socket
-                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Begin Receive")
                         End If
                         so.TLSSocket.BeginReceive(so.Buffer, 0, so.Buffer.Length, SocketFlags.None, AddressOf Read_Callback, so)
@@ -71,7 +71,7 @@ Public Class IPReceiveThread
                 If Not IsNothing(mySession.Socket) Then
                     If mySession.Socket.Connected Then
                         so.Socket = mySession.Socket
-                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Begin Receive")
                         End If
                         so.Socket.BeginReceive(so.Buffer, 0, so.Buffer.Length, SocketFlags.None, AddressOf Read_Callback, so)
@@ -89,7 +89,7 @@ Public Class IPReceiveThread
 
             myThreadState = THREAD_STATE.THREAD_STARTED
 
-            If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.NO_DEBUG Then
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread started: Receive")
             End If
             Dim mySoc As New StateObject
@@ -170,10 +170,10 @@ Public Class IPReceiveThread
                 Return
             End If
 
-            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received Bytes:" + CStr(bytesReceived))
             End If
-            If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.NO_DEBUG Then
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                 myCount = mySession.MessagesReceived + 1
                 If myCount > 999999 Then
                     myCount = 0
@@ -183,7 +183,7 @@ Public Class IPReceiveThread
             If Not mySession.IsClosing Then
 
 
-                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                     myIPConnectionDelegate.EventBytesReceived(mySession.ID, bytesReceived)
                 End If
                 mySession.TimeStampLastResponse = myIPConnectionDelegate.IPSystemTime.Ticks
@@ -203,7 +203,7 @@ Public Class IPReceiveThread
     Private Sub ThreadEnd()
         Try
 
-            If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.NO_DEBUG Then
+            If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread ended: Receive")
             End If
             myShouldStop = True
@@ -255,7 +255,7 @@ Public Class IPReceiveThread
                 myProcessRawBytes = False
 
 
-                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
 
                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffer has " + CStr(myReceiveBuffer.Length) + " bytes " + " protocoltype:" + CStr(mySession.ProtocolType) + " using alternate key:" + CStr(useAltKey))
                 End If
@@ -270,7 +270,7 @@ Public Class IPReceiveThread
                             wait = False
                             'In message length
                             If myReceiveBuffer.Length >= 2 Then
-                                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                                 End If
                                 frameEnd = Array.IndexOf(myReceiveBuffer, mySession.ProtocolFrameEndChr)
@@ -281,7 +281,7 @@ Public Class IPReceiveThread
                                         ReDim tmpArray(rawByteLen - 1)
                                         Array.Copy(myReceiveBuffer, 1, tmpArray, 0, rawByteLen)
 
-                                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 decrypt message")
                                         End If
                                         decrBytes = IPBlowfish.DecryptBytes(tmpArray, useAltKey, True)
@@ -292,7 +292,7 @@ Public Class IPReceiveThread
                                             Else
                                                 byteLogLen = decrBytes.Length
                                             End If
-                                            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received " + CStr(decrBytes.Length) + " bytes " + IPMessage.ByteLog(decrBytes, True, byteLogLen))
                                             End If
 
@@ -302,8 +302,8 @@ Public Class IPReceiveThread
                                                     mySession.SetRequestedUpgradeSecurityLevel(CType((decrBytes(1) - 64), SECURITY_LEVEL))
                                                     mySession.UpgradeConnection()
                                                 Else
-                                                    If mySession.ConnectSecurityLevel < SECURITY_LEVEL.SERVER_CERTIFICATE Then
-                                                        If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.NO_DEBUG Then
+                                                    If mySession.ConnectSecurityLevel < SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE Then
+                                                        If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
@@ -314,7 +314,7 @@ Public Class IPReceiveThread
                                                     End If
                                                 End If
                                             Else
-                                                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 message length:" + CStr(decrBytes.Length))
                                                 End If
                                                 myIPMessage = New IPMessage(ipMessageParams)
@@ -331,7 +331,7 @@ Public Class IPReceiveThread
 
                                     myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
                                     'myProcessRawBytes is true if bytes are left in buffer - frame end is end of this packages and the starting 2 chars 
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
 
@@ -351,7 +351,7 @@ Public Class IPReceiveThread
                             wait = False
 
                             If myReceiveBuffer.Length >= 5 Then
-                                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                                 End If
                                 'get message length
@@ -364,13 +364,13 @@ Public Class IPReceiveThread
                                         ReDim tmpArray(rawByteLen - 1)
                                         Array.Copy(myReceiveBuffer, 5, tmpArray, 0, rawByteLen)
 
-                                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 decrypt message")
                                         End If
                                         decrBytes = IPBlowfish.DecryptBytes(tmpArray, useAltKey, False)
                                         If decrBytes.Length > 0 And Not mySession.IsClosing Then
 
-                                            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received " + CStr(decrBytes.Length) + " bytes " + IPMessage.ByteLog(decrBytes, True, 200))
                                             End If
 
@@ -380,8 +380,8 @@ Public Class IPReceiveThread
                                                     mySession.SetRequestedUpgradeSecurityLevel(CType((decrBytes(1) - 64), SECURITY_LEVEL))
                                                     mySession.UpgradeConnection()
                                                 Else
-                                                    If mySession.ConnectSecurityLevel < SECURITY_LEVEL.SERVER_CERTIFICATE Then
-                                                        If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.NO_DEBUG Then
+                                                    If mySession.ConnectSecurityLevel < SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE Then
+                                                        If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
@@ -392,7 +392,7 @@ Public Class IPReceiveThread
                                                     End If
                                                 End If
                                             Else
-                                                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 message length:" + CStr(decrBytes.Length))
                                                 End If
                                                 myIPMessage = New IPMessage(ipMessageParams)
@@ -409,12 +409,12 @@ Public Class IPReceiveThread
 
                                     wait = False
 
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
 
                                 Else
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 wait for Messagelen:" + CStr(msgLen))
                                     End If
                                     wait = True
@@ -428,7 +428,7 @@ Public Class IPReceiveThread
                                 If msgLen > 16777216 And ipMessageParams.ProtocolType = PROTOCOL_TYPE.V2 Then
                                     'remove everything until next start chr
                                     myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
 
@@ -444,7 +444,7 @@ Public Class IPReceiveThread
                             wait = False
 
                             If myReceiveBuffer.Length >= 10 Then
-                                If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "Receive V3 " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                                 End If
 
@@ -452,7 +452,7 @@ Public Class IPReceiveThread
                                 If v3Len > 16777216 Then
                                     'remove everything until next start chr
                                     myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
                                 Else
@@ -468,7 +468,7 @@ Public Class IPReceiveThread
                                             msgLenRaw = CByte(msgLenRaw + 1)
                                         End If
 
-                                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 Client has records send:" + CStr(myReceiveBuffer(5)) + " received:" + CStr(myReceiveBuffer(6)))
                                         End If
                                         'check counter
@@ -488,7 +488,7 @@ Public Class IPReceiveThread
                                                 If tmpArray.Length >= 5 Then
                                                     If tmpArray(0) = 68 And tmpArray(1) = 85 And tmpArray(2) = 77 And tmpArray(3) = 77 And tmpArray(4) = 89 Then
                                                         isRandomDataTick = True
-                                                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.EXPECTED_REPLY Then
+                                                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_STATE Then
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received Random Data")
                                                         End If
                                                     End If
@@ -501,11 +501,11 @@ Public Class IPReceiveThread
                                                     'no random receive
 
                                                 Else
-                                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received " + CStr(tmpArray.Length) + " bytes " + IPMessage.ByteLog(tmpArray, True, 200))
                                                     End If
 
-                                                    If myIPConnectionDelegate.DebugType > IPConnectionDelegate.ENUM_DEBUG_TYPE.EXPECTED_REPLY Then
+                                                    If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_STATE Then
                                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 message length:" + CStr(tmpArray.Length))
                                                     End If
 
@@ -525,7 +525,7 @@ Public Class IPReceiveThread
                                                 ' delete everything if crc invalid but do not call session remove
                                             End If
                                         Else
-                                            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 Different counter:" + CStr(msgLenRaw) + " - " + CStr(myReceiveBuffer(5)))
                                             End If
 
@@ -537,7 +537,7 @@ Public Class IPReceiveThread
                                         myIPConnectionDelegate.EventExceptionError(mySession.ID, "Exception decrypting V3:" + ex.ToString())
                                     End Try
                                     myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 10)
-                                    If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                                    If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
 
@@ -551,7 +551,7 @@ Public Class IPReceiveThread
 
                     Case PROTOCOL_TYPE.RAW
                         rawByteLen = myReceiveBuffer.Length
-                        If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                        If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                         End If
                         myIPMessage = New IPMessage(ipMessageParams)
@@ -567,7 +567,7 @@ Public Class IPReceiveThread
                             ReDim Preserve tmpArray(rawByteLen - 1)
                             Array.Copy(myReceiveBuffer, 1, tmpArray, 0, rawByteLen)
 
-                            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW_FRAME" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 
@@ -582,7 +582,7 @@ Public Class IPReceiveThread
                         myIPMessage = myCustomProtocol.BytesReceived(myReceiveBuffer, ipMessageParams)
                         If myIPMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
 
-                            If myIPConnectionDelegate.DebugType >= IPConnectionDelegate.ENUM_DEBUG_TYPE.FULL_DEBUG Then
+                            If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "<-" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 

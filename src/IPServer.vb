@@ -258,9 +258,9 @@ Partial Public Class IPServer
             If myListener.ThreadState = THREAD_STATE.THREAD_ENDING Then
                 ' This wait has no time limit. It ends only when
                 ' IPThreadDelegate_ThreadStateChanged, the only writer of
-                ' myThreadStateConnections, reports THREAD_TERMINATE_PENDING or later. The wait is
+                ' myThreadStateConnections, reports THREAD_ENDED or later. The wait is
                 ' entered only if the listener is in THREAD_ENDING right after RequestStop.
-                While myThreadStateConnections < THREAD_STATE.THREAD_TERMINATE_PENDING
+                While myThreadStateConnections < THREAD_STATE.THREAD_ENDED
                     Thread.Sleep(1)
                 End While
             End If
@@ -663,6 +663,39 @@ Partial Public Class IPServer
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Starts the watchdog thread unless it is already running. A watchdog that has ended is
+    ''' started again on a new thread.
+    ''' </summary>
+    Private Sub StartWatchdog()
+        If Not IsNothing(myWatchdogThread) AndAlso myWatchdogThread.IsAlive Then
+            If myWatchDog.ThreadState < THREAD_STATE.THREAD_ENDED Then Return
+            myWatchdogThread.Join(1000)
+        End If
+        myWatchDog.ThreadState = THREAD_STATE.THREAD_STARTING
+        myWatchdogThread = New Thread(AddressOf myWatchDog.StartWatchDog)
+        myWatchdogThread.IsBackground = True
+        myWatchdogThread.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Starts the listener thread on the server's port unless one is running, and waits up to
+    ''' 3 seconds for it to listen. Returns whether it listens.
+    ''' </summary>
+    Private Function StartListener() As Boolean
+        If IsNothing(myListener) OrElse myListener.ThreadState >= THREAD_STATE.THREAD_ENDING Then
+            myListener = New IPListenerThread(Me, Me, myPort)
+            Dim listenerThread As New Thread(AddressOf myListener.Listen)
+            listenerThread.IsBackground = True
+            listenerThread.Start()
+            Dim startWaitTime As Date = Now
+            While Not myListener.IsListening And myListener.ThreadState < THREAD_STATE.THREAD_ENDING And (Now - startWaitTime).TotalSeconds < 3
+                Thread.Sleep(10)
+            End While
+        End If
+        Return myListener.IsListening
+    End Function
+
     Public Sub StopWatchDog()
         Try
             EventLogMessage(-1, "Begin StopWatchDog")
@@ -673,17 +706,17 @@ Partial Public Class IPServer
                 EventLogMessage(-1, "No watchdog thread")
             End If
             If Not IsNothing(myWatchDog) And Not IsNothing(myWatchDog) Then
-                If myWatchDog.ThreadState >= THREAD_STATE.THREAD_ACTIVE Then
+                If myWatchDog.ThreadState >= THREAD_STATE.THREAD_STARTED Then
                     myWatchDog.RequestStop()
                     ' Waiting for stop
                     Dim startwaitTime As Date = Now
                     EventLogMessage(-1, "Waiting for Watchdog stopped")
-                    ' Polls every millisecond until the watchdog reports THREAD_TERMINATE_PENDING
+                    ' Polls every millisecond until the watchdog reports THREAD_ENDED
                     ' or later. DateDiff counts whole second boundaries, so the limit of more than
                     ' 5 allows roughly 5 to 6 seconds. Math.Abs also ends the wait if the clock is
                     ' set back by more than that. After a timeout the method returns and the
                     ' watchdog may still be running.
-                    While myWatchDog.ThreadState < THREAD_STATE.THREAD_TERMINATE_PENDING
+                    While myWatchDog.ThreadState < THREAD_STATE.THREAD_ENDED
                         System.Threading.Thread.Sleep(1)
                         If Math.Abs(DateDiff(DateInterval.Second, startwaitTime, Now)) > 5 Then
                             EventExceptionError(-1, "Unable to stop WatchDog")
@@ -838,13 +871,13 @@ Partial Public Class IPServer
         End Get
     End Property
 
-    Public ReadOnly Property DebugType() As DEBUG_TYPE
+    Public ReadOnly Property DebugType() As DEBUG_TYPE Implements IPConnectionDelegate.DebugType
         Get
             Return myDebugType
         End Get
     End Property
 
-    Public ReadOnly Property IsStopping() As Boolean
+    Public ReadOnly Property IsStopping() As Boolean Implements IPConnectionDelegate.IsStopping
         Get
             Return myIsStopping
         End Get
@@ -854,25 +887,25 @@ Partial Public Class IPServer
 
 #Region "Connection Thread specific Properties and Methods"
 
-    Public ReadOnly Property IPSessions() As IPCollection
+    Public ReadOnly Property IPSessions() As IPCollection Implements IPConnectionDelegate.IPSessions
         Get
             Return mySessions
         End Get
     End Property
 
-    Public ReadOnly Property IPSystemTime() As IPSystemTime
+    Public ReadOnly Property IPSystemTime() As IPSystemTime Implements IPConnectionDelegate.IPSystemTime
         Get
             Return mySystemTime
         End Get
     End Property
 
-    Public ReadOnly Property CertificateVerifier() As IPCertificateVerifier
+    Public ReadOnly Property CertificateVerifier() As IPCertificateVerifier Implements IPConnectionDelegate.CertificateVerifier
         Get
             Return myIPCertificateVerifier
         End Get
     End Property
 
-    Public ReadOnly Property IsServer() As Boolean
+    Public ReadOnly Property IsServer() As Boolean Implements IPConnectionDelegate.IsServer
         Get
             Return myIsServer
         End Get

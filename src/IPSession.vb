@@ -138,6 +138,60 @@ Partial Public Class IPSession
 		myTimeStampLastResponse = myTimeStampConnected
 	End Sub
 
+	''' <summary>
+	''' Starts connecting on a pool thread (IPConnectThread); the outcome arrives as events.
+	''' </summary>
+	Public Sub Connect()
+		myShouldRemove = False
+		myUpgradeConnectionDone = False
+		myConnecter = New IPConnectThread(myIPConnectionDelegate, Me)
+		ThreadPool.QueueUserWorkItem(AddressOf myConnecter.Connect)
+	End Sub
+
+	''' <summary>
+	''' Closes the session on its own thread (IPCloseThread). Only the first call of a session that
+	''' is not already closing or closed does anything.
+	''' </summary>
+	Public Sub Close()
+		SyncLock mySyncRoot
+			If myIsClosing Or myCanRemove Then Return
+			myIsClosing = True
+		End SyncLock
+		myCloser = New IPCloseThread(myIPConnectionDelegate, Me)
+		myCloseThread = New Thread(AddressOf myCloser.Close)
+		myCloseThread.IsBackground = True
+		myCloseThread.Start()
+	End Sub
+
+	''' <summary>
+	''' Called once the socket is connected (or accepted): starts the send thread, starts the in-band
+	''' upgrade to a higher level or finishes the connection at once, then starts receiving.
+	''' </summary>
+	Public Sub SocketConnected()
+		myReceiver = New IPReceiveThread(myIPConnectionDelegate, Me, myReceiveBytesArray, myCustomProtocol)
+		mySender = New IPSendThread(myIPConnectionDelegate, Me)
+		myShouldSendConnectionClosed = True
+
+		mySendThread = New Thread(AddressOf mySender.Send)
+		mySendThread.IsBackground = True
+		mySendThread.Start()
+
+		If myUpgradeSecurityLevel > myConnectSecurityLevel And myUpgradeSecurityLevel >= SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE And myConnectSecurityLevel = SECURITY_LEVEL.LEVEL2_STATIC_KEY_USERCODE Then
+			' Until the upgrade is done the session stays connecting; the watchdog ends a wait
+			' longer than REQUEST_UPGRADE_TIMEOUT.
+			Me.IsConnecting = True
+			myAcceptUpgradeConnection = True
+			SetUpgradeStartTime()
+			If Not myIPConnectionDelegate.IsServer Then SendUpgradeConnectionRequest()
+		Else
+			RequestingUpgradeConnectionFinished()
+		End If
+
+		' Reading starts last, so handlers of the established event can still set the protocol
+		' type the first bytes are read with.
+		If Not myIsClosing And Not myCanRemove Then myReceiver.Receive(Nothing)
+	End Sub
+
 	Public Property RandomDataTicks() As Integer
 		Get
 			Return myRandomDataTicks
@@ -171,7 +225,7 @@ Partial Public Class IPSession
 				' The next filler is scheduled 1 to 10 ticks later.
 				Dim nextSendInSeconds As Integer = (seconds Mod 10) + 1
 				myRandomDataTicks = myIPConnectionDelegate.IPSystemTime.Ticks + nextSendInSeconds
-				If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.ALL Then myIPConnectionDelegate.EventLogMessage(myID, "Send Next Random Data in " & nextSendInSeconds & "s")
+				If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then myIPConnectionDelegate.EventLogMessage(myID, "Send Next Random Data in " & nextSendInSeconds & "s")
 			End If
 		Catch ex As Exception
 
@@ -250,7 +304,7 @@ Partial Public Class IPSession
 
 	Public Property ProtocolType() As PROTOCOL_TYPE
 		Set(ByVal value As PROTOCOL_TYPE)
-			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Session set protocoltype to:" & value)
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Session set protocoltype to:" & value)
 			myProtocolType = value
 		End Set
 		Get
@@ -601,7 +655,7 @@ Partial Public Class IPSession
 	''' </summary>
 	Public Sub SetRequestedUpgradeSecurityLevel(ByVal securityLevel As SECURITY_LEVEL)
 		If myIPConnectionDelegate.IsServer Then
-			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level:" & securityLevel)
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level:" & securityLevel)
 
 			' On the server, an UNDEFINED request defaults to level 3 when no upgrade level is set
 			' yet. The first defined level is kept, and a later different level closes the
@@ -615,7 +669,7 @@ Partial Public Class IPSession
 					myUpgradeSecurityLevel = securityLevel
 				Else
 					If Not myUpgradeSecurityLevel = securityLevel Then
-						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level " & securityLevel & " not supported!")
+						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level " & securityLevel & " not supported!")
 						Close()
 					End If
 				End If
@@ -630,7 +684,7 @@ Partial Public Class IPSession
 					myUpgradeSecurityLevel = securityLevel
 				Else
 					If Not myUpgradeSecurityLevel = securityLevel Then
-						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level " & securityLevel & " not supported!")
+						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Requested security level " & securityLevel & " not supported!")
 						Close()
 					End If
 				End If
@@ -736,7 +790,7 @@ Partial Public Class IPSession
 
 	Private Sub RequestingUpgradeConnectionFinished()
 		If myAcceptUpgradeConnection Then
-			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrade process finished")
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrade process finished")
 		End If
 
 		' The flags, including the one IsConnected depends on, are set before the events are
@@ -775,13 +829,13 @@ Partial Public Class IPSession
 		myUpgradeStartTime = myIPConnectionDelegate.IPSystemTime.Ticks
 		myIsRequestingUpgradeConnection = True
 		Dim convertSecurityLevelByte(1) As Byte
-		convertSecurityLevelByte(0) = MESSAGE_TYPE.CONNECTION_REQUEST_UPGRADE
+		convertSecurityLevelByte(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE
 		' The upgrade level is sent offset by 64 after the message type byte.
 		convertSecurityLevelByte(1) = myUpgradeSecurityLevel + 64
 		''' Internal send
 		Me.SendBytes(convertSecurityLevelByte, PROTOCOL_TYPE.UNDEFINED, 10)
 		myIPConnectionDelegate.EventConnectionStateChanged(myID, CONNECTION_STATE.UPGRADING_REQUEST)
-		If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Request for upgrading connection...")
+		If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Request for upgrading connection...")
 	End Sub
 
 	Public ReadOnly Property AcceptUpgradeConnection() As Boolean
@@ -799,7 +853,7 @@ Partial Public Class IPSession
 		End If
 
 		myIsUpgradingConnection = True
-		If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection is upgrading to SecurityLevel:" & myUpgradeSecurityLevel)
+		If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection is upgrading to SecurityLevel:" & myUpgradeSecurityLevel)
 
 		myIPConnectionDelegate.EventConnectionStateChanged(myID, CONNECTION_STATE.UPGRADING)
 
@@ -808,7 +862,7 @@ Partial Public Class IPSession
 		' is bound to TLS below.
 		If Not myIsRequestingUpgradeConnection Then
 			Dim convertSecurityLevelByte(1) As Byte
-			convertSecurityLevelByte(0) = MESSAGE_TYPE.CONNECTION_REQUEST_UPGRADE
+			convertSecurityLevelByte(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE
 			convertSecurityLevelByte(1) = myUpgradeSecurityLevel + 64
 			' Internal send
 			Me.SendBytes(convertSecurityLevelByte, PROTOCOL_TYPE.UNDEFINED, 0, True)
@@ -829,20 +883,21 @@ Partial Public Class IPSession
 					Me.ConnectionType = CONNECTION_TYPE.TLS
 					If myUpgradeSecurityLevel = SECURITY_LEVEL.LEVEL4_DYNAMIC_KEY_AUTHENTICATION Then
 						Me.SecurityLevel = SECURITY_LEVEL.LEVEL4_DYNAMIC_KEY_AUTHENTICATION
-						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgraded to SecurityLevel 4")
+						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgraded to SecurityLevel 4")
 					Else
 						Me.SecurityLevel = SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE
-						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgraded to SecurityLevel 3")
+						If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgraded to SecurityLevel 3")
 					End If
 					myIPConnectionDelegate.EventConnectionStateChanged(myID, CONNECTION_STATE.UPGRADING_SUCCESSFUL)
 					RequestingUpgradeConnectionFinished()
+					If Not IsNothing(myReceiver) Then myReceiver.FlushBufferedData()
 				Else
-					If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrading failed: Socket not connected")
+					If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrading failed: Socket not connected")
 					myIPConnectionDelegate.EventConnectionStateChanged(myID, CONNECTION_STATE.UPGRADING_FAILED)
 					If Not IsClosing Then Close()
 				End If
 			Else
-				If myIPConnectionDelegate.DebugType > DEBUG_TYPE.MESSAGES Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrading failed")
+				If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPConnectionDelegate.EventLogMessage(myID, "Connection upgrading failed")
 				myIPConnectionDelegate.EventConnectionStateChanged(myID, CONNECTION_STATE.UPGRADING_FAILED)
 				If Not IsClosing Then Close()
 			End If

@@ -683,8 +683,8 @@ redo:
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
                             ' The change is logged before the assignment so that the old value is
-                            ' still readable. Logging happens only at DEBUG_TYPE_FULL or above.
-                            If ConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_TYPE_FULL Then _
+                            ' still readable. Logging happens only at DEBUG_BYTES or above.
+                            If ConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then _
                             ConnectionDelegate.EventLogMessage(connectionID, "ProtocolType changed from " & sess.ProtocolType & " to " & protocolType)
                             sess.ProtocolType = protocolType
                         End If

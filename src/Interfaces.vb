@@ -50,6 +50,12 @@ End Interface
 
 Public Interface IPConnectionDelegate
     ReadOnly Property AltKeyDirection() As IPBlowfish.BLOWFISH_ALTKEY_DIRECTION
+    ReadOnly Property DebugType() As DEBUG_TYPE
+    ReadOnly Property IPSystemTime() As IPSystemTime
+    ReadOnly Property IPSessions() As IPCollection
+    ReadOnly Property IsServer() As Boolean
+    ReadOnly Property IsStopping() As Boolean
+    ReadOnly Property CertificateVerifier() As IPCertificateVerifier
     Sub DisconnectSession(ByVal session As IPSession)
     Sub RemoveSession(ByVal session As IPSession)
     Function NextSessionID() As Integer

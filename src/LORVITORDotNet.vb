@@ -79,7 +79,7 @@ Public Class IPSecureStream
 
 	Friend Sub Bind(ByVal socket As Socket, ByVal connectionEnd As TlsConnectionEnd)
 		Try
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(0, "TLS begin binding")
 			End If
 
@@ -94,7 +94,7 @@ Public Class IPSecureStream
 		Catch ex As Exception
 
 			mySocket = Nothing
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventExceptionError(0, "TLS binding:" & ex.ToString())
 			End If
 
@@ -105,14 +105,14 @@ Public Class IPSecureStream
 
 		End Try
 
-		If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+		If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 			myIPConnectionDelegate.EventLogMessage(0, "TLS end binding")
 		End If
 	End Sub
 
 	Private Sub SetParameters()
 		Try
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(0, "Secure Stream Begin SetParameters")
 			End If
 
@@ -137,11 +137,11 @@ Public Class IPSecureStream
 			myLastError = 0
 
 		Catch ex As Exception
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventExceptionError(0, "Secure Stream SetParameters:" & ex.ToString())
 			End If
 		Finally
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(0, "Secure Stream End SetParameters")
 			End If
 		End Try
@@ -360,7 +360,7 @@ Public Class IPSendThread
 		Try
 
 			Me.ThreadState = THREAD_STATE.THREAD_STARTED
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread started: Send")
 			End If
 
@@ -413,7 +413,7 @@ Public Class IPSendThread
 							' stop is requested, or one block of messagesSend messages has
 							' gone out.
 							Do While mySession.SendMessageBuffer.Count > 0 AndAlso Not mySession.IsClosing AndAlso Not myShouldStop
-								If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+								If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 									' Counted only while debugging, and wraps to 0 after
 									' 999999.
 									Dim nextcount As Integer = mySession.MessagesSend + 1
@@ -442,7 +442,7 @@ Public Class IPSendThread
 									altKey = (myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.BOTH) Or (myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.ENCRYPTING)
 
 									Try
-										If myIPConnectionDelegate.DebugType >= DEBUGTYPE.FULL And Not ipMessage.Protocoltype = PROTOCOL_TYPE.CUSTOM Then
+										If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES And Not ipMessage.Protocoltype = PROTOCOL_TYPE.CUSTOM Then
 											myIPConnectionDelegate.EventLogMessage(mySession.ID, "Sending " & ipMessage.Length() & " bytes  protocoltype:" & CInt(ipMessage.Protocoltype) & " alternate key:" & altKey & " bytes:" & ipMessage.DataLog(200))
 										End If
 
@@ -462,7 +462,7 @@ Public Class IPSendThread
 
 										If ipMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
 
-											If myIPConnectionDelegate.DebugType >= DEBUGTYPE.FULL Then
+											If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
 												myIPConnectionDelegate.EventLogMessage(mySession.ID, "-> " & IPMessage.ByteLog(ipMessage.Frame, True, 200))
 											End If
 
@@ -556,7 +556,7 @@ Public Class IPSendThread
 				End If
 
 			Loop
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(mySession.ID, "Send Thread Should Stop " & myShouldStop)
 			End If
 
@@ -566,7 +566,7 @@ Public Class IPSendThread
 		Finally
 
 			Me.ThreadState = THREAD_STATE.THREAD_ENDED
-			If myIPConnectionDelegate.DebugType > DEBUGTYPE.NONE Then
+			If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
 				myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread ended: Send")
 			End If
 		End Try

@@ -289,7 +289,7 @@ Partial Public Class NOXclass
       ' This is one implementation of the abstract class MD5. 
       Dim dataMd5 As Byte() = md5Hasher.ComputeHash(StringToBytes(inputString))
       ' md5 is called to compute the checksum of the byte[]
-      Return EvreFenEncryption.BuildHashString(dataMd5)
+      Return FAFLStatic.EvreFenEncryption.BuildHashString(dataMd5)
    End Function
 
    Public Function GetMD5FromBytes(ByRef inputString() As Byte) As String
@@ -297,7 +297,7 @@ Partial Public Class NOXclass
       ' This is one implementation of the abstract class MD5. 
       Dim dataMd5 As Byte() = md5Hasher.ComputeHash(inputString)
       ' md5 is called to compute the checksum of the byte[]
-      Return EvreFenEncryption.BuildHashString(dataMd5)
+      Return FAFLStatic.EvreFenEncryption.BuildHashString(dataMd5)
    End Function
 
    ''' <summary>
@@ -390,7 +390,7 @@ Partial Public Class NOXclass
 
       ' Positions are 1-based: position p reads array(p - 1).
       For i = fromPos To toPos
-         If i > UBound(array) Then
+         If i > UBound(array) + 1 Then
             ' endflag is only ever set to True here, never reset, so the caller must start it as
             ' False.
             endflag = True
@@ -426,6 +426,16 @@ Partial Public Class NOXclass
          myClng = CLng(stringValue)
       End If
    End Function
+   ' Siblings of myClng: blank gives 0, control characters 0 to 9 are stripped.
+   Public Function myCInt(ByVal stringValue As String) As Integer
+      Return CInt(myClng(stringValue))
+   End Function
+   Public Function myCShort(ByVal stringValue As String) As Short
+      Return CShort(myClng(stringValue))
+   End Function
+   Public Function myCByte(ByVal stringValue As String) As Byte
+      Return CByte(myClng(stringValue))
+   End Function
    Public Function GetAn1VoltFromValue(ByVal an1Value As Byte) As Single
       ' Maps the raw byte linearly onto volts: 0 gives 0.1 V and 241 gives 10.0 V.
       GetAn1VoltFromValue = an1Value / 241 * 9.9 + 0.1
@@ -437,7 +447,7 @@ Partial Public Class NOXclass
    Public Function DoENCdecode(ByVal stringToDecode As String) As String
       If stringToDecode.StartsWith("-ENC:") Then
          ' Drops the five-character "-ENC:" prefix before decoding the rest.
-         Return EvreFenEncoding.DecodeFromBase64(Right(stringToDecode, Len(stringToDecode) - 5))
+         Return FAFLStatic.EvreFenEncoding.DecodeFromBase64(Right(stringToDecode, Len(stringToDecode) - 5))
       Else
          Return stringToDecode
       End If

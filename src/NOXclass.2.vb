@@ -1,5 +1,4 @@
 Imports System.Timers
-Imports System.String
 Imports System.Math
 Imports System.Runtime.InteropServices
 

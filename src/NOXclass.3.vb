@@ -75,7 +75,7 @@ Partial Public Class NOXclass
                         ' Field 54 is Base64 decoded in its own Try, so a bad encoding leaves
                         ' areaTypes unchanged without losing the fields already read. When field
                         ' 54 is empty, areaTypes is not assigned at all.
-                        areaTypes = EvreFenEncoding.DecodeFromBase64(GetLocation(54, areaSortingComplete, ETX))
+                        areaTypes = FAFLStatic.EvreFenEncoding.DecodeFromBase64(GetLocation(54, areaSortingComplete, ETX))
                     Else
                         '' no areatypes
                     End If
@@ -107,8 +107,8 @@ Partial Public Class NOXclass
             If InStr(openInputList, "%") > 0 Then
                 ' Field 2 must be read before openInputList is overwritten with field 1. Without a
                 ' "%", areaList is not assigned and the whole tail stays in openInputList.
-                areaList = Nox.GetLocation(2, openInputList, "%")
-                openInputList = Nox.GetLocation(1, openInputList, "%")
+                areaList = Lorvitor.GetLocation(2, openInputList, "%")
+                openInputList = Lorvitor.GetLocation(1, openInputList, "%")
             End If
         End If
         Return resultByte

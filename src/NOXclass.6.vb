@@ -478,4 +478,33 @@ Partial Public Class NOXclass
     PCIF_xGetCMOstatusRequest = lorvitorChr(235) & unitNumber & vbTab & requestType
   End Function
 
+  Public Function PCIF_xGetCMOstatusResponse(ByVal receivedString As String, ByRef unitNumber As Short, ByRef inputStateHousing As Byte, ByRef inputStateP2 As Byte, _
+                                             ByRef inputStateP6 As Byte, ByRef inputStateP7 As Byte, ByRef stateReader1 As Byte, ByRef stateReader2 As Byte, _
+                                             ByRef stateReader1Sabo As Byte, ByRef stateReader2Sabo As Byte, ByRef outputStateOC As Byte, ByRef outputStateRelays As Byte, _
+                                             ByRef pairingStateReader1 As Byte, ByRef pairingStateReader2 As Byte) As Byte
+    ' Laid out like the request: from character 3 the unit number and then the twelve states, all
+    ' decimal text separated by tabs. A failed reply leaves everything at 0.
+    Dim workingString As String = Mid(receivedString, 3)
+    unitNumber = 0 : inputStateHousing = 0 : inputStateP2 = 0 : inputStateP6 = 0 : inputStateP7 = 0
+    stateReader1 = 0 : stateReader2 = 0 : stateReader1Sabo = 0 : stateReader2Sabo = 0
+    outputStateOC = 0 : outputStateRelays = 0 : pairingStateReader1 = 0 : pairingStateReader2 = 0
+
+    PCIF_xGetCMOstatusResponse = lorvitorAsc((Mid(receivedString, 2, 1)))
+    If PCIF_xGetCMOstatusResponse <> Asc(PCIF_Response_Failed) Then
+      unitNumber = myCShort(GetLocation(1, workingString, vbTab))
+      inputStateHousing = myCByte(GetLocation(2, workingString, vbTab))
+      inputStateP2 = myCByte(GetLocation(3, workingString, vbTab))
+      inputStateP6 = myCByte(GetLocation(4, workingString, vbTab))
+      inputStateP7 = myCByte(GetLocation(5, workingString, vbTab))
+      stateReader1 = myCByte(GetLocation(6, workingString, vbTab))
+      stateReader2 = myCByte(GetLocation(7, workingString, vbTab))
+      stateReader1Sabo = myCByte(GetLocation(8, workingString, vbTab))
+      stateReader2Sabo = myCByte(GetLocation(9, workingString, vbTab))
+      outputStateOC = myCByte(GetLocation(10, workingString, vbTab))
+      outputStateRelays = myCByte(GetLocation(11, workingString, vbTab))
+      pairingStateReader1 = myCByte(GetLocation(12, workingString, vbTab))
+      pairingStateReader2 = myCByte(GetLocation(13, workingString, vbTab))
+    End If
+  End Function
+
 End Class

@@ -213,6 +213,28 @@ Partial Public Class NOXclass
 
     End Function
 
+    ' Make2, Make3 and Make4 are the inverses of Dec2, Dec3 and Dec4: big-endian, one lorvitorChr per byte.
+    Public Function Make2(value As Integer) As String
+        Return lorvitorChr(CByte((value >> 8) And 255)) & lorvitorChr(CByte(value And 255))
+    End Function
+    Public Function Make3(value As Integer) As String
+        Return lorvitorChr(CByte((value >> 16) And 255)) & Make2(value)
+    End Function
+    Public Function Make4(value As Long) As String
+        Return lorvitorChr(CByte((value >> 24) And 255)) & Make3(CInt(value And &HFFFFFF))
+    End Function
+
+    ''' <summary>
+    ''' Returns field number location (1-based) of text split at separator. Empty fields count;
+    ''' text without separator is field 1; a missing field or empty text gives "".
+    ''' </summary>
+    Public Function GetLocation(location As Integer, text As String, separator As String) As String
+        If String.IsNullOrEmpty(text) OrElse location < 1 Then Return ""
+        Dim fields() As String = Split(text, separator)
+        If location > fields.Length Then Return ""
+        Return fields(location - 1)
+    End Function
+
 
     Public Function ReplaceLanguageText(whichLanguageText As Byte, completeOldLanguageText As String, newLanguageText As String) As String
         Dim i As Integer, langText(0 To 20) As String, rs As String = ""
@@ -263,18 +285,18 @@ Partial Public Class NOXclass
 
     Public Function Compress2Bytes12(string2Compress As String) As Byte()
         Dim Bytes() As Byte
-        Bytes = lorvitor.Compression.Text.Compress(string2Compress)
+        Bytes = Global.lorvitor.Compression.Text.Compress(string2Compress)
         Return Bytes
     End Function
 
     Public Function Compress2Bytes(string2Compress As String) As Byte()
         Dim Bytes() As Byte
-        Bytes = lorvitor.Compression.Text.Compress14(string2Compress)
+        Bytes = Global.lorvitor.Compression.Text.Compress14(string2Compress)
         Return StringToBytes("LZW14" & BytesToString(Bytes, 0, UBound(Bytes) + 1))
     End Function
     Public Function Compress12(string2Compress As String) As String
         Dim Bytes() As Byte
-        Bytes = lorvitor.Compression.Text.Compress(string2Compress)
+        Bytes = Global.lorvitor.Compression.Text.Compress(string2Compress)
         Return BytesToString(Bytes, 0, UBound(Bytes) + 1)
     End Function
 
@@ -327,12 +349,12 @@ Partial Public Class NOXclass
         Dim rs As String
         Select Case prefix
             Case prefix14
-                rs = lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
+                rs = Global.lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
             Case prefixZip
                 Dim compr As Wrapper = New Wrapper
-                Return compr.DeCompress(Encoding.UTF8.GetBytes(string2Decompress.Remove(0, 5)))
+                Return compr.DeCompress(StringToBytes(string2Decompress.Remove(0, 5)))
             Case Else
-                rs = lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
+                rs = Global.lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
         End Select
         Return StringToBytes(rs)
     End Function
@@ -344,13 +366,13 @@ Partial Public Class NOXclass
         Dim rs As String
         Select Case prefix
             Case prefix14
-                rs = lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
+                rs = Global.lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
             Case prefixZip
                 Dim compr As Wrapper = New Wrapper
-                Dim myBytes() As Byte = compr.DeCompress(Encoding.UTF8.GetBytes(Right(string2Decompress, Len(string2Decompress) - 5)))
+                Dim myBytes() As Byte = compr.DeCompress(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)))
                 Return Convert.ToBase64String(myBytes, 0, UBound(myBytes) + 1)
             Case Else
-                rs = lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
+                rs = Global.lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
         End Select
         Dim rBytes() As Byte = StringToBytes(rs)
         Return Convert.ToBase64String(rBytes, 0, UBound(rBytes) + 1)
@@ -371,7 +393,7 @@ Partial Public Class NOXclass
         Dim prefix As String = Left(string2Decompress, 5)
         Select Case prefix
             Case prefix14
-                Return lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
+                Return Global.lorvitor.Compression.Text.Expand14(StringToBytes(Right(string2Decompress, Len(string2Decompress) - 5)), 999999)
 
             Case prefixZip
                 Dim compr As Wrapper = New Wrapper
@@ -393,7 +415,7 @@ Partial Public Class NOXclass
 
 
             Case Else
-                Return lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
+                Return Global.lorvitor.Compression.Text.Expand(StringToBytes(string2Decompress), 999999)
         End Select
     End Function
 
@@ -521,7 +543,7 @@ Partial Public Class NOXclass
 
     Public Function ReadStringUTF8(fileName As String, Optional fromIndex As Integer = 0) As String
         Dim sb() As Byte = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding(1252), FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName))
-        Return BytesToString(sb, fromIndex, UBound(sb))
+        Return BytesToString(sb, fromIndex, UBound(sb) + 1 - fromIndex)
     End Function
 
 
@@ -605,16 +627,16 @@ Partial Public Class NOXclass
     Public Function GetTrueFalseTextJaNein(inWhichLanguage As Byte, trueFalse As Boolean) As String
         If trueFalse Then
             Select Case inWhichLanguage
-                Case DetermineIndex.German : Return "ja"
-                Case DetermineIndex.English : Return "yes"
-                Case DetermineIndex.Swedish : Return "ja"
+                Case SystemLanguage.German : Return "ja"
+                Case SystemLanguage.English : Return "yes"
+                Case SystemLanguage.Swedish : Return "ja"
                 Case Else : Return "yes"
             End Select
         Else
             Select Case inWhichLanguage
-                Case DetermineIndex.German : Return "nein"
-                Case DetermineIndex.English : Return "no"
-                Case DetermineIndex.Swedish : Return "nej"
+                Case SystemLanguage.German : Return "nein"
+                Case SystemLanguage.English : Return "no"
+                Case SystemLanguage.Swedish : Return "nej"
                 Case Else : Return "no"
             End Select
         End If
@@ -624,16 +646,16 @@ Partial Public Class NOXclass
         Select Case state
             Case 0
                 Select Case inWhichLanguage
-                    Case DetermineIndex.German : Return "nein"
-                    Case DetermineIndex.English : Return "no"
-                    Case DetermineIndex.Swedish : Return "nej"
+                    Case SystemLanguage.German : Return "nein"
+                    Case SystemLanguage.English : Return "no"
+                    Case SystemLanguage.Swedish : Return "nej"
                     Case Else : Return "no"
                 End Select
             Case 1
                 Select Case inWhichLanguage
-                    Case DetermineIndex.German : Return "ja"
-                    Case DetermineIndex.English : Return "yes"
-                    Case DetermineIndex.Swedish : Return "ja"
+                    Case SystemLanguage.German : Return "ja"
+                    Case SystemLanguage.English : Return "yes"
+                    Case SystemLanguage.Swedish : Return "ja"
                     Case Else : Return "yes"
                 End Select
             Case 2
@@ -644,14 +666,14 @@ Partial Public Class NOXclass
     Public Function GetTrueFalseText(inWhichLanguage As Byte, trueFalse As Boolean) As String
         If trueFalse Then
             Select Case inWhichLanguage
-                Case DetermineIndex.German : Return "wahr"
-                Case DetermineIndex.English : Return "true"
+                Case SystemLanguage.German : Return "wahr"
+                Case SystemLanguage.English : Return "true"
                 Case Else : Return "true"
             End Select
         Else
             Select Case inWhichLanguage
-                Case DetermineIndex.German : Return "falsch"
-                Case DetermineIndex.English : Return "false"
+                Case SystemLanguage.German : Return "falsch"
+                Case SystemLanguage.English : Return "false"
                 Case Else : Return "false"
             End Select
         End If

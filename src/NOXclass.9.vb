@@ -551,7 +551,7 @@ Partial Public Class NOXclass
         Dim myTEMPComingX As String
         ' CreateNew below throws if tmp.xml already exists, so a leftover file is removed first.
         ' The path is relative to the current directory.
-        If FileExists("tmp.xml") Then System.IO.File.Delete("tmp.xml")
+        If FAFLStatic.EvreFenFileIO().FileExists("tmp.xml") Then System.IO.File.Delete("tmp.xml")
         Dim fs As FileStream
         fs = New FileStream(whichXmLfile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim sr As StreamReader = New StreamReader(fs, System.Text.Encoding.UTF8)

@@ -39,6 +39,7 @@ Imports EvreFen.MMIvariableClass
     Public Const CHR7 As String = Chr(7)
     Public Const CHR8 As String = Chr(8)
     Public Const CHR9 As String = Chr(9)
+    Private Const ETX As String = CHR3 ' the field separator under the name NOXclass.3.vb uses
 
     Public Const MAX_INPS As Integer = 5000
     Private ReadOnly myIn4Wert() As Single
@@ -67,6 +68,18 @@ Imports EvreFen.MMIvariableClass
     ''' An upper bound of 8 gives nine elements, 0 to 8.
     ''' </summary>
     Private Shared ReadOnly mySpad(8) As String
+
+    ''' <summary>
+    ''' mySpad(n) is n times Chr(n), the padding EncryptString adds and DecryptString strips; the
+    ''' client cipher uses the static key.
+    ''' </summary>
+    Shared Sub New()
+        For i As Integer = 0 To 8
+            mySpad(i) = StrDup(i, Chr(i))
+        Next
+        myClientBlowfish = New IPBlowfish.Blowfish(IPBlowfish.StaticKey)
+        myClientBlowfishCrypto = New IPBlowfish.BlowfishCrypto(myClientBlowfish)
+    End Sub
 #End Region
 
 #Region "PubliC props"
@@ -156,6 +169,14 @@ Imports EvreFen.MMIvariableClass
         End If
     End Function
 #End Region
+
+    ' lorvitorChr and lorvitorAsc under the names NOXclass.3.vb uses.
+    Private Shared Function noxChr(ByVal value As Byte) As String
+        Return lorvitorChr(value)
+    End Function
+    Private Shared Function noxAsc(ByVal inputString As String) As Byte
+        Return lorvitorAsc(inputString)
+    End Function
 
 #Region "MMI Operations"
     Public Const MMI_SET_OP As Byte = 1
@@ -967,7 +988,7 @@ Imports EvreFen.MMIvariableClass
 
         ' The user code is read as exactly 24 characters from position 2, so PCIF_xLogin must be
         ' given a 24-character encryptedUserCode. Any other length shifts every later offset.
-        userCode = CInt(DecryptCode(Mid(receivedString, 2, 24)))
+        userCode = CInt(DecryptString(Mid(receivedString, 2, 24)))
 
         autoGetChanges = lorvitorAsc(Mid(receivedString, 26, 1))
         slaveID = lorvitorAsc(Mid(receivedString, 27, 1))

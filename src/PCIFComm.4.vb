@@ -50,7 +50,7 @@ Partial Public Class PCIFComm
                         Dim profileName As String = ""
 
                         ReturnCode = myLORVITOR.PCIF_xAccessControlRing(messageString, userID, username, profileID, profileName)
-                        RaiseEvent PCIfAccessControlRingEvent(whichConnection, ReturnCode, userID, username, profileID, profileName)
+                        RaiseEvent PCIfAccessControlRing(whichConnection, ReturnCode, userID, username, profileID, profileName)
 
                     Case 123
                         Dim errD As Short
@@ -58,14 +58,14 @@ Partial Public Class PCIFComm
 
                         ReturnCode = myLORVITOR.PCIF_xAddSpecialdayToTimeprofile_Response(messageString, errD, spID)
                         'Ereignis vorbereiten
-                        RaiseEvent PCIFAddSpecialdayToTimeprofileResponseEvent(whichConnection, ReturnCode, errD, spID)
+                        RaiseEvent PCIFAddSpecialdayToTimeprofileResponse(whichConnection, ReturnCode, errD, spID)
 
                     Case 147
                         Dim pNo As Short
                         Dim userInfo As Short
 
                         ReturnCode = myLORVITOR.PCIF_xAddToIRISqueue_Response(messageString, pNo, userInfo)
-                        RaiseEvent PCIfAddToIRISqueueResponseEvent(whichConnection, ReturnCode, pNo, userInfo)
+                        RaiseEvent PCIfAddToIRISqueueResponse(whichConnection, ReturnCode, pNo, userInfo)
                     Case 27
                         Dim alarmPoint As String = ""
                         Dim unitID As String = ""
@@ -81,7 +81,7 @@ Partial Public Class PCIFComm
                         ' errorcode, followed by alarmFlag1, unitID, alarmFlag2 and userInfo. The
                         ' event repeats the call's order.
                         ReturnCode = myLORVITOR.PCIF_xAlarm(messageString, status, alarmcode, alarmnumber, commentType, errorcode, alarmPoint, alarmFlag1, unitID, alarmFlag2, userInfo)
-                        RaiseEvent PCIfAlarmEvent(whichConnection, ReturnCode, status, alarmcode, alarmnumber, commentType, errorcode, alarmPoint, alarmFlag1, unitID, alarmFlag2, userInfo)
+                        RaiseEvent PCIfAlarm(whichConnection, ReturnCode, status, alarmcode, alarmnumber, commentType, errorcode, alarmPoint, alarmFlag1, unitID, alarmFlag2, userInfo)
                     Case 30
                         Dim unitID As Short
                         Dim commentstring As String = ""
@@ -90,13 +90,13 @@ Partial Public Class PCIFComm
                         Dim alarmnumber As Integer
                         Dim alarmPoint As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAlarmAcknowledged(messageString, unitID, alarmcode, ackState, commentstring, alarmnumber, alarmPoint)
-                        RaiseEvent PCIfAlarmAcknowledgedEvent(whichConnection, ReturnCode, unitID, alarmcode, ackState, commentstring, alarmnumber, alarmPoint)
+                        RaiseEvent PCIfAlarmAcknowledged(whichConnection, ReturnCode, unitID, alarmcode, ackState, commentstring, alarmnumber, alarmPoint)
                     Case 69
                         Dim unitID As Short
                         Dim name As String = ""
                         Dim comment As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAlarmTypeNames_Response(messageString, unitID, name, comment)
-                        RaiseEvent PCifAlarmTypeNamesResponseEvent(whichConnection, ReturnCode, unitID, name, comment)
+                        RaiseEvent PCifAlarmTypeNamesResponse(whichConnection, ReturnCode, unitID, name, comment)
 
                     Case 71
                         Dim areaNo As Short
@@ -117,7 +117,7 @@ Partial Public Class PCIFComm
                             ' message whose extra values are 0.
                             ReturnCode = myLORVITOR.PCIF_xAllowedAreaStates(messageString, areaNo, sensor, states)
                         End If
-                        RaiseEvent PCIfAllowedAreaStatesEvent(whichConnection, ReturnCode, areaNo, sensor, states, numAreas, areaNo2, states2)
+                        RaiseEvent PCIfAllowedAreaStates(whichConnection, ReturnCode, areaNo, sensor, states, numAreas, areaNo2, states2)
                     Case 65
                         Dim unitNo As Short
                         Dim areaNo As Byte
@@ -133,7 +133,7 @@ Partial Public Class PCIFComm
                         Dim areaNos As Byte
                         Dim areaNos2 As Integer
                         ReturnCode = myLORVITOR.PCIF_xAreas_Response(messageString, unitNo, areaNo, areaName, areacomment, areaList, formular, userinfo, areaGroupNo, sectionNo, areaNo2, numberAll, areaNos, areaNos2)
-                        RaiseEvent PCIfAreasEvent(whichConnection, ReturnCode, unitNo, areaNo, areaName, areacomment, areaList, formular, userinfo, areaGroupNo, sectionNo, areaNo2, numberAll, areaNos, areaNos2)
+                        RaiseEvent PCIfAreas(whichConnection, ReturnCode, unitNo, areaNo, areaName, areacomment, areaList, formular, userinfo, areaGroupNo, sectionNo, areaNo2, numberAll, areaNos, areaNos2)
 
                     Case 18
                         Dim unitNo As Short
@@ -148,7 +148,7 @@ Partial Public Class PCIFComm
                         ' newstates2 is passed before areaNo2, the reverse of their Dim order. The
                         ' event uses the same order as the call.
                         ReturnCode = myLORVITOR.PCIF_xAreaState_Response(messageString, unitNo, areaNo, statescount, newstates, state, userinfo, numberAll, newstates2, areaNo2)
-                        RaiseEvent PCIfAreaStateEvent(whichConnection, ReturnCode, unitNo, areaNo, statescount, newstates, state, userinfo, numberAll, newstates2, areaNo2)
+                        RaiseEvent PCIfAreaState(whichConnection, ReturnCode, unitNo, areaNo, statescount, newstates, state, userinfo, numberAll, newstates2, areaNo2)
 
                     Case 67
                         Dim unitNo As Short
@@ -157,14 +157,14 @@ Partial Public Class PCIFComm
                         Dim areastate As String = ""
                         Dim userinfo As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAreaStateName_Response(messageString, unitNo, areaName, areaNo, areastate, userinfo)
-                        RaiseEvent PCIfAreaStateNameResponseEvent(whichConnection, ReturnCode, unitNo, areaName, areaNo, areastate, userinfo)
+                        RaiseEvent PCIfAreaStateNameResponse(whichConnection, ReturnCode, unitNo, areaName, areaNo, areastate, userinfo)
                     Case 195
                         Dim CRDcode As String = ""
                         Dim userinfo As String = ""
                         Dim crdType As Short
                         Dim crdNumber As Integer
                         ReturnCode = myLORVITOR.PCIF_xAutoCRDcode(messageString, crdType, CRDcode, userinfo, crdNumber)
-                        RaiseEvent PCIfAutoCRDCodeEvent(whichConnection, ReturnCode, crdType, CRDcode, userinfo, crdNumber)
+                        RaiseEvent PCIfAutoCRDCode(whichConnection, ReturnCode, crdType, CRDcode, userinfo, crdNumber)
 
                     Case 199
                         Dim xbusversion As String = ""
@@ -174,34 +174,34 @@ Partial Public Class PCIFComm
                         Dim usbCount As Byte
                         Dim usbFlags As Short
                         ReturnCode = myLORVITOR.PCIF_xBusInfo(messageString, clientCount, xbusversion, usbversion, flags, usbCount, usbFlags)
-                        RaiseEvent PCIfBusInfoEvent(whichConnection, ReturnCode, clientCount, xbusversion, usbversion, flags, usbCount, usbFlags)
+                        RaiseEvent PCIfBusInfo(whichConnection, ReturnCode, clientCount, xbusversion, usbversion, flags, usbCount, usbFlags)
 
                     Case 165
                         ReturnCode = myLORVITOR.PCIF_xChangeAccessControlRing_Response(messageString)
-                        RaiseEvent PCIfChangeAccessControlRingResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfChangeAccessControlRingResponse(whichConnection, ReturnCode)
                     Case 119
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeAccessTimeInTimeprofile_Response(messageString, errDataNo)
-                        RaiseEvent PCIfChangeAccessTimeInTimeprofileResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfChangeAccessTimeInTimeprofileResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 46
                         ReturnCode = myLORVITOR.PCIF_xChangeAddress_Response(messageString)
-                        RaiseEvent PCIfChangeAddressResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfChangeAddressResponse(whichConnection, ReturnCode)
 
                     Case 203
                         Dim errDataNo As Byte
                         ReturnCode = myLORVITOR.PCIF_xChangeConfig_Response(messageString, errDataNo)
-                        RaiseEvent PCIfChangeConfigResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfChangeConfigResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 209
                         ReturnCode = myLORVITOR.PCIF_xChangeConfigRecord_Response(messageString)
-                        RaiseEvent PCIfChangeConfigRecordResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfChangeConfigRecordResponse(whichConnection, ReturnCode)
 
                     Case 96
                         Dim errDataNo As Short
                         Dim areaNo As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeInputInAreaResponse(messageString, errDataNo, areaNo)
-                        RaiseEvent PCIfChangeInputInAreaResponseEvent(whichConnection, ReturnCode, errDataNo, areaNo)
+                        RaiseEvent PCIfChangeInputInAreaResponse(whichConnection, ReturnCode, errDataNo, areaNo)
 
                     Case 84
                         Dim errDataNo As Byte
@@ -210,17 +210,17 @@ Partial Public Class PCIFComm
                         Dim name As String = ""
                         Dim userInfo As String = ""
                         ReturnCode = myLORVITOR.PCIF_xChangeName_Response(messageString, errDataNo, errDataNo2, nameType, name, userInfo)
-                        RaiseEvent PCIfChangeNameResponseEvent(whichConnection, ReturnCode, errDataNo, errDataNo2, nameType, name, userInfo)
+                        RaiseEvent PCIfChangeNameResponse(whichConnection, ReturnCode, errDataNo, errDataNo2, nameType, name, userInfo)
 
                     Case 174
                         Dim errDataNo As Integer
                         Dim groupInUse As Boolean
                         ReturnCode = myLORVITOR.PCIF_xCheckIfAreaGroupInUse_Response(messageString, errDataNo, groupInUse)
-                        RaiseEvent PCIfCheckIfAreaGroupInUseResponseEvent(whichConnection, ReturnCode, errDataNo, groupInUse)
+                        RaiseEvent PCIfCheckIfAreaGroupInUseResponse(whichConnection, ReturnCode, errDataNo, groupInUse)
                     Case 121
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeSpecialday_Response(messageString, errDataNo)
-                        RaiseEvent PCIFChangeSpecialdayResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIFChangeSpecialdayResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 133
                         Dim errDataNo As Short
@@ -228,7 +228,7 @@ Partial Public Class PCIFComm
                         ' The parser fills errDataNo2 first and errDataNo second. The event keeps
                         ' that order.
                         ReturnCode = myLORVITOR.PCIF_xChange_TimeProfile_Response(messageString, errDataNo2, errDataNo)
-                        RaiseEvent PCIfChangeTimeProfileResponseEvent(whichConnection, ReturnCode, errDataNo2, errDataNo)
+                        RaiseEvent PCIfChangeTimeProfileResponse(whichConnection, ReturnCode, errDataNo2, errDataNo)
 
                     Case 23
                         Dim errDataNo As Integer
@@ -236,18 +236,18 @@ Partial Public Class PCIFComm
                         ' Type 23 is parsed by PCIF_xUserResponse but reported as
                         ' PCIfChangeUserResponseEvent. pid comes before errDataNo in both.
                         ReturnCode = myLORVITOR.PCIF_xUserResponse(messageString, pid, errDataNo)
-                        RaiseEvent PCIfChangeUserResponseEvent(whichConnection, ReturnCode, pid, errDataNo)
+                        RaiseEvent PCIfChangeUserResponse(whichConnection, ReturnCode, pid, errDataNo)
 
                     Case 86
                         Dim errDataNo As Integer
                         Dim pid As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeUserProfile_Response(messageString, pid, errDataNo)
-                        RaiseEvent PCIfChangeUserProfileResponseEvent(whichConnection, ReturnCode, pid, errDataNo)
+                        RaiseEvent PCIfChangeUserProfileResponse(whichConnection, ReturnCode, pid, errDataNo)
 
                     Case 111
                         Dim crdUnit As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetCRDunitList_Response(messageString, crdUnit)
-                        RaiseEvent PCIFGetCRDunitListResponseEvent(whichConnection, ReturnCode, crdUnit)
+                        RaiseEvent PCIFGetCRDunitListResponse(whichConnection, ReturnCode, crdUnit)
 
                     Case 137
                         Dim counterID As Short
@@ -255,7 +255,7 @@ Partial Public Class PCIFComm
                         Dim ackState As Integer
                         Dim userinfo As String = ""
                         ReturnCode = myLORVITOR.PCIF_xCounterStatus(messageString, counterID, comment, ackState, userinfo)
-                        RaiseEvent PCIfCounterStatusEvent(whichConnection, ReturnCode, counterID, comment, ackState, userinfo)
+                        RaiseEvent PCIfCounterStatus(whichConnection, ReturnCode, counterID, comment, ackState, userinfo)
 
                     Case 221
                         'inform about counter or ring value
@@ -270,69 +270,69 @@ Partial Public Class PCIFComm
                         Dim userinfo As String = ""
                         Dim profileName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xCounterOrRingValueChanged(messageString, isRing, counterNo, newCounter, comment, ownCounter, unitID, ringCounter, pText, userinfo, profileName)
-                        RaiseEvent PCIfCounterOrRingValueChangedEvent(whichConnection, ReturnCode, isRing, counterNo, newCounter, comment, ownCounter, unitID, ringCounter, pText, userinfo, profileName)
+                        RaiseEvent PCIfCounterOrRingValueChanged(whichConnection, ReturnCode, isRing, counterNo, newCounter, comment, ownCounter, unitID, ringCounter, pText, userinfo, profileName)
 
                     Case 149
                         Dim areaNo As Short
                         Dim status As Short
                         Dim givesWarning As Boolean
                         ReturnCode = myLORVITOR.PCIF_xDeactivationAllowed_Response(messageString, areaNo, status, givesWarning)
-                        RaiseEvent PCIFDeactivationAllowedResponseEvent(whichConnection, ReturnCode, areaNo, status, givesWarning)
+                        RaiseEvent PCIFDeactivationAllowedResponse(whichConnection, ReturnCode, areaNo, status, givesWarning)
 
                     Case 125
                         Dim errDataNo As Short
                         Dim spID As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteSpecialdayFromTimeprofile_Response(messageString, errDataNo, spID)
-                        RaiseEvent PCIFDeleteSpecialdayFromTimeprofileResponseEvent(whichConnection, ReturnCode, errDataNo, spID)
+                        RaiseEvent PCIFDeleteSpecialdayFromTimeprofileResponse(whichConnection, ReturnCode, errDataNo, spID)
 
                     Case 135
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteTimeProfile_Response(messageString, errDataNo)
-                        RaiseEvent PCIFDeleteTimeProfileResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIFDeleteTimeProfileResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 25
                         Dim errDataNo As Integer
                         ReturnCode = myLORVITOR.PCIF_xDeleteUser_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDeleteUserResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfDeleteUserResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 88
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteUserProfile_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDeleteUserProfileResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfDeleteUserProfileResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 44
                         Dim errDataNo As Short
                         Dim errDataNo2 As Byte
                         ReturnCode = myLORVITOR.PCIF_xDisableInput_Response(messageString, errDataNo, errDataNo2)
-                        RaiseEvent PCIfDisableInputResponseEvent(whichConnection, ReturnCode, errDataNo, errDataNo2)
+                        RaiseEvent PCIfDisableInputResponse(whichConnection, ReturnCode, errDataNo, errDataNo2)
 
                     Case 176
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xDisableOutput_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDisableOutputResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfDisableOutputResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 100
                         Dim name As String = ""
                         Dim content As String = ""
                         ReturnCode = myLORVITOR.PCIF_xFile(messageString, name, content)
-                        RaiseEvent PCIfFileEvent(whichConnection, ReturnCode, name, content)
+                        RaiseEvent PCIfFile(whichConnection, ReturnCode, name, content)
 
                     Case 172
                         Dim areas As String = ""
                         Dim areaGroups As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetAreasUserHasAccessTo_Response(messageString, areas, areaGroups)
-                        RaiseEvent PCIfGetAreasUserHasAccessToResponseEvent(whichConnection, ReturnCode, areas, areaGroups)
+                        RaiseEvent PCIfGetAreasUserHasAccessToResponse(whichConnection, ReturnCode, areas, areaGroups)
 
                     Case 201
                         Dim allowedStates As Byte
                         Dim states As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetFormulaOperatorStates_Response(messageString, allowedStates, states)
-                        RaiseEvent PCIfGetFormulaOperatorStatesResponseEvent(whichConnection, ReturnCode, allowedStates, states)
+                        RaiseEvent PCIfGetFormulaOperatorStatesResponse(whichConnection, ReturnCode, allowedStates, states)
 
                     Case 2
                         ' Nothing in this message is parsed. The event carries only the
                         ' connection, and ReturnCode is not passed.
-                        RaiseEvent PCIfGetLifeSignResponseEvent(whichConnection)
+                        RaiseEvent PCIfGetLifeSignResponse(whichConnection)
 
                     Case 151
                         Dim commentType As Byte
@@ -341,18 +341,18 @@ Partial Public Class PCIFComm
                         ' Type 151 is parsed by PCIF_xLogMessagesAll and reported as
                         ' PCIFGetLogAllResponseEvent.
                         ReturnCode = myLORVITOR.PCIF_xLogMessagesAll(messageString, commentType, comment)
-                        RaiseEvent PCIFGetLogAllResponseEvent(whichConnection, ReturnCode, commentType, comment)
+                        RaiseEvent PCIFGetLogAllResponse(whichConnection, ReturnCode, commentType, comment)
 
                     Case 145
                         Dim logState As Byte
                         Dim newMessageCount As Integer
                         ReturnCode = myLORVITOR.PCIF_xGetLogCount_Response(messageString, logState, newMessageCount)
-                        RaiseEvent PCIFGetLogCountResponseEvent(whichConnection, ReturnCode, logState, newMessageCount)
+                        RaiseEvent PCIFGetLogCountResponse(whichConnection, ReturnCode, logState, newMessageCount)
 
                     Case 227
                         Dim optionString As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetDebugOptionsResponse(messageString, optionString)
-                        RaiseEvent PCIFGetDebugOptionsResponseEvent(whichConnection, ReturnCode, optionString)
+                        RaiseEvent PCIFGetDebugOptionsResponse(whichConnection, ReturnCode, optionString)
 
                     Case 127
                         Dim errDataNo As Short
@@ -362,12 +362,12 @@ Partial Public Class PCIFComm
                         Dim spName As String = ""
                         Dim spComment As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetSpecialday_Response(messageString, errDataNo, errDataNo2, spDay, group, spName, spComment)
-                        RaiseEvent PCIFGetSpecialDayResponseEvent(whichConnection, ReturnCode, errDataNo, errDataNo2, spDay, group, spName, spComment)
+                        RaiseEvent PCIFGetSpecialDayResponse(whichConnection, ReturnCode, errDataNo, errDataNo2, spDay, group, spName, spComment)
 
                     Case 113
                         Dim data As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetSpecialDayList_Response(messageString, data)
-                        RaiseEvent PCIFGetSpecialDayListResponseEvent(whichConnection, ReturnCode, data)
+                        RaiseEvent PCIFGetSpecialDayListResponse(whichConnection, ReturnCode, data)
 
                     Case 8
                         Dim unitNo As Byte
@@ -375,7 +375,7 @@ Partial Public Class PCIFComm
                         Dim maxOutputs As Byte
                         Dim xmlStructure As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetStructure_Response(messageString, unitNo, maxInputs, maxOutputs, xmlStructure)
-                        RaiseEvent PCIfGetStructureResponseEvent(whichConnection, ReturnCode, unitNo, maxInputs, maxOutputs, xmlStructure)
+                        RaiseEvent PCIfGetStructureResponse(whichConnection, ReturnCode, unitNo, maxInputs, maxOutputs, xmlStructure)
 
                     Case 129
                         Dim variableName As String = ""
@@ -383,18 +383,18 @@ Partial Public Class PCIFComm
                         Dim counterNo As Integer
                         Dim userInfo As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetStructVar_Response(messageString, variableName, variableValue, counterNo, userInfo)
-                        RaiseEvent PCIfGetStructVarResponseEvent(whichConnection, ReturnCode, variableName, variableValue, counterNo, userInfo)
+                        RaiseEvent PCIfGetStructVarResponse(whichConnection, ReturnCode, variableName, variableValue, counterNo, userInfo)
 
                     Case 117
                         Dim errDataNo As String = ""
                         Dim data As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetTimeprofileAccessTimeList_Response(messageString, errDataNo, data)
-                        RaiseEvent PCIfGetTimeprofileAccessTimeListResponseEvent(whichConnection, ReturnCode, errDataNo, data)
+                        RaiseEvent PCIfGetTimeprofileAccessTimeListResponse(whichConnection, ReturnCode, errDataNo, data)
 
                     Case 115
                         Dim data As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetTimeprofileList_Response(messageString, data)
-                        RaiseEvent PCIfGetTimeprofileListResponseEvent(whichConnection, ReturnCode, data)
+                        RaiseEvent PCIfGetTimeprofileListResponse(whichConnection, ReturnCode, data)
 
                     Case 168
                         Dim errDataNo As String = ""
@@ -402,20 +402,20 @@ Partial Public Class PCIFComm
                         Dim data2 As String = ""
 
                         ReturnCode = myLORVITOR.PCIF_xGetTimeProfileUsage_Response(messageString, errDataNo, data1, data2)
-                        RaiseEvent PCIFGetTimeProfileUsageResponseEvent(whichConnection, ReturnCode, errDataNo, data1, data2)
+                        RaiseEvent PCIFGetTimeProfileUsageResponse(whichConnection, ReturnCode, errDataNo, data1, data2)
 
                     Case 161
                         Dim datastring As String = ""
                         Dim userID As Short
                         ReturnCode = myLORVITOR.PCIF_xGetUserInfo_Response(messageString, userID, datastring)
-                        RaiseEvent PCIFGetUserInfoResponseEvent(whichConnection, ReturnCode, userID, datastring)
+                        RaiseEvent PCIFGetUserInfoResponse(whichConnection, ReturnCode, userID, datastring)
 
                     Case 170
                         Dim errDataNo As Short
                         Dim data As String = ""
                         Dim users As Integer
                         ReturnCode = myLORVITOR.PCIF_xGetUserListWithAccessToArea_Response(messageString, errDataNo, data, users)
-                        RaiseEvent PCIfGetUserListWithAccessToAreaResponseEvent(whichConnection, ReturnCode, errDataNo, data, users)
+                        RaiseEvent PCIfGetUserListWithAccessToAreaResponse(whichConnection, ReturnCode, errDataNo, data, users)
 
                     Case 157
                         Dim elementname As String = ""
@@ -425,7 +425,7 @@ Partial Public Class PCIFComm
                         ' fieldId sits between elementname and fieldname in both the call and the
                         ' event.
                         ReturnCode = myLORVITOR.PCIF_xGetXMLfield_Response(messageString, elementname, fieldId, fieldname, fieldvalue)
-                        RaiseEvent PCIfGetXMLfieldResponseEvent(whichConnection, ReturnCode, elementname, fieldId, fieldname, fieldvalue)
+                        RaiseEvent PCIfGetXMLfieldResponse(whichConnection, ReturnCode, elementname, fieldId, fieldname, fieldvalue)
 
                     Case 61
                         Dim unitID As Short
@@ -433,7 +433,7 @@ Partial Public Class PCIFComm
                         Dim accesstimeOnly As Byte
                         Dim inputlist As String = ""
                         ReturnCode = myLORVITOR.PCIF_xInputsInArea(messageString, unitID, areaNo, accesstimeOnly, inputlist)
-                        RaiseEvent PCIfInputsInAreaEvent(whichConnection, ReturnCode, unitID, areaNo, accesstimeOnly, inputlist)
+                        RaiseEvent PCIfInputsInArea(whichConnection, ReturnCode, unitID, areaNo, accesstimeOnly, inputlist)
 
                     Case 63
                         Dim unitID As Short
@@ -448,7 +448,7 @@ Partial Public Class PCIFComm
                         ' inputState is filled before inputID, not in Dim order. The event matches
                         ' the call.
                         ReturnCode = myLORVITOR.PCIF_xResultInputNames(messageString, unitID, inputNo, inputState, inputID, inputName, AreaID, areaName, sensor, userinfo)
-                        RaiseEvent PCIfInputNameEvent(whichConnection, ReturnCode, unitID, inputNo, inputState, inputID, inputName, AreaID, areaName, sensor, userinfo)
+                        RaiseEvent PCIfInputName(whichConnection, ReturnCode, unitID, inputNo, inputState, inputID, inputName, AreaID, areaName, sensor, userinfo)
 
                     Case 32
                         Dim unitNo As Short
@@ -464,7 +464,7 @@ Partial Public Class PCIFComm
                         ' numberAll comes right after areaNo, ahead of areaName. The event matches
                         ' the call.
                         ReturnCode = myLORVITOR.PCIF_xInputStates_Response(messageString, unitNo, inputNo, statesCount, inputName, inputState, areaNo, numberAll, areaName, groupNo, userinfo)
-                        RaiseEvent PCIfInputStateEvent(whichConnection, ReturnCode, unitNo, inputNo, statesCount, inputName, inputState, areaNo, numberAll, areaName, groupNo, userinfo)
+                        RaiseEvent PCIfInputState(whichConnection, ReturnCode, unitNo, inputNo, statesCount, inputName, inputState, areaNo, numberAll, areaName, groupNo, userinfo)
 
                     Case 107
                         Dim sort As Short
@@ -475,7 +475,7 @@ Partial Public Class PCIFComm
                         Dim user As String = ""
                         Dim group As String = ""
                         ReturnCode = myLORVITOR.PCIF_xInputProfileNames_Response(messageString, sort, name, comment, created, lastModified, user, group)
-                        RaiseEvent PCIFInputProfileNamesResponseEvent(whichConnection, ReturnCode, sort, name, comment, created, lastModified, user, group)
+                        RaiseEvent PCIFInputProfileNamesResponse(whichConnection, ReturnCode, sort, name, comment, created, lastModified, user, group)
 
                     Case 4
                         ' Logged before parsing, so this entry appears even when the parse below
@@ -512,7 +512,7 @@ Partial Public Class PCIFComm
                         ' Raised after the connection has been configured. A handler reacting to
                         ' the login therefore already sees the new protocol type and random-data
                         ' setting.
-                        RaiseEvent PCIfLoginResponseEvent(whichConnection, ReturnCode, protocoll, maxInputs, config, runtimeCfg, errdata, fwType, maxCounter, systemType, clientID, protocollPID, radomDataCountSupported)
+                        RaiseEvent PCIfLoginResponse(whichConnection, ReturnCode, protocoll, maxInputs, config, runtimeCfg, errdata, fwType, maxCounter, systemType, clientID, protocollPID, radomDataCountSupported)
 
                     Case 16
                         Dim commentTime As Integer
@@ -522,17 +522,17 @@ Partial Public Class PCIFComm
                         Dim alarmPoint As String = ""
                         Dim userinfo As String = ""
                         ReturnCode = myLORVITOR.PCIF_xLogMessage(messageString, commentType, commentTime, commentNumber, commentText, alarmPoint, userinfo)
-                        RaiseEvent PCIfLogMessageEvent(whichConnection, ReturnCode, commentType, commentTime, commentNumber, commentText, alarmPoint, userinfo)
+                        RaiseEvent PCIfLogMessage(whichConnection, ReturnCode, commentType, commentTime, commentNumber, commentText, alarmPoint, userinfo)
 
                     Case 6
                         ReturnCode = myLORVITOR.PCIF_xLogout_Response(messageString)
-                        RaiseEvent PCIfLogoutResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfLogoutResponse(whichConnection, ReturnCode)
 
                     Case 153
                         Dim encryptstring As String = ""
                         Dim rndString As String = ""
                         ReturnCode = myLORVITOR.PCIF_xMD5(messageString, encryptstring, rndString)
-                        RaiseEvent PCIfMD5Event(whichConnection, ReturnCode, encryptstring, rndString)
+                        RaiseEvent PCIfMD5(whichConnection, ReturnCode, encryptstring, rndString)
 
                     Case 82
                         Dim unitID As Short
@@ -540,7 +540,7 @@ Partial Public Class PCIFComm
                         Dim number As String = ""
 
                         ReturnCode = myLORVITOR.PCIF_xResultOutputNames(messageString, unitID, name, number)
-                        RaiseEvent PCIfOutputNameEvent(whichConnection, ReturnCode, unitID, name, number)
+                        RaiseEvent PCIfOutputName(whichConnection, ReturnCode, unitID, name, number)
 
                     Case 36
                         Dim unitNo As Short
@@ -548,7 +548,7 @@ Partial Public Class PCIFComm
                         Dim state As Integer
                         Dim userinfo As Integer
                         ReturnCode = myLORVITOR.PCIF_xOutputState(messageString, unitNo, outputno, state, userinfo)
-                        RaiseEvent PCIfOutputStateEvent(whichConnection, ReturnCode, unitNo, outputno, state, userinfo)
+                        RaiseEvent PCIfOutputState(whichConnection, ReturnCode, unitNo, outputno, state, userinfo)
 
                     Case 218
 
@@ -617,9 +617,9 @@ Partial Public Class PCIFComm
                         ' The PS5B values are spread over three events, raised in order 1, 2, 3
                         ' from that one parse. A handler that needs values from more than one of
                         ' them has to keep them until the third arrives.
-                        RaiseEvent PCIfPS5Bstatus1Event(whichConnection, ReturnCode, proaRate, sht1, sht2, sht3, sht4, sht5, sht6, sht7, sht8, sht9, g1, g2, i1, i2, d1, d2)
-                        RaiseEvent PCIfPS5Bstatus2Event(whichConnection, ReturnCode, l1, l2, maxHeatingVoltageLevel, batteryVoltageAging, asicTemperature, batteryTemperature, systemInterlock, maxVoltageReached, minVoltageReached, maxVoltageState, minVoltageState, batteryEmpty, interLockState, maxCurrentReached, maxCurrentState, currentTime, batteryCurrent, sensorVoltage, acOK, aliveState, aliveRelayState, nightSensorState, watchdogRelayState, runState, heaterState, commLost)
-                        RaiseEvent PCIfPS5Bstatus3Event(wdI1, wdI2, ups, ext, watchdog, errFlags, sov, mov, bitsCount)
+                        RaiseEvent PCIfPS5Bstatus1(whichConnection, ReturnCode, proaRate, sht1, sht2, sht3, sht4, sht5, sht6, sht7, sht8, sht9, g1, g2, i1, i2, d1, d2)
+                        RaiseEvent PCIfPS5Bstatus2(whichConnection, ReturnCode, l1, l2, maxHeatingVoltageLevel, batteryVoltageAging, asicTemperature, batteryTemperature, systemInterlock, maxVoltageReached, minVoltageReached, maxVoltageState, minVoltageState, batteryEmpty, interLockState, maxCurrentReached, maxCurrentState, currentTime, batteryCurrent, sensorVoltage, acOK, aliveState, aliveRelayState, nightSensorState, watchdogRelayState, runState, heaterState, commLost)
+                        RaiseEvent PCIfPS5Bstatus3(wdI1, wdI2, ups, ext, watchdog, errFlags, sov, mov, bitsCount)
 
                     Case 215
                         Dim entryCount As Short
@@ -631,7 +631,7 @@ Partial Public Class PCIFComm
                         Dim tolerance As String = ""
 
                         ReturnCode = myLORVITOR.PCIF_xPSUDatabase(messageString, entryCount, entryNumber, errorText, errorValue, nominalValue, referenceId, tolerance)
-                        RaiseEvent PCIfPSUDatabaseEvent(whichConnection, ReturnCode, entryCount, entryNumber, errorText, errorValue, nominalValue, referenceId, tolerance)
+                        RaiseEvent PCIfPSUDatabase(whichConnection, ReturnCode, entryCount, entryNumber, errorText, errorValue, nominalValue, referenceId, tolerance)
                     Case 214
 
                         Dim integrationTime As Short
@@ -642,7 +642,7 @@ Partial Public Class PCIFComm
                         Dim batteryVoltage As String = ""
                         Dim labelText As String = ""
                         ReturnCode = myLORVITOR.PCIF_xPSUstatus(messageString, integrationTime, status, sensorVoltage, sensorResistance, errFlags, batteryVoltage, labelText)
-                        RaiseEvent PCIfPSUstatusEvent(whichConnection, ReturnCode, integrationTime, status, sensorVoltage, sensorResistance, errFlags, batteryVoltage, labelText)
+                        RaiseEvent PCIfPSUstatus(whichConnection, ReturnCode, integrationTime, status, sensorVoltage, sensorResistance, errFlags, batteryVoltage, labelText)
 
                     Case 224
 
@@ -673,35 +673,36 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xNX1status(messageString, bitsCount, programVersion, bootVersion, dateOfFreeze, supplyVoltage, uptime, lightSensorState, hardwareState, batteryVoltageState, batteryVoltageOK, buzzerState, buzzerActivated, adcRunning, watchdog, printerOK, printerBusy, printerPaper, status, macAddress, ipAddress, adrMode, hostname, temperature)
                         ' The event repeats the parser's output order, with bitsCount first and
                         ' temperature last.
-                        RaiseEvent PCIfNX1statusEvent(whichConnection, ReturnCode, bitsCount, programVersion, bootVersion, dateOfFreeze, supplyVoltage, uptime, lightSensorState, hardwareState, batteryVoltageState, batteryVoltageOK, buzzerState, buzzerActivated, adcRunning, watchdog, printerOK, printerBusy, printerPaper, status, macAddress, ipAddress, adrMode, hostname, temperature)
+                        RaiseEvent PCIfNX1status(whichConnection, ReturnCode, bitsCount, programVersion, bootVersion, dateOfFreeze, supplyVoltage, uptime, lightSensorState, hardwareState, batteryVoltageState, batteryVoltageOK, buzzerState, buzzerActivated, adcRunning, watchdog, printerOK, printerBusy, printerPaper, status, macAddress, ipAddress, adrMode, hostname, temperature)
 
 
                     Case 211
                         ReturnCode = myLORVITOR.PCIF_xReInitUnit_Response(messageString)
-                        RaiseEvent PCIfReInitUnitResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfReInitUnitResponse(whichConnection, ReturnCode)
 
                     Case 42
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xResetDetector_Response(messageString, errDataNo)
-                        RaiseEvent PCIfResetDetectorResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfResetDetectorResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 76
                         Dim intLogCount As Integer
                         ReturnCode = myLORVITOR.PCIF_xPCIF_SaveLogs2File_done(messageString, intLogCount)
-                        RaiseEvent PCIfSaveLogs2FileResponseEvent(whichConnection, ReturnCode, intLogCount)
+                        RaiseEvent PCIfSaveLogs2FileResponse(whichConnection, ReturnCode, intLogCount)
 
                     Case 74
-                        RaiseEvent PCIfSavePSUs2FileResponseEvent(whichConnection, ReturnCode)
+                        ReturnCode = myLORVITOR.PCIF_xPCIF_SavePSU2File_done(messageString)
+                        RaiseEvent PCIfSavePSUs2FileResponse(whichConnection, ReturnCode)
 
                     Case 155
                         Dim pid As Integer
                         Dim data As String = ""
                         ReturnCode = myLORVITOR.PCIF_xSearchUser_Reponse(messageString, pid, data)
-                        RaiseEvent PCIFSearchUserReponseEvent(whichConnection, ReturnCode, pid, data)
+                        RaiseEvent PCIFSearchUserReponse(whichConnection, ReturnCode, pid, data)
 
                     Case 205
                         ReturnCode = myLORVITOR.PCIF_xSendConfigFile_Response(messageString)
-                        RaiseEvent PCIfSendConfigFileResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfSendConfigFileResponse(whichConnection, ReturnCode)
 
                     Case 220
                         Dim value As Short
@@ -710,7 +711,7 @@ Partial Public Class PCIFComm
                         Dim stateCount As Byte
 
                         ReturnCode = myLORVITOR.PCIF_xSensorValue(messageString, value, sensorNo, unitNo, stateCount)
-                        RaiseEvent PCIfSensorValueEvent(whichConnection, ReturnCode, value, sensorNo, unitNo, stateCount)
+                        RaiseEvent PCIfSensorValue(whichConnection, ReturnCode, value, sensorNo, unitNo, stateCount)
 
                     Case 98
                         Dim sensorID As Short
@@ -751,7 +752,7 @@ Partial Public Class PCIFComm
                                                         direction,
                                                         unit,
                                                         userinfo)
-                        RaiseEvent PCIfSensorValuesEvent(whichConnection,
+                        RaiseEvent PCIfSensorValues(whichConnection,
                                                          ReturnCode,
                                                          sensorID,
                                                          value,
@@ -774,16 +775,16 @@ Partial Public Class PCIFComm
                     Case 48
                         Dim errDataNo As Byte
                         ReturnCode = myLORVITOR.PCIF_xSetServiceLevel_Response(messageString, errDataNo)
-                        RaiseEvent PCIfSetServiceLevelResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfSetServiceLevelResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 52
                         ReturnCode = myLORVITOR.PCIF_xSetOutputTestsOff_Response(messageString)
-                        RaiseEvent PCIFSetOutputTestsOffResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIFSetOutputTestsOffResponse(whichConnection, ReturnCode)
 
                     Case 80
                         Dim serviceLevel As Byte
                         ReturnCode = myLORVITOR.PCIF_xServiceLevel(messageString, serviceLevel)
-                        RaiseEvent PCIFServiceLevelEvent(whichConnection, ReturnCode, serviceLevel)
+                        RaiseEvent PCIFServiceLevel(whichConnection, ReturnCode, serviceLevel)
 
                     Case 20
                         Dim errDataNo As Short
@@ -791,12 +792,12 @@ Partial Public Class PCIFComm
                         Dim userinfo As String = ""
                         Dim areaName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xSetArea_Response(messageString, errDataNo, areaNo, userinfo, areaName)
-                        RaiseEvent PCIfSetAreaResponseEvent(whichConnection, ReturnCode, errDataNo, areaNo, userinfo, areaName)
+                        RaiseEvent PCIfSetAreaResponse(whichConnection, ReturnCode, errDataNo, areaNo, userinfo, areaName)
 
                     Case 54
                         Dim errDataNo As Short
                         ReturnCode = myLORVITOR.PCIF_xSetOutput_Response(messageString, errDataNo)
-                        RaiseEvent PCIfSetOutputResponseEvent(whichConnection, ReturnCode, errDataNo)
+                        RaiseEvent PCIfSetOutputResponse(whichConnection, ReturnCode, errDataNo)
 
                     Case 159
                         Dim elementname As String = ""
@@ -805,12 +806,12 @@ Partial Public Class PCIFComm
                         Dim fieldId As Integer
                         ReturnCode = myLORVITOR.PCIF_xSetXMLfield_Response(messageString, elementname, fieldId, fieldname, userinfo)
 
-                        RaiseEvent PCIfSetXMLfieldResponseEvent(whichConnection, ReturnCode, elementname, fieldId, fieldname, userinfo)
+                        RaiseEvent PCIfSetXMLfieldResponse(whichConnection, ReturnCode, elementname, fieldId, fieldname, userinfo)
                     Case 109
                         Dim unit As Byte
                         Dim errData As Short
                         ReturnCode = myLORVITOR.PCIF_xSimulateInputStateChange_Response(messageString, unit, errData)
-                        RaiseEvent PCIfSimulateInputStateChangeResponseEvent(whichConnection, ReturnCode, unit, errData)
+                        RaiseEvent PCIfSimulateInputStateChangeResponse(whichConnection, ReturnCode, unit, errData)
 
                     Case 38
 
@@ -913,18 +914,18 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetSystemStatus_Response2(messageString, statusText6, statusByte3, statusNumber7, statusNumber8, statusNumber9, statusNumber10, statusNumber11, statusNumber12, statusNumber13, statusNumber14, statusNumber15, statusNumber16, statusByte4, statusByte5, userDefinedRing, statusByte6, statusValue6, statusText7, statusByte7, statusByte8, collectivekvit, statusText8, statusNumber17, statusNumber18, statusNumber19, statusText5, mcrdTest, statusText9, testdoc, statusText10, statusText11)
 
                         ' Ereignis vorbereiten
-                        RaiseEvent PCIfSystemStatusResponse1Event(whichConnection, ReturnCode, areaCount, alarmCount, warningCount, errCount, commentCount, reportCount, definedAreaCount, unitCount, commErrCount, accessTimeCount, accessControlEvents, globalOutputsCount, globalCounterCount, availableMemory, currentTime, currentDate, temperature, temperature2, reportCountaddNewUser, reportCountsimpleTest, reportCountareaTest, reportCountdeviceTest, alarmType, isClient, sendOutput, sendCrdField, sendArea, collectivedef)
+                        RaiseEvent PCIfSystemStatusResponse1(whichConnection, ReturnCode, areaCount, alarmCount, warningCount, errCount, commentCount, reportCount, definedAreaCount, unitCount, commErrCount, accessTimeCount, accessControlEvents, globalOutputsCount, globalCounterCount, availableMemory, currentTime, currentDate, temperature, temperature2, reportCountaddNewUser, reportCountsimpleTest, reportCountareaTest, reportCountdeviceTest, alarmType, isClient, sendOutput, sendCrdField, sendArea, collectivedef)
                         ' The values of both parses are split over four events, raised in order 1
                         ' to 4. statusNumber5 and statusNumber6 come from the first parse but
                         ' travel in the third event.
-                        RaiseEvent PCIfSystemStatusResponse2Event(whichConnection, ReturnCode, overview, alarmCounter, counter, statusNumber1, statusNumber2, statusNumber3, systemType, ext, hwVersion, bitsCount, mov, statusValue1, statusValue2, statusByte1, statusByte2, sov, warning, alarm, statusNumber4, error_Renamed, errQueuesize, statusText1, statusText2, statusText3, statusText4, statusValue3, statusValue4, statusValue5)
-                        RaiseEvent PCIfSystemStatusResponse3Event(whichConnection, ReturnCode, statusNumber5, statusNumber6, statusText6, statusByte3, statusNumber7, statusNumber8, statusNumber9, statusNumber10, statusNumber11, statusNumber12, statusNumber13, statusNumber14, statusNumber15, statusNumber16, statusByte4, statusByte5, userDefinedRing, statusByte6, statusValue6, statusText7, statusByte7, statusByte8, collectivekvit, statusText8, statusNumber17, statusNumber18, statusNumber19)
-                        RaiseEvent PCIfSystemStatusResponse4Event(whichConnection, ReturnCode, statusText5, mcrdTest, statusText9, testdoc, statusText10, statusText11)
+                        RaiseEvent PCIfSystemStatusResponse2(whichConnection, ReturnCode, overview, alarmCounter, counter, statusNumber1, statusNumber2, statusNumber3, systemType, ext, hwVersion, bitsCount, mov, statusValue1, statusValue2, statusByte1, statusByte2, sov, warning, alarm, statusNumber4, error_Renamed, errQueuesize, statusText1, statusText2, statusText3, statusText4, statusValue3, statusValue4, statusValue5)
+                        RaiseEvent PCIfSystemStatusResponse3(whichConnection, ReturnCode, statusNumber5, statusNumber6, statusText6, statusByte3, statusNumber7, statusNumber8, statusNumber9, statusNumber10, statusNumber11, statusNumber12, statusNumber13, statusNumber14, statusNumber15, statusNumber16, statusByte4, statusByte5, userDefinedRing, statusByte6, statusValue6, statusText7, statusByte7, statusByte8, collectivekvit, statusText8, statusNumber17, statusNumber18, statusNumber19)
+                        RaiseEvent PCIfSystemStatusResponse4(whichConnection, ReturnCode, statusText5, mcrdTest, statusText9, testdoc, statusText10, statusText11)
 
                     Case 166
                         Dim printString As String = ""
                         ReturnCode = myLORVITOR.PCIF_xTerminalMessage(messageString, printString)
-                        RaiseEvent PCIfTerminalMessageEvent(whichConnection, ReturnCode, printString)
+                        RaiseEvent PCIfTerminalMessage(whichConnection, ReturnCode, printString)
 
                     Case 40
                         Dim errorDataNo As Short
@@ -932,13 +933,13 @@ Partial Public Class PCIFComm
                         Dim ausag As String = ""
                         Dim eindi As String = ""
                         ReturnCode = myLORVITOR.PCIF_xTestArea_Response(messageString, errorDataNo, areaNo, ausag, eindi)
-                        RaiseEvent PCIfTestAreaResponseEvent(whichConnection, ReturnCode, errorDataNo, areaNo, ausag, eindi)
+                        RaiseEvent PCIfTestAreaResponse(whichConnection, ReturnCode, errorDataNo, areaNo, ausag, eindi)
 
                     Case 34
                         Dim errDataNo As Byte
                         Dim result As Integer
                         ReturnCode = myLORVITOR.PCIF_xTime_Response(messageString, errDataNo, result)
-                        RaiseEvent PCIfTimeResponseEvent(whichConnection, ReturnCode, errDataNo, result)
+                        RaiseEvent PCIfTimeResponse(whichConnection, ReturnCode, errDataNo, result)
 
                     Case 92
                         Dim versionNo As String = ""
@@ -951,7 +952,7 @@ Partial Public Class PCIFComm
                         Dim p802version As String = ""
                         Dim unitText As String = ""
                         ReturnCode = myLORVITOR.PCIF_xUnitInfoResponse(messageString, versionNo, CRDversion, connectionStatus, numberOfCRDunits, configConsistency, p801version, p802version, unitText, scanfunctionStatus)
-                        RaiseEvent PCIfUnitInfoResponseEvent(whichConnection, ReturnCode, versionNo, CRDversion, connectionStatus, numberOfCRDunits, configConsistency, p801version, p802version, unitText, scanfunctionStatus)
+                        RaiseEvent PCIfUnitInfoResponse(whichConnection, ReturnCode, versionNo, CRDversion, connectionStatus, numberOfCRDunits, configConsistency, p801version, p802version, unitText, scanfunctionStatus)
 
                     Case 90
                         Dim profileID As Short
@@ -1035,7 +1036,7 @@ Partial Public Class PCIFComm
                                                        maxRing,
                                                        supervisor,
                                                        sareafilter)
-                        RaiseEvent PCIfUserProfileEvent(whichConnection,
+                        RaiseEvent PCIfUserProfile(whichConnection,
                                                         ReturnCode,
                                                         profileID,
                                                         name,
@@ -1130,15 +1131,15 @@ Partial Public Class PCIFComm
                         ' only pid and name. Every other value raises the full per-user event.
                         Select Case errDataNo
                             Case 31000
-                                RaiseEvent PCIfUsersCompleteEvent(whichConnection, ReturnCode, pid, name)
+                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, pid, name)
                             ' This code passes a fixed 100 in the pid position, where 31000 passes
                             ' the parsed pid.
                             Case 31001
-                                RaiseEvent PCIfUsersCompleteEvent(whichConnection, ReturnCode, 100, name)
+                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, 100, name)
                             Case Else
                                 ' Only this event also carries the raw messageString, placed
                                 ' between exp3 and exp.
-                                RaiseEvent PCIfUsersEvent(whichConnection, ReturnCode, errDataNo, pid, userName, groupName, state, locked, validUntil, failedAttempts, name, comment, userFlag1, userFlag2, lastLogin, userFlag3, telphone, email, code, userinfo, area, password, lastFailedAttempt, exp3, messageString, exp)
+                                RaiseEvent PCIfUsers(whichConnection, ReturnCode, errDataNo, pid, userName, groupName, state, locked, validUntil, failedAttempts, name, comment, userFlag1, userFlag2, lastLogin, userFlag3, telphone, email, code, userinfo, area, password, lastFailedAttempt, exp3, messageString, exp)
 
                         End Select
 
@@ -1149,7 +1150,7 @@ Partial Public Class PCIFComm
                         Dim points As Short
                         Dim number As String = ""
                         ReturnCode = myLORVITOR.PCIF_xWarning(messageString, commentTime, commentType, unitID, points, number)
-                        RaiseEvent PCIfWarningEvent(whichConnection, ReturnCode, commentTime, commentType, unitID, points, number)
+                        RaiseEvent PCIfWarning(whichConnection, ReturnCode, commentTime, commentType, unitID, points, number)
 
                     Case 143
                         Dim name As String = ""
@@ -1158,27 +1159,27 @@ Partial Public Class PCIFComm
 
                         ReturnCode = myLORVITOR.PCIF_xWriteFile_Response(messageString, name, length, errDataNo)
 
-                        RaiseEvent PCIfWriteFileResponseEvent(whichConnection, ReturnCode, name, length, errDataNo)
+                        RaiseEvent PCIfWriteFileResponse(whichConnection, ReturnCode, name, length, errDataNo)
 
                     Case 180
                         ReturnCode = myLORVITOR.PCIF_xUpdateAreaGroups_Response(messageString)
-                        RaiseEvent PCIfUpdateAreaGroupsResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfUpdateAreaGroupsResponse(whichConnection, ReturnCode)
 
                     Case 182
                         ReturnCode = myLORVITOR.PCIF_xUpdateVariables_Response(messageString)
-                        RaiseEvent PCIfUpdateVariablesResponseEvent(whichConnection, ReturnCode)
+                        RaiseEvent PCIfUpdateVariablesResponse(whichConnection, ReturnCode)
 
                     Case 231
                         Dim errorDataNo As Integer
                         Dim version As Byte
                         Dim value As String = ""
                         ReturnCode = myLORVITOR.PCIF_xLSNResponse(messageString, errorDataNo, version, value)
-                        RaiseEvent PCIFLSNResponseEvent(whichConnection, ReturnCode, errorDataNo, version, value)
+                        RaiseEvent PCIFLSNResponse(whichConnection, ReturnCode, errorDataNo, version, value)
 
                     Case 234
                         Dim typ As String = ""
                         ReturnCode = myLORVITOR.PCIF_xXMLfileChanged(messageString, typ)
-                        RaiseEvent PCifXMLfileChangedEvent(whichConnection, ReturnCode, typ)
+                        RaiseEvent PCifXMLfileChanged(whichConnection, ReturnCode, typ)
 
                     Case 233
                         Dim errorCode As Byte = 0
@@ -1187,12 +1188,12 @@ Partial Public Class PCIFComm
                         Dim cmd As PMX_CMD
                         Dim Vaule As String = ""
                         ReturnCode = myLORVITOR.PCIF_xPMXResponse(messageString, errorCode, cmd, Vaule)
-                        RaiseEvent PCIFPMXResponseEvent(whichConnection, ReturnCode, errorCode, cmd, Vaule)
+                        RaiseEvent PCIFPMXResponse(whichConnection, ReturnCode, errorCode, cmd, Vaule)
 
                     Case 255
                         Dim coData As String = ""
                         ReturnCode = myLORVITOR.PCIF_xCustomCommandResponse(messageString, coData)
-                        RaiseEvent PCIFCustomCommandResponseEvent(whichConnection, ReturnCode, coData)
+                        RaiseEvent PCIFCustomCommandResponse(whichConnection, ReturnCode, coData)
 
                     Case 235
                         Dim rangeCount As Short
@@ -1214,7 +1215,7 @@ Partial Public Class PCIFComm
                                                                  cmoState4,
                                                                  cmoState5,
                                                                  cmoState6)
-                        RaiseEvent PCifGetCMOstatusResponseEvent(whichConnection, ReturnCode, rangeCount,
+                        RaiseEvent PCifGetCMOstatusResponse(whichConnection, ReturnCode, rangeCount,
                                                                  clientCount,
                                                                  runningClients,
                                                                  serverState,

@@ -3,11 +3,11 @@ Imports System.net
 Imports System.Net.Sockets
 Imports System.Windows.Forms
 
-<ComClass("822E47CF-905B-4f59-94F6-ACA19560661E", "22f7a062-df2e-4a63-b42b-e384fe4ca679", "a223a590-e289-45d5-93db-2af8ace1e8d6")> Public Partial Class PCIFComm
+<Runtime.InteropServices.Guid("822E47CF-905B-4f59-94F6-ACA19560661E"), Runtime.InteropServices.ClassInterface(Runtime.InteropServices.ClassInterfaceType.AutoDual), Runtime.InteropServices.ComSourceInterfaces(GetType(PCIFComm.__PCIFComm))> Public Partial Class PCIFComm
     Implements IDisposable
 
     ''' <summary>
-    ''' These must stay identical to the GUIDs in the ComClass attribute above. COM clients find the
+    ''' These must stay identical to the GUIDs in the class attributes above. COM clients find the
     ''' class and its interfaces by these IDs, so changing one breaks clients registered with the
     ''' old value.
     ''' </summary>

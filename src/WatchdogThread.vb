@@ -2,6 +2,7 @@ Partial Public Class IPSystemTime
 
     Private mySystemTicks As Integer
     Private mySystemTickCounterStarted As Boolean
+    Private ReadOnly mySyncRoot As New Object
     Private mySecondsSince2000Now As Integer
     Private ReadOnly myStartDate As Date
 
@@ -87,7 +88,23 @@ Partial Public Class IPSystemTime
                     Threading.Thread.Sleep(1)
                 End While
             End If
+            ' A later read of Ticks starts the counter again.
+            mySystemTickCounterStarted = False
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Starts the worker that raises the tick count once a second, unless it is already running.
+    ''' </summary>
+    Public Sub StartSystemTickCounter()
+        SyncLock mySyncRoot
+            If mySystemTickCounterStarted Then Return
+            mySystemTickCounterStarted = True
+            mySystemTick = New SystemTicksThread(myIPDelegate, Me)
+            mySystemTickThread = New Threading.Thread(AddressOf mySystemTick.StartTicks)
+            mySystemTickThread.IsBackground = True
+            mySystemTickThread.Start()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -136,6 +153,10 @@ End Class
 ''' and removals.
 ''' </summary>
 Public Class IPWatchdogThread
+    ''' <summary>
+    ''' Connection ID used for messages that belong to no session.
+    ''' </summary>
+    Private Const LORVITOR_DLL_GENERIC_SESSION As Integer = -1
     Private myThreadState As THREAD_STATE
     Private ReadOnly myIPThreadDelegate As IPThreadDelegate
     Private ReadOnly myIPConnectionDelegate As IPConnectionDelegate
@@ -194,7 +215,7 @@ Public Class IPWatchdogThread
                     ' Logs only on the change from some sessions to none, not on every empty
                     ' second.
                     If lastCount > 0 And sessionIDs.Count = 0 Then
-                        If myIPConnectionDelegate.DebugType > EIPDebugType.IP_DEBUG_CONNECTIONS Then
+                        If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
                             myIPConnectionDelegate.EventLogMessage(LORVITOR_DLL_GENERIC_SESSION, "All Sessions closed")
                         End If
                     End If
@@ -224,7 +245,7 @@ Public Class IPWatchdogThread
                         Try
                             If Not IsNothing(ipSession) Then
 
-                                If myIPConnectionDelegate.DebugType > EIPDebugType.IP_DEBUG_CONNECTIONS And checkStates Then
+                                If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT And checkStates Then
                                     myIPConnectionDelegate.EventLogMessage(ipSession.ID, "Session " & ipSession.ID & " start time: " & ipSession.StartTime & " state:" & ipSession.State & " send:" & ipSession.MessagesSend & " received:" & ipSession.MessagesReceived)
                                 End If
 
@@ -268,8 +289,8 @@ Public Class IPWatchdogThread
 
                                     If ipSession.IsConnecting And Not ipSession.IsClosing And Not ipSession.IsUpgradingConnection Then
                                         ' Example: with UpgradeStartTime 100, the timeout fires
-                                        ' once Ticks exceeds 100 + UPGRADE_WAIT_TIME_SEC.
-                                        If timeStamp - ipSession.UpgradeStartTime > UPGRADE_WAIT_TIME_SEC Then
+                                        ' once Ticks exceeds 100 + IPSession.REQUEST_UPGRADE_TIMEOUT.
+                                        If timeStamp - ipSession.UpgradeStartTime > IPSession.REQUEST_UPGRADE_TIMEOUT Then
                                             ipSession.RequestingUpgradeConnectionTimeout()
                                         End If
                                     End If
@@ -277,7 +298,7 @@ Public Class IPWatchdogThread
                                 ' Repeated on each one-second check while the session is marked
                                 ' but neither closing nor removable.
                                 If ipSession.ShouldRemove And Not ipSession.IsClosing And Not ipSession.CanRemove Then
-                                    If myIPConnectionDelegate.DebugType > EIPDebugType.IP_DEBUG_CONNECTIONS Then
+                                    If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
                                         myIPConnectionDelegate.EventLogMessage(ipSession.ID, "Disconnect session")
                                     End If
                                     myIPConnectionDelegate.DisconnectSession(ipSession)
@@ -289,7 +310,7 @@ Public Class IPWatchdogThread
                                     Catch ex As Exception
                                         myIPConnectionDelegate.EventLogMessage(LORVITOR_DLL_GENERIC_SESSION, "Watchdog Error Removing Session:" & ex.ToString)
                                     Finally
-                                        If myIPConnectionDelegate.DebugType > EIPDebugType.IP_DEBUG_CONNECTIONS Then
+                                        If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
                                             myIPConnectionDelegate.EventLogMessage(ipSession.ID, "Session removed")
                                         End If
                                     End Try
@@ -305,7 +326,9 @@ Public Class IPWatchdogThread
                                 If checkStates Then
                                     ' Runs only on the 20-second check.
                                     myIPConnectionDelegate.EventLogMessage(LORVITOR_DLL_GENERIC_SESSION, "Watchdog: removing empty session session #" & sessionID)
-                                    myIPConnectionDelegate.RemoveSession(ipSession)
+                                    SyncLock myIPConnectionDelegate.IPSessions.SyncRoot
+                                        If myIPConnectionDelegate.IPSessions.Contains(sessionID) Then myIPConnectionDelegate.IPSessions.Remove(sessionID)
+                                    End SyncLock
 
                                     myIPConnectionDelegate.EventLogMessage(LORVITOR_DLL_GENERIC_SESSION, "Watchdog: removing empty session done for session #" & sessionID)
                                 End If

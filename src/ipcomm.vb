@@ -14,7 +14,6 @@ Imports System.Runtime.InteropServices
 ''' COM clients registered against the old IDs.
 ''' </summary>
 <ComClass("628E47CF-905B-4f59-94F6-ACA19560661E", "F5690039-A2BB-49bf-A775-21069270C819", "F5EE5F47-B0DF-4eef-AE1D-ADC626411BF2")> _
-<ClassInterface(ClassInterfaceType.None)> _
 Public Class IPcomm
     Friend Const ClassId As String = "628E47CF-905B-4f59-94F6-ACA19560661E"
     Friend Const InterfaceId As String = "F5690039-A2BB-49bf-A775-21069270C819"
@@ -376,8 +375,9 @@ Public Class IPcomm
 
             If ConnectionID >= 0 _
             And ConnectionID <= UBound(myConnections) Then
+                Dim wasConnected As Boolean = myConnections(ConnectionID).isConnected
                 CloseConnection(ConnectionID, True)
-                If myConnections(ConnectionID).isConnected = True Then
+                If wasConnected = True Then
                     CloseSocket = True
                     Exit Function
                 End If
