@@ -143,6 +143,7 @@ Partial Public Class IPSession
 	''' </summary>
 	Public Sub Connect()
 		myShouldRemove = False
+		myCanRemove = False
 		myUpgradeConnectionDone = False
 		myConnecter = New IPConnectThread(myIPConnectionDelegate, Me)
 		ThreadPool.QueueUserWorkItem(AddressOf myConnecter.Connect)

@@ -39,7 +39,6 @@ Imports EvreFen.MMIvariableClass
     Public Const CHR7 As String = Chr(7)
     Public Const CHR8 As String = Chr(8)
     Public Const CHR9 As String = Chr(9)
-    Private Const ETX As String = CHR3 ' the field separator under the name NOXclass.3.vb uses
 
     Public Const MAX_INPS As Integer = 5000
     Private ReadOnly myIn4Wert() As Single
@@ -169,14 +168,6 @@ Imports EvreFen.MMIvariableClass
         End If
     End Function
 #End Region
-
-    ' lorvitorChr and lorvitorAsc under the names NOXclass.3.vb uses.
-    Private Shared Function noxChr(ByVal value As Byte) As String
-        Return lorvitorChr(value)
-    End Function
-    Private Shared Function noxAsc(ByVal inputString As String) As Byte
-        Return lorvitorAsc(inputString)
-    End Function
 
 #Region "MMI Operations"
     Public Const MMI_SET_OP As Byte = 1

@@ -102,6 +102,19 @@ Public Class IPTlsTests
     End Class
 
     <Fact>
+    Public Sub InitWithoutCertificateReportsTheMissingBuiltInKey()
+        Dim client As New IPClient()
+        Dim log As New ConcurrentQueue(Of String)()
+        AddHandler client.IPLogMessage, Sub(id, message) log.Enqueue(message)
+        Try
+            Assert.False(client.InitIPClient())
+            Assert.Contains(log, Function(message) message.StartsWith("Error initializing certificate:"))
+        Finally
+            client.StopIPClient()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Level3AtConnectExchangesMessagesOverTls()
         Using peers As New Peers(SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE, SECURITY_LEVEL.UNDEFINED, "a", "a")
             peers.AssertExchange(SECURITY_LEVEL.LEVEL3_DYNAMIC_KEY_USERCODE)
