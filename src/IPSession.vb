@@ -957,6 +957,7 @@ Partial Public Class IPSession
 	End Sub
 
 	Public Function Send(ByVal stringToSend As String, Optional ByVal setProtocolType As PROTOCOL_TYPE = PROTOCOL_TYPE.UNDEFINED, Optional ByVal messageDelayMS As Integer = 0, Optional ByVal waitUntilBufferEmpty As Boolean = False) As Integer
+		Dim queued As Integer
 		If IsSocketConnected And Not IsClosing Then
 			If mySecurityLevel >= SECURITY_LEVEL.LEVEL4_DYNAMIC_KEY_AUTHENTICATION AndAlso myAuthenticationState <> AUTHENTICATION_STATE.AUTHENTICATION_SUCCESSFUL Then
 				BruteForceCheckLoginDelay()
@@ -971,6 +972,7 @@ Partial Public Class IPSession
 				Dim message As New IPMessage(params)
 				message.AddString(stringToSend)
 				mySendMessageBuffer.Add(message)
+				queued = mySendMessageBuffer.Count
 			Else
 				' Returning 10000 tells the caller the queue was full and the string was not
 				' queued.
@@ -983,9 +985,9 @@ Partial Public Class IPSession
 					Thread.Sleep(10)
 				End While
 			End If
-			' Returns the queue length after adding. The 0 below means the session was not
-			' connected or was closing, and nothing was queued.
-			Return mySendMessageBuffer.Count
+			' Returns the queue length right after adding, before the send thread takes it. The 0
+			' below means the session was not connected or was closing, and nothing was queued.
+			Return queued
 		End If
 		Return 0
 	End Function
