@@ -55,9 +55,7 @@ Partial Public Class IPBlowfish
                 plain(i) = CByte(pad)
             Next
             Dim cipher(plain.Length - 1) As Byte
-            For i As Integer = 0 To plain.Length - 1 Step BLOCK_SIZE
-                crypto.EncryptBlock(plain, i, BLOCK_SIZE, cipher, i)
-            Next
+            crypto.EncryptBlock(plain, 0, plain.Length, cipher, 0)
             If isV1 Then
                 Return System.Text.Encoding.ASCII.GetBytes(BitConverter.ToString(cipher).Replace("-", ""))
             End If
@@ -85,9 +83,7 @@ Partial Public Class IPBlowfish
             End If
             If cipher.Length = 0 Or cipher.Length Mod BLOCK_SIZE <> 0 Then Return New Byte() {}
             Dim plain(cipher.Length - 1) As Byte
-            For i As Integer = 0 To cipher.Length - 1 Step BLOCK_SIZE
-                crypto.DecryptBlock(cipher, i, BLOCK_SIZE, plain, i)
-            Next
+            crypto.DecryptBlock(cipher, 0, cipher.Length, plain, 0)
             Dim pad As Integer = plain(plain.Length - 1)
             If pad < 1 Or pad > BLOCK_SIZE Then Return New Byte() {}
             For i As Integer = plain.Length - pad To plain.Length - 1

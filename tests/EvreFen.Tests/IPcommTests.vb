@@ -128,8 +128,8 @@ Public Class IPcommTests
         Assert.True(c.ConnectToHost("127.0.0.1", FreePort(), 1, 1, -1))
         Assert.True(Saw("C failed 0"))
         Assert.Equal(0, Count("C conn"))
-        Assert.False(c.Connected(0))
-        Assert.False(c.Connecting(0))
+        ' The slot is reset right after the event.
+        Assert.True(Until(Function() Not c.Connected(0) AndAlso Not c.Connecting(0)))
     End Sub
 
     <Fact>
