@@ -18,12 +18,12 @@ Public Class Encryption
    End Function
 
    Public Function AES_Encrypt_toBase64bytes(ByVal stringToEncrypt As String, ByVal password As String) As Byte()
-      Dim bytes As Byte() = LorvitorEncoding.StringToBytes(stringToEncrypt)
+      Dim bytes As Byte() = NOXclass.StringToBytes(stringToEncrypt)
       Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytes, password)
       Return FAFLStatic.EvreFenEncoding().EncodeToBase64Bytes2Bytes(encryptedBytes)
    End Function
    Public Function AES_Encrypt_toBase64(ByVal stringToEncrypt As String, ByVal password As String) As String
-      Dim bytes As Byte() = LorvitorEncoding.StringToBytes(stringToEncrypt)
+      Dim bytes As Byte() = NOXclass.StringToBytes(stringToEncrypt)
       Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytes, password)
       Return FAFLStatic.EvreFenEncoding().EncodeToBase64Bytes2String(encryptedBytes)
    End Function
@@ -39,7 +39,7 @@ Public Class Encryption
       Try
          Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64Bytes(stringToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
-         Dim returnString As String = LorvitorEncoding.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
+         Dim returnString As String = NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
          Return returnString
       Catch ex As Exception
          Return ""
@@ -49,7 +49,7 @@ Public Class Encryption
       Try
          Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64BytesToBytes(bytesToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
-         Dim returnString As String = LorvitorEncoding.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
+         Dim returnString As String = NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
          Return returnString
       Catch ex As Exception
          Return ""
@@ -68,7 +68,7 @@ Public Class Encryption
    End Function
    Public Function SHA512_GetSHA512fromString(ByVal stringToHash As String) As String
       Dim algorithm As New HashingAlgorithm(HashingAlgorithmId.SHA512)   '' init the algorithm
-      Return Me.BuildHashString(algorithm.ComputeHash(LorvitorEncoding.StringToBytes(stringToHash)))
+      Return Me.BuildHashString(algorithm.ComputeHash(NOXclass.StringToBytes(stringToHash)))
    End Function
 
    Public Function BuildHashString(ByVal hashBytes As Byte()) As String

@@ -164,7 +164,7 @@ Public Class FileIO
       Dim fs As FileStream = Nothing
       Dim bw As BinaryWriter = Nothing
       Try
-         Dim whichBytes As Byte() = LorvitorEncoding.StringToBytes(whichString)
+         Dim whichBytes As Byte() = NOXclass.StringToBytes(whichString)
          fs = New FileStream(fileName, FileMode.Create, FileAccess.Write, FileShare.Write)
          bw = New BinaryWriter(fs)
          bw.Write(whichBytes)

@@ -1,26 +1,18 @@
 ''' <summary>
-''' String/byte conversions of the library (one byte per character through Encoding.Default, as
-''' NOXclass does) and Base64 forms of them that keep every byte.
+''' Base64 forms of the library's strings (one byte per character, NOXclass.StringToBytes) and bytes,
+''' keeping every byte.
 ''' </summary>
 Public Class LorvitorEncoding
 
-    Public Shared Function StringToBytes(ByVal value As String) As Byte()
-        Return NOXclass.StringToBytes(value)
-    End Function
-
-    Public Shared Function BytesToString(ByVal bytes() As Byte, ByVal index As Integer, ByVal count As Integer) As String
-        Return NOXclass.BytesToString(bytes, index, count)
-    End Function
-
     ''' <summary>The string's bytes as Base64 text.</summary>
     Public Function EncodeToBase64String2String(ByVal value As String) As String
-        Return Convert.ToBase64String(StringToBytes(value))
+        Return Convert.ToBase64String(NOXclass.StringToBytes(value))
     End Function
 
     ''' <summary>Base64 text back to the string EncodeToBase64String2String was given.</summary>
     Public Function DecodeFromBase64(ByVal base64 As String) As String
         Dim bytes() As Byte = Convert.FromBase64String(base64)
-        Return BytesToString(bytes, 0, bytes.Length)
+        Return NOXclass.BytesToString(bytes, 0, bytes.Length)
     End Function
 
     ''' <summary>Bytes to Base64 text, returned as the text's bytes.</summary>
