@@ -3,7 +3,6 @@ Imports System.Runtime.InteropServices
 Imports EvreFen.IPParams
 Imports Rebex.Security.Certificates
 
-
 ''' <summary>IPClient handles multiple connection to servers using a network independent, 
 ''' protocol independent interface and threading model.
 ''' </summary>

@@ -971,8 +971,7 @@ Partial Public Class IPSession
 				params.Session = Me
 				Dim message As New IPMessage(params)
 				message.AddString(stringToSend)
-				mySendMessageBuffer.Add(message)
-				queued = mySendMessageBuffer.Count
+				queued = mySendMessageBuffer.Add(message) + 1
 			Else
 				' Returning 10000 tells the caller the queue was full and the string was not
 				' queued.

@@ -7,9 +7,9 @@ Imports System.Windows.Forms
     Implements IDisposable
 
     ''' <summary>
-    ''' These must stay identical to the GUIDs in the class attributes above. COM clients find the
-    ''' class and its interfaces by these IDs, so changing one breaks clients registered with the
-    ''' old value.
+    ''' ClassId and EventsId must stay identical to the GUIDs in the class attributes above (the
+    ''' class and its hand-written events interface). COM clients find the class and its interfaces
+    ''' by these IDs, so changing one breaks clients registered with the old value.
     ''' </summary>
     Public Const ClassId As String = "822E47CF-905B-4f59-94F6-ACA19560661E"
     Public Const InterfaceId As String = "22f7a062-df2e-4a63-b42b-e384fe4ca679"

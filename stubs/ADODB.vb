@@ -2,8 +2,6 @@
 ' A table's rows are kept in an XML file beside the database path, named "<database>.<table>.xml";
 ' a field's column is made when a value is first given to it. Under Mono, CreateObject("ADODB.Connection")
 ' finds these classes by their full names.
-Imports System.Collections.Generic
-Imports System.Data
 Imports System.IO
 
 Namespace Global.ADODB

@@ -239,6 +239,3 @@ Namespace Global.Rebex.Net
     End Class
 
 End Namespace
-
-Namespace Global.Rebex.Networking
-End Namespace

@@ -1,7 +1,6 @@
 ' Stand-in for the maker's LZW text codec lorvitor.Compression.Text (not to be had): LZW over the
 ' text's single-byte (Encoding.Default) characters, codes packed most significant bit first,
 ' 12-bit (Compress/Expand) or 14-bit (Compress14/Expand14); when the table is full it stays as it is.
-Imports System.Collections.Generic
 Imports System.Text
 
 Namespace Global.lorvitor.Compression

@@ -142,6 +142,7 @@ Public Class IPStackTests
             Using peers As New Peers()
                 peers.Serve(peers.Params(SECURITY_LEVEL.LEVEL2_STATIC_KEY_USERCODE), 5, "ABCDEFGHIJKL", serverDirection)
                 peers.Connect(peers.Params(SECURITY_LEVEL.LEVEL2_STATIC_KEY_USERCODE), "ABCDEFGHIJKL", IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.ENCRYPTING)
+                Assert.Contains("IP Client setting alt key successful", peers.ClientLog)
                 Dim session As IPSession = peers.Up()
                 peers.Client.Send(peers.ClientId, "alt")
                 peers.Server.Send(session.ID, "static")
