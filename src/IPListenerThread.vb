@@ -189,7 +189,7 @@ Public Class IPListenerThread
         params.SendBlockCount = myServer.SendBlockCount
         params.SendBlockDelay = myServer.SendBlockDelay
         params.RandomDataTicks = myServer.RandomDataTicks
-        If Not IsNothing(myServer.CustomProtocol) Then params.CustomProtocol = myServer.CustomProtocol
+        params.CustomProtocol = myServer.CustomProtocol
         Return params
     End Function
 

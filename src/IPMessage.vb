@@ -184,10 +184,7 @@ Public Class IPMessage
                     myFrame = CType(myData.Clone(), Byte())
 
                 Case PROTOCOL_TYPE.RAW_FRAME
-                    ReDim myFrame(myData.Length + 1)
-                    myFrame(0) = 2
-                    Array.Copy(myData, 0, myFrame, 1, myData.Length)
-                    myFrame(myData.Length + 1) = 3
+                    myFrame = EnclosedFrame(myData)
 
                 Case PROTOCOL_TYPE.V1, PROTOCOL_TYPE.V2
                     cipher = IPBlowfish.EncryptBytes(myData, myIsUsingAltKey, myProtocolType = PROTOCOL_TYPE.V1)
@@ -196,10 +193,7 @@ Public Class IPMessage
                         Return
                     End If
                     If myProtocolType = PROTOCOL_TYPE.V1 Then
-                        ReDim myFrame(cipher.Length + 1)
-                        myFrame(0) = 2
-                        Array.Copy(cipher, 0, myFrame, 1, cipher.Length)
-                        myFrame(cipher.Length + 1) = 3
+                        myFrame = EnclosedFrame(cipher)
                     Else
                         ReDim myFrame(cipher.Length + 4)
                         myFrame(0) = 2
@@ -248,6 +242,15 @@ Public Class IPMessage
         myErrorMsg = errorMsg
     End Sub
 
+    ''' <summary>[02][payload][03]</summary>
+    Private Shared Function EnclosedFrame(ByVal payload As Byte()) As Byte()
+        Dim frame(payload.Length + 1) As Byte
+        frame(0) = 2
+        Array.Copy(payload, 0, frame, 1, payload.Length)
+        frame(payload.Length + 1) = 3
+        Return frame
+    End Function
+
     Private Shared Sub PutLength(ByVal frame As Byte(), ByVal offset As Integer, ByVal value As Integer)
         frame(offset) = CByte((value >> 24) And &HFF)
         frame(offset + 1) = CByte((value >> 16) And &HFF)
@@ -266,9 +269,9 @@ Public Class IPMessage
         For i As Integer = 0 To count - 1
             If asHex Then
                 If i > 0 Then text.Append(" "c)
-                text.Append(bytes(i).ToString("X2"))
+                text.Append(General.myHex(bytes(i)))
             ElseIf bytes(i) < 32 Then
-                text.Append("[" & bytes(i).ToString("X2") & "]")
+                text.Append("[" & General.myHex(bytes(i)) & "]")
             Else
                 text.Append(Encoding.Default.GetString(bytes, i, 1))
             End If

@@ -664,18 +664,10 @@ Partial Public Class IPServer
     End Sub
 
     ''' <summary>
-    ''' Starts the watchdog thread unless it is already running. A watchdog that has ended is
-    ''' started again on a new thread.
+    ''' Starts the watchdog thread unless it is already running.
     ''' </summary>
     Private Sub StartWatchdog()
-        If Not IsNothing(myWatchdogThread) AndAlso myWatchdogThread.IsAlive Then
-            If myWatchDog.ThreadState < THREAD_STATE.THREAD_ENDED Then Return
-            myWatchdogThread.Join(1000)
-        End If
-        myWatchDog.ThreadState = THREAD_STATE.THREAD_STARTING
-        myWatchdogThread = New Thread(AddressOf myWatchDog.StartWatchDog)
-        myWatchdogThread.IsBackground = True
-        myWatchdogThread.Start()
+        myWatchdogThread = myWatchDog.Start(myWatchdogThread)
     End Sub
 
     ''' <summary>

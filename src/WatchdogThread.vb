@@ -180,6 +180,22 @@ Public Class IPWatchdogThread
         End Set
     End Property
 
+    ''' <summary>
+    ''' Runs the watchdog on a new background thread unless runningThread, its last thread, still
+    ''' runs it, and returns the thread it runs on. A watchdog that has ended is started again.
+    ''' </summary>
+    Public Function Start(ByVal runningThread As Threading.Thread) As Threading.Thread
+        If Not IsNothing(runningThread) AndAlso runningThread.IsAlive Then
+            If myThreadState < THREAD_STATE.THREAD_ENDED Then Return runningThread
+            runningThread.Join(1000)
+        End If
+        ThreadState = THREAD_STATE.THREAD_STARTING
+        Dim watchdogThread As New Threading.Thread(AddressOf StartWatchDog)
+        watchdogThread.IsBackground = True
+        watchdogThread.Start()
+        Return watchdogThread
+    End Function
+
     Public Sub StartWatchDog()
         Dim sessionIDs As New Collection
         Dim ipSession As IPSession
