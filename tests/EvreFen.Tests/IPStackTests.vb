@@ -8,14 +8,6 @@ Public Class IPStackTests
 
     Private Const WaitMs As Integer = 5000
 
-    Private Shared Function FreePort() As Integer
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Return port
-    End Function
-
     Private Shared Function Take(Of T)(queue As BlockingCollection(Of T), Optional waitMilliseconds As Integer = WaitMs) As T
         Dim item As T = Nothing
         Assert.True(queue.TryTake(item, waitMilliseconds), "nothing arrived")

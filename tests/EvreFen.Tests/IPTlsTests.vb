@@ -1,7 +1,5 @@
 Imports System.Collections.Concurrent
 Imports System.Diagnostics
-Imports System.Net
-Imports System.Net.Sockets
 Imports Rebex.Security.Certificates
 
 ''' <summary>Levels 3 and 4: TLS with a certificate handed in, at connect and by the in-band upgrade.</summary>
@@ -54,10 +52,7 @@ Public Class IPTlsTests
         Public ReadOnly ClientId As Integer
 
         Public Sub New(connectLevel As SECURITY_LEVEL, upgradeLevel As SECURITY_LEVEL, serverCertificate As String, clientCertificate As String)
-            Dim listener As New TcpListener(IPAddress.Loopback, 0)
-            listener.Start()
-            Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-            listener.Stop()
+            Dim port As Integer = FreePort()
 
             AddHandler Server.IPConnectionEstablished, Sub(id, address)
                                                            ServerId = id

@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
 
 ' IPcomm (TCP client) and IPCommServer (TCP server) talking over 127.0.0.1.
 Public Class IPcommTests
@@ -42,14 +41,6 @@ Public Class IPcommTests
     ' Waits until at least n events start with prefix.
     Private Function Saw(prefix As String, Optional n As Integer = 1, Optional ms As Integer = 5000) As Boolean
         Return Until(Function() Count(prefix) >= n, ms)
-    End Function
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return p
     End Function
 
     Private Function NewServer(asBytes As Boolean) As IPCommServer

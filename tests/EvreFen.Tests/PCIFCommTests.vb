@@ -1,7 +1,5 @@
 Imports System.Globalization
 Imports System.Linq.Expressions
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 
 ''' <summary>
@@ -85,14 +83,6 @@ Public Class PCIFCommTests
     End Function
 
 #Region "Network: the example's flow, a failed connection, a refused login"
-
-    Private Shared Function FreePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        Return port
-    End Function
 
     ''' <summary>Waits (at most five seconds) for an event starting with prefix and returns it.</summary>
     Private Function WaitFor(ByVal prefix As String) As String
