@@ -127,7 +127,7 @@ Public Class FileIO
       Dim fs As FileStream = Nothing
       Dim bw As BinaryWriter = Nothing
       If Me.FileExists(fileName & ".temp") Then
-         File.Delete(fileName)
+         File.Delete(fileName & ".temp")
       End If
       Try
          fs = New FileStream(fileName & ".temp", FileMode.Create, FileAccess.Write, FileShare.Write)

@@ -483,10 +483,9 @@ Public Class IPCommServer
     '********************************************
     Public Function CloseSocket(ByVal ConnectionID As Int32) As Boolean
         Try
+            Dim wasConnected As Boolean = myConnections(ConnectionID).isConnected
             CloseConnection(ConnectionID, False)
-            ' CloseConnection sets isConnected to False, so this returns True only if that step
-            ' was not reached.
-            If myConnections(ConnectionID).isConnected Then
+            If wasConnected Then
                 Return True
             Else
                 Return False

@@ -232,6 +232,7 @@ Partial Public Class NOXclass
         loginName = ""
         password = ""
         configuration = 0
+        autoCodeRaw = ""
 
         Dim resultByte As Byte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then

@@ -73,6 +73,8 @@ Partial Public Class NOXclass
                         Return actualText
                     End If
 
+                Else
+                    Exit While
                 End If
                 myIndex = InStr(secondIndex, allLanguages, "{")
             End While

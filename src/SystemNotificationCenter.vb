@@ -45,7 +45,7 @@ Public Class SystemNotificationCenter
             ElseIf name.Length > 0 Then
                 ' If delegate reference is nothing remove  by name   
                 Dim objectDelegate As SystemNotificationObserver
-                For Each objectDelegate In Me.myNotificationCenter
+                For Each objectDelegate In Me.myNotificationCenter.ToArray()
                     If objectDelegate.Name = name Then
                         myNotificationCenter.Remove(objectDelegate)
                     End If

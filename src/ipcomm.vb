@@ -376,7 +376,7 @@ Public Class IPcomm
             If ConnectionID >= 0 _
             And ConnectionID <= UBound(myConnections) Then
                 Dim wasConnected As Boolean = myConnections(ConnectionID).isConnected
-                CloseConnection(ConnectionID, True)
+                CloseConnection(ConnectionID, False)
                 If wasConnected = True Then
                     CloseSocket = True
                     Exit Function

@@ -301,6 +301,11 @@ Public Class IPStackTests
             Dim center As New SystemNotificationCenter()
             peers.Client.NotificationAddObserver(center)
             peers.Server.NotificationAddObserver(center)
+            ' Removing by name removes every observer of that name.
+            center.AddObserver(New SystemNotificationObserver(peers.Client, SYSTEM_NOTIFICATION.NOTIFICATION_DEBUG_OPTIONS_CHANGED, "mine"))
+            center.AddObserver(New SystemNotificationObserver(peers.Server, SYSTEM_NOTIFICATION.NOTIFICATION_DEBUG_OPTIONS_CHANGED, "mine"))
+            center.RemoveObserver(Nothing, "mine")
+            Assert.Equal(2, center.Count)
             peers.Client.SetDebugKey("ip")
             peers.Server.SetDebugKey("ip")
             peers.Serve(peers.Params(SECURITY_LEVEL.LEVEL0_UNENCRYPTED_PLAINTEXT))

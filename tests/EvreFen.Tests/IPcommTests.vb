@@ -7,6 +7,7 @@ Public Class IPcommTests
     Private ReadOnly ev As New List(Of String)
     Private ReadOnly servers As New List(Of IPCommServer)
     Private ReadOnly clients As New List(Of IPcomm)
+    Private lastServerConnection As Integer
 
     Public Sub Dispose() Implements IDisposable.Dispose
         servers.ForEach(Sub(s) s.CloseAll())
@@ -46,7 +47,10 @@ Public Class IPcommTests
     Private Function NewServer(asBytes As Boolean) As IPCommServer
         Dim s As New IPCommServer
         servers.Add(s)
-        AddHandler s.Connection, Sub(id, ip) Log("S conn " & ip)
+        AddHandler s.Connection, Sub(id, ip)
+                                     lastServerConnection = id
+                                     Log("S conn " & ip)
+                                 End Sub
         AddHandler s.ConnectionClosed, Sub(id, ip) Log("S closed " & ip)
         AddHandler s.PacketReceived, Sub(id, ip, p) Log("S text " & p)
         AddHandler s.PacketReceivedBytes, Sub(id, ip, p) Log("S bytes " & BitConverter.ToString(p))
@@ -95,18 +99,25 @@ Public Class IPcommTests
                 Assert.True(Saw("S text ping" & ChrW(228)))
                 Assert.True(Saw("C text pong"))
             End If
-            ' The client closes its socket: both sides report it.
+            ' The client closes its socket: both sides report it, the client once.
             Assert.True(c.CloseSocket(0))
             Assert.False(c.Connected(0))
             Assert.True(Saw("C closed 0"))
             Assert.True(Saw("S closed", 1))
             Assert.False(c.CloseSocket(0))
-            ' CloseAll on either side ends the connection; the server's own CloseAll, like its
-            ' CloseSocket, reports nothing itself, but the client sees the close.
+            ' The server closes its socket: the client sees the close.
+            Connect(c, "C", s)
+            Assert.True(s.CloseSocket(lastServerConnection))
+            Assert.True(Saw("C closed 0", 2))
+            ' CloseAll on either side ends the connection; the server's own CloseAll reports
+            ' nothing itself, but the client sees the close.
             Connect(d, "D", s)
             If asBytes Then s.CloseAll() Else d.CloseAll()
             Assert.True(Saw("D closed 0"))
-            If Not asBytes Then Assert.True(Saw("S closed", 2))
+            If Not asBytes Then Assert.True(Saw("S closed", 3))
+            Thread.Sleep(200)
+            Assert.Equal(2, Count("C closed 0"))
+            Assert.Equal(1, Count("D closed 0"))
             SyncLock ev
                 ev.Clear()
             End SyncLock

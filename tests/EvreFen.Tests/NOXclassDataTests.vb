@@ -110,6 +110,10 @@ Public Class NOXclassDataTests
         Dim bin As String = Path.Combine(dir, "data.bin")
         io.WriteBytesToFile(New Byte() {0, 1, 2, 255}, bin)
         Assert.Equal(New Byte() {0, 1, 2, 255}, io.ReadBytesFromFile(bin))
+        ' An empty write keeps the file and leaves its .temp; the next one deletes only that .temp.
+        io.WriteBytesToFile(New Byte() {}, bin)
+        io.WriteBytesToFile(New Byte() {}, bin)
+        Assert.Equal(New Byte() {0, 1, 2, 255}, io.ReadBytesFromFile(bin))
         Dim secret As String = Path.Combine(dir, "secret.bin")
         io.WriteBytesToFileEncrypted(secret, Encoding.ASCII.GetBytes("abc"), "sys")
         Assert.NotEqual(Encoding.ASCII.GetBytes("abc"), io.ReadBytesFromFile(secret))

@@ -212,6 +212,9 @@ Public Class NOXclassPcifTests
         nox.PCIF_xUsers(Reply(56, 0, nox.Make2(0) & C(1) & "1234".PadRight(24) & "5678".PadRight(24) & nox.Make2(3) & C(2) & nox.Make4(1600000000) & nox.Make4(1700000000) & C(1) & C(0) &
                         F3("Anna", "Staff", "1 2", 0, "info", "AB12", "ops", "grp", 3, "raw", "anna", "pw", 70000, 1)), v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), v(10), v(11), v(12), v(13), v(14), v(15), v(16), v(17), v(18), v(19), v(20), v(21), v(22))
         Assert.Equal("70000|1|1234|5678|3|2|1600000000|1700000000|Anna|Staff|1|0|1 2|0|info|AB12|ops|grp|3|raw|anna|pw|1", J(v))
+        ' A failed reply after it resets every output.
+        nox.PCIF_xUsers(Reply(56, 2, ""), v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), v(10), v(11), v(12), v(13), v(14), v(15), v(16), v(17), v(18), v(19), v(20), v(21), v(22))
+        Assert.Equal("0|0|||0|0|0|0|||0|0||0|||||||||0", J(v))
         ' Name details (getInfo 0).
         nox.PCIF_xUsers(Reply(56, 0, nox.Make2(5) & C(0) & nox.Make2(3) & F3("Anna", "Staff", "1 2")), v(0), v(1), v(2), v(3), v(4), v(5), v(6), v(7), v(8), v(9), v(10), v(11), v(12), v(13), v(14), v(15), v(16), v(17), v(18), v(19), v(20), v(21), v(22))
         Assert.Equal("5|0|Anna|Staff|1 2|3", J(v(0), v(1), v(8), v(9), v(12), v(4)))

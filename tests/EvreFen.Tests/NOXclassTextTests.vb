@@ -48,6 +48,9 @@ Public Class NOXclassTextTests
         Assert.Equal("Door", nox.GetLanguageText(texts, 3, True))
         Assert.Equal("", nox.GetLanguageText(texts, 3, False))
         Assert.Equal("Door", nox.GetLanguageText("Door", 2, False))
+        ' An unclosed brace answers as a language that is not found.
+        Assert.Equal("Door", nox.GetLanguageText("{01Door}{02Tür", 2, True))
+        Assert.Equal("", nox.GetLanguageText("{01Door", 1, False))
         texts = nox.ReplaceLanguageText(3, texts, "Porte")
         Assert.Equal("{01Door}{02Tür}{03Porte}", texts)
         Assert.Equal("{01Door}{03Porte}", nox.RemoveUnusedLangs(texts, "1 3"))
