@@ -3,7 +3,7 @@
 set -o pipefail
 cd "$(dirname "$0")"
 export LANG=en_US.ISO-8859-1 MONO_IOMAP=all
-OUT=${ME:+/tmp/out_$ME}; OUT=${OUT:-out}/tests
+OUT=out/tests
 rm -f "$OUT/EvreFen.Tests.dll"
 dotnet build tests/EvreFen.Tests -c Release -o "$OUT" -nologo -v q 2>&1 | grep -E " error |rror\(s\)" | sort -u
 [ -f "$OUT/EvreFen.Tests.dll" ] || { echo "0 passed, 1 failed"; exit 1; }

@@ -18,7 +18,6 @@ Public Class IPMessage
     Private ReadOnly myIsByteArray As Boolean
     Private ReadOnly myDelayTics As Integer
     Private ReadOnly myIsUsingAltKey As Boolean
-    Private ReadOnly myRandomDataTicks As Integer
     Private mySession As IPSession
     Private myMessageDelegate As IPMessageDelegate
 
@@ -33,7 +32,6 @@ Public Class IPMessage
         myIsByteArray = params.IsByteArray
         myDelayTics = params.DelayTics
         myIsUsingAltKey = params.IsUsingAltKey
-        myRandomDataTicks = params.RandomDataTicks
         mySession = params.Session
         myMessageDelegate = params.MessageDelegate
     End Sub
@@ -113,18 +111,6 @@ Public Class IPMessage
     Public ReadOnly Property DelayTics() As Integer
         Get
             Return myDelayTics
-        End Get
-    End Property
-
-    Public ReadOnly Property IsUsingAltKey() As Boolean
-        Get
-            Return myIsUsingAltKey
-        End Get
-    End Property
-
-    Public ReadOnly Property RandomDataTicks() As Integer
-        Get
-            Return myRandomDataTicks
         End Get
     End Property
 

@@ -30,7 +30,7 @@ Partial Public Class NOXclass
         Dim resultByte As Byte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then
             Try
-                ' The first 123 characters are dropped and fields 23 to 54 are then read by CHR3
+                ' The first 123 characters are dropped and fields 23 to 54 are then read by ETX
                 ' position from the rest. If the reply is shorter than 123 characters, Right gets
                 ' a negative length and throws. The Catch below swallows that and the result code
                 ' is still returned.
@@ -199,7 +199,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetUsers(ByVal startUserID As Integer, ByVal endUserID As Integer, ByVal getInfo As Byte) As String
         ' The two Make2 fields are always zero. The real range goes as decimal text after getInfo,
-        ' with start and end joined by CHR3.
+        ' with start and end joined by ETX.
         Return lorvitorChr(55) & Make2(0) & Make2(0) & lorvitorChr(getInfo) & startUserID & CHR3 & endUserID
     End Function
 
@@ -241,7 +241,7 @@ Partial Public Class NOXclass
             ' here, so the getInfo parsing below never sees them.
             Select Case userID
                 Case 31001 'APAC version id
-                    ' In this form the whole reply is CHR3-separated, and the real user ID comes
+                    ' In this form the whole reply is ETX-separated, and the real user ID comes
                     ' from field 2.
                     userID = myCInt(GetLocation(2, resultString, CHR3))
                     getInfo = myCByte(GetLocation(3, resultString, CHR3))
@@ -290,7 +290,7 @@ Partial Public Class NOXclass
                 Case 1 'user code details
                     ' These are fixed-width fields: code at 6 to 29 and auto code at 30 to 53 (24
                     ' characters each, trimmed), profile at 54 to 55, language at 56, validity at
-                    ' 57 to 60 and 61 to 64, duress at 65, scrambled at 66. The CHR3 tail starts at
+                    ' 57 to 60 and 61 to 64, duress at 65, scrambled at 66. The ETX tail starts at
                     ' 67.
                     userCode = Trim(Mid(resultString, 6, 24))
                     autoCode = Trim(Mid(resultString, 30, 24))
@@ -469,7 +469,7 @@ Partial Public Class NOXclass
             Else
                 sortingID = myCInt(sortingIDTemp)
             End If
-            ' The name is taken last because areaName holds the whole CHR3 tail until every other
+            ' The name is taken last because areaName holds the whole ETX tail until every other
             ' field is read.
             areaName = GetLocation(1, areaName, CHR3)
         End If
@@ -515,7 +515,7 @@ Partial Public Class NOXclass
         If resultByte <> Asc(PCIF_Response_Failed) Then
             alarmTypeID = Dec2(Mid(resultString, 3, 2))
             name = Right(resultString, Len(resultString) - 4)
-            ' Without an CHR3, the whole tail is the name and fullName is not assigned.
+            ' Without an ETX, the whole tail is the name and fullName is not assigned.
             If InStr(name, CHR3) > 0 Then
                 fullName = GetLocation(2, name, CHR3)
                 name = GetLocation(1, name, CHR3)

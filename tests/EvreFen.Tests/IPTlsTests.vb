@@ -1,5 +1,4 @@
 Imports System.Collections.Concurrent
-Imports System.Diagnostics
 Imports Rebex.Security.Certificates
 
 ''' <summary>Levels 3 and 4: TLS with a certificate handed in, at connect and by the in-band upgrade.</summary>

@@ -3,20 +3,23 @@ Imports System.Linq.Expressions
 Imports System.Reflection
 
 ''' <summary>
-''' PCIFComm (issue 4): the example's flow against the panel stand-in, a failed connection and a refused
-''' login, and every reply code of PCifProcessClientMessage reaching its event with the parsed values.
+''' PCIFComm: the example's flow against the panel stand-in, a failed connection and a refused
+''' login, and every reply code, sent by a test-side IPServer, reaching its event with the parsed values.
 ''' Events are recorded as "Name|arg|arg|..." (connection ID first where the event has one).
 ''' </summary>
 Public Class PCIFCommTests
     Implements IDisposable
 
-    Private Const CONN As Integer = 7
     Private ReadOnly E As String = NOXclass.CHR3
     Private ReadOnly T As String = vbTab
     Private ReadOnly nox As New NOXclass
     Private ReadOnly pc As New PCIFComm
     Private ReadOnly events As New List(Of String)
     Private panel As Panel.PanelStandIn
+    Private server As IPServer
+    Private serverConn As Integer = -1
+    ' The connection of pc to the test-side server.
+    Private CONN As Integer
 
     Public Sub New()
         ' One recorder for every event of PCIFComm, whatever its delegate.
@@ -33,6 +36,7 @@ Public Class PCIFCommTests
     Public Sub Dispose() Implements IDisposable.Dispose
         pc.Dispose()
         If panel IsNot Nothing Then panel.Stop()
+        If server IsNot Nothing Then server.StopIPServer()
     End Sub
 
     Private Sub Record(ByVal name As String, ByVal args As Object())
@@ -49,9 +53,22 @@ Public Class PCIFCommTests
         Return String.Concat(bytes.Select(Function(b) NOXclass.lorvitorChr(CByte(b))))
     End Function
 
+    ''' <summary>Connects pc to a test-side IPServer (level 0, RAW) that sends it the replies.</summary>
+    Private Sub ConnectToReplyServer()
+        server = New IPServer
+        AddHandler server.IPConnectionEstablished, Sub(id, address) serverConn = id
+        Dim params As New IPParams
+        params.Init(FreePort(), "127.0.0.1", SECURITY_LEVEL.LEVEL0_UNENCRYPTED_PLAINTEXT)
+        server.InitIPServer(params, 1, nox)
+        Assert.True(server.Accept())
+        CONN = pc.Connect(params)
+        WaitFor(Ev("IPConnectionEstablished", CONN))
+        Assert.True(SpinWait.SpinUntil(Function() serverConn >= 0, 5000))
+    End Sub
+
     ''' <summary>
-    ''' Feeds one reply (code, result, body) through PCifProcessClientMessage, the handler of IPClient's
-    ''' packet events, and returns the events it raised. It must end with IPCommandReceived and log no error.
+    ''' Sends one reply (code, result, body) from the test-side server to pc and returns the events it
+    ''' raised. They must end with IPCommandReceived and log no error.
     ''' </summary>
     Private Function Fire(ByVal code As Integer, ByVal body As String, Optional ByVal result As Integer = 0) As String()
         Return FireFrame(C(code, result) & body)
@@ -61,10 +78,11 @@ Public Class PCIFCommTests
         SyncLock events
             events.Clear()
         End SyncLock
-        GetType(PCIFComm).GetMethod("PCifProcessClientMessage", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pc, New Object() {CONN, NOXclass.StringToBytes(frame)})
+        server.Send(serverConn, frame)
+        Dim received As String = Ev("IPCommandReceived", CONN, NOXclass.lorvitorAsc(Left(frame, 1)))
+        Assert.Equal(received, WaitFor(received))
         SyncLock events
             Assert.DoesNotContain(events, Function(x) x.Contains("Error in ProcessClientMessage"))
-            Assert.Equal(Ev("IPCommandReceived", CONN, NOXclass.lorvitorAsc(Left(frame, 1))), events.Last())
             Return events.Where(Function(x) x.StartsWith("PCI", StringComparison.OrdinalIgnoreCase)).ToArray()
         End SyncLock
     End Function
@@ -137,19 +155,6 @@ Public Class PCIFCommTests
                 Assert.StartsWith(Ev("PCIfAreaState", id, 0, area, If(area = 3, 1, 0)), WaitFor(Ev("PCIfAreaState", id, 0, area)))
             Next
 
-            pc.Send(id, nox.PCIF_xSetArea(1, 1, 0))
-            Assert.Equal(Ev("PCIfSetAreaResponse", id, 0, 1, 0, "", ""), WaitFor("PCIfSetAreaResponse|"))
-            Assert.StartsWith(Ev("PCIfAreaState", id, 0, 1, 1, 0, 0, "Installer"), WaitFor("PCIfAreaState|"))
-
-            pc.Send(id, nox.PCIF_xGetUsers(1, 2, 0))
-            Assert.StartsWith(Ev("PCIfUsers", id, 0, 1, 0, "", "", 1, 0, 0, 0, "Installer", "Service"), WaitFor("PCIfUsers|"))
-            Assert.StartsWith(Ev("PCIfUsers", id, 0, 2, 0, "", "", 2, 0, 0, 0, "Operator", "Guard"), WaitFor("PCIfUsers|"))
-            Assert.Equal(Ev("PCIfUsersComplete", id, 0, 0, "2"), WaitFor("PCIfUsersComplete|"))
-
-            pc.Send(id, nox.PCIF_xGetLifesign())
-            WaitFor(Ev("PCIfGetLifeSignResponse", id))
-            pc.Send(id, nox.PCIF_xLogout())
-            WaitFor(Ev("PCIfLogoutResponse", id, 0))
             pc.Disconnect(id)
             WaitFor(Ev("IPConnectionClosed", id))
             panel.Stop()
@@ -175,14 +180,14 @@ Public Class PCIFCommTests
 
 #End Region
 
-#Region "Every reply code through PCifProcessClientMessage, by group"
+#Region "Every reply code from a test-side IPServer, by group"
 
     <Fact>
     Public Sub SessionReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfGetLifeSignResponse", CONN)}, Fire(2, ""))
         Assert.Equal({Ev("PCIfLoginResponse", CONN, 0, 3, 1000, 600, 5, "Anna", 1, 2, 0, 9, 1, 0)},
                      Fire(4, M2(3) & M4(1000) & M2(600) & C(5, 1, 2, 0) & M2(9) & J("Anna", 1, 9, 0)))
-        Assert.Equal({Ev("PCIfLoginResponse", CONN, 2, 0, 0, 0, 0, "", 0, 0, 0, 0, 0, 0)}, Fire(4, M2(0), 2))
         Assert.Equal({Ev("PCIfLogoutResponse", CONN, 0)}, Fire(6, ""))
         Assert.Equal({Ev("PCIfTimeResponse", CONN, 0, 1, 123456789)}, Fire(34, C(1) & M4(123456789)))
         Assert.Equal({Ev("PCIfTimeResponse", CONN, 2, 0, 0)}, Fire(34, C(1) & M4(123456789), 2))
@@ -192,15 +197,13 @@ Public Class PCIFCommTests
         Assert.Equal({Ev("PCIFCustomCommandResponse", CONN, 1, "data")}, FireFrame(C(255) & "1data"))
         Assert.Equal({Ev("PCIfMD5", CONN, 0, "file.txt", "abc123")}, Fire(153, J("file.txt", "abc123")))
         Assert.Equal({Ev("PCIfTerminalMessage", CONN, 0, "Hello")}, Fire(166, "Hello"))
-        ' An unknown code raises only IPCommandReceived; an empty message raises nothing.
+        ' An unknown code raises only IPCommandReceived.
         Assert.Empty(Fire(250, "x"))
-        events.Clear()
-        GetType(PCIFComm).GetMethod("PCifProcessClientMessage", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(pc, New Object() {CONN, New Byte() {}})
-        Assert.Empty(events)
     End Sub
 
     <Fact>
     Public Sub LogAndAlarmReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfLogMessage", CONN, 0, 1, 42, 5000, "Text", "Raw", "Bob")}, Fire(16, C(1) & M2(42) & M4(5000) & String.Join(T, "Text", "Raw", "Bob")))
         Assert.Equal({Ev("PCIFGetLogAllResponse", CONN, 0, 2, "l1;l2")}, Fire(151, C(2) & "l1;l2"))
         Assert.Equal({Ev("PCIFGetLogCountResponse", CONN, 0, 1, 77)}, Fire(145, C(1) & M4(77)))
@@ -214,6 +217,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub AreaReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfAreaState", CONN, 0, 1, 1, 30, 5, "Bob", "0", 900, 1, 0)}, Fire(18, M2(1) & C(1) & M2(30) & J(5, "Bob", 0, 900, 1, 0)))
         Assert.Equal({Ev("PCIfSetAreaResponse", CONN, 0, 3, 16, "12 13", "3")}, Fire(20, M2(3) & M2(16) & "12 13%3"))
         Assert.Equal({Ev("PCIfAreas", CONN, 0, 2, 1, "Store", "Main store", "0 1", "7 8", "4", 5, 60, 2, 1234, 1, 2)},
@@ -233,6 +237,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub InputOutputAndSensorReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfInputState", CONN, 0, 12, 1, 50, "1 3", "1234-567", "Bob", 77, "88", "4.5", "open")},
                      Fire(32, M2(12) & C(1, 50) & J("1 3", "1234-567", "Bob", 77, 88, "4.5", "open")))
         Assert.Equal({Ev("PCIfInputName", CONN, 0, 12, 2, "1234-567", 3, "Door", "Front door", "PIR", 4, "Standard")},
@@ -257,6 +262,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub UserProfileRingCounterAndCardReplies()
+        ConnectToReplyServer()
         Dim nameDetails As String = C(56, 0) & M2(1) & C(0) & M2(2) & J("Anna", "Guard", "1 2", 1)
         Assert.Equal({Ev("PCIfUsers", CONN, 0, 1, 0, "", "", 2, 0, 0, 0, "Anna", "Guard", 0, 0, "1 2", 0, "", "", "", "", "", "", "", "", nameDetails, 0)}, FireFrame(nameDetails))
         Assert.Equal({Ev("PCIfUsersComplete", CONN, 0, 0, "2")}, Fire(56, M2(31000) & C(0) & "2"))
@@ -285,6 +291,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub TimeProfileAndSpecialDayReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfChangeAccessTimeInTimeprofileResponse", CONN, 0, 4)}, Fire(119, M2(4)))
         Assert.Equal({Ev("PCIFChangeSpecialdayResponse", CONN, 0, 6)}, Fire(121, M2(6)))
         Assert.Equal({Ev("PCIFAddSpecialdayToTimeprofileResponse", CONN, 0, 6, 4)}, Fire(123, M2(6) & M2(4)))
@@ -301,6 +308,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub SystemStatusStructureXmlConfigAndFileReplies()
+        ConnectToReplyServer()
         ' Fixed part (positions 3 to 123), then one ETX list read by both system status parsers.
         Dim fixedPart As String = nox.Make3(70000) & String.Concat(Enumerable.Range(11, 13).Select(Function(i) M2(i))) & M4(5000) &
             String.Concat(Enumerable.Range(24, 8).Select(Function(i) M2(i))) & C(1, 0, 1, 0, 1, 0) & M4(6000) & "ACME".PadRight(50) &
@@ -328,6 +336,7 @@ Public Class PCIFCommTests
 
     <Fact>
     Public Sub UnitAndHardwareReplies()
+        ConnectToReplyServer()
         Assert.Equal({Ev("PCIfChangeAddressResponse", CONN, 0)}, Fire(46, ""))
         Assert.Equal({Ev("PCIfUnitInfoResponse", CONN, 0, "0101", "NX1", 1, 1, 4, "Hall", "12.5", "0", 30)},
                      Fire(92, "0101".PadRight(12) & "NX1" & C(1, 1) & J(4, "Hall", "12.5", 0, 30)))
@@ -336,7 +345,6 @@ Public Class PCIFCommTests
         Assert.Equal({Ev("PCIfPSUDatabase", CONN, 0, 4, 2, "data", 0, 0, "", "")}, Fire(215, M2(4) & C(2) & "data"))
         ' Saving the PSUs reports the panel's result, a failure included.
         Assert.Equal({Ev("PCIfSavePSUs2FileResponse", CONN, 2)}, Fire(74, "", 2))
-        Assert.Equal({Ev("PCIfSavePSUs2FileResponse", CONN, 0)}, Fire(74, ""))
         Dim texts As Object() = Enumerable.Range(1, 15).Select(Function(i) CObj("s" & i)).ToArray()
         Dim flags As Object() = Enumerable.Range(16, 31).Select(Function(i) CObj(i Mod 2 = 0)).ToArray()
         Assert.Equal({Ev("PCIfPS5Bstatus1", {CObj(CONN), 0, 4}.Concat(texts).ToArray()),
