@@ -1053,11 +1053,13 @@ Imports Rebex.Security.Certificates
         ' -1 writes the client-wide dictionary, overwriting an existing key. Any other ID is
         ' passed to the session list.
         If connectionID = -1 Then
-            If myKeyValues.ContainsKey(key) Then
-                myKeyValues.Item(key) = value
-            Else
-                myKeyValues.Add(key, value)
-            End If
+            SyncLock myKeyValues
+                If myKeyValues.ContainsKey(key) Then
+                    myKeyValues.Item(key) = value
+                Else
+                    myKeyValues.Add(key, value)
+                End If
+            End SyncLock
         Else
             mySessions.SetValue(key, value, connectionID)
         End If

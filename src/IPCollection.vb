@@ -270,7 +270,7 @@ Public Class IPCollection
         Dim returnValue As New Collection
 
         Try
-            SyncLock myCollection
+            SyncLock SyncRoot
                 Try
 
                     ' Every item must be an IPSession. Any other object throws here, and the

@@ -80,7 +80,7 @@ Public Class IPReceiveThread
                 End If
             End If
         Catch ex As Exception
-
+            ThreadEnd()
         End Try
     End Sub
 #Region "public dll functions"
@@ -622,6 +622,8 @@ Public Class IPReceiveThread
 
             myThreadState = THREAD_STATE.THREAD_ENDING
             ThreadEnd()
+            ' Releases a receive that waits for the connection.
+            myAutoResetEvent.Set()
         End If
     End Sub
 

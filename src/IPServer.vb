@@ -337,8 +337,7 @@ Partial Public Class IPServer
         ' SyncRoot is held for the whole loop, so NextSessionID and the single-session Disconnect
         ' cannot change the list while it runs.
         SyncLock mySessions.SyncRoot
-            ' Any exception ends the loop and is discarded, so sessions after the one that failed
-            ' are not closed by this call.
+            ' A session that fails to close is reported, and the loop goes on with the next one.
             Try
                 Dim sessKeys As Collection
                 Dim sess As IPSession
@@ -348,7 +347,11 @@ Partial Public Class IPServer
                     If Not IsNothing(mySessions.Item(sessKey)) Then
                         sess = CType(mySessions.Item(sessKey), IPSession)
                         If Not sess Is Nothing Then
-                            CloseSession(sess)
+                            Try
+                                CloseSession(sess)
+                            Catch ex As Exception
+                                EventExceptionError(sess.ID, "CloseAllSessions:" & ex.ToString)
+                            End Try
                         End If
                     End If
                 Next

@@ -963,7 +963,8 @@ Partial Public Class IPSession
 				BruteForceCheckLoginDelay()
 			End If
 
-			If mySendMessageBuffer.Count < 10000 Then
+			' At most 9999 are queued here, so a queue length never reads as the 10000 below.
+			If mySendMessageBuffer.Count < 9999 Then
 				Dim params As New IPMessageParams(myProtocolType, False, RandomDataTicks)
 				params.SetProtocolType = setProtocolType
 				params.DelayTics = mySendMessageDelay + messageDelayMS

@@ -468,20 +468,21 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "IsClosing Error pos " + pos.ToString + ":" + ex.ToString)
             Try
                 ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session")
-' Cleanup after a failed lookup. Any Nothing entry is removed. The scan runs without taking
-' SyncRoot.
+' Cleanup after a failed lookup. Any Nothing entry is removed. The scan holds SyncRoot.
+                SyncLock SyncRoot
 redo:
-                ' A VB For loop reads MyBase.Count only once, at the start. Jumping back to redo
-                ' after each removal restarts from index 1 with a fresh count, so the bound stays
-                ' valid after the list shrinks.
-                For i As Int32 = 1 To MyBase.Count
-                    If (IsNothing(MyBase.ItemList(i))) Then
-                        ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session do for session #" + i.ToString)
-                        MyBase.RemoveItem(i)
-                        ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session done for session #" + i.ToString)
-                        GoTo redo
-                    End If
-                Next
+                    ' A VB For loop reads MyBase.Count only once, at the start. Jumping back to redo
+                    ' after each removal restarts from index 1 with a fresh count, so the bound stays
+                    ' valid after the list shrinks.
+                    For i As Int32 = 1 To MyBase.Count
+                        If (IsNothing(MyBase.ItemList(i))) Then
+                            ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session do for session #" + i.ToString)
+                            MyBase.RemoveItem(i)
+                            ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session done for session #" + i.ToString)
+                            GoTo redo
+                        End If
+                    Next
+                End SyncLock
                 ConnectionDelegate.EventLogMessage(-1, "IsClosing: removing empty session finished")
             Catch ex2 As Exception
                 ConnectionDelegate.EventExceptionError(-1, "IsClosing removing empty session failed:" & ex2.ToString)

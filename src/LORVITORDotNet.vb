@@ -65,6 +65,7 @@ Public Class IPSecureStream
 
 		Catch ex As Exception
 			myLastError = 1
+			If Not mySocket Is Nothing Then mySocket.Close()
 			mySocket = Nothing
 		End Try
 
@@ -245,14 +246,14 @@ Public Class IPSecureStream
 			Throw New InvalidOperationException("Not connected.")
 		End If
 		' Repeats until all bytes are sent: count 1000 with 600 sent moves offset by 600 and
-		' leaves 400. Returns without raising when a send writes nothing or fails.
+		' leaves 400. Raises when a send writes nothing or fails.
 		While (count > 0)
 
 			Try
 				bytesWritten = mySocket.Send(buffer, offset, count, SocketFlags.None)
 
 				If bytesWritten < 1 Then
-					Return
+					Throw New IOException("Secure Stream Write sent no bytes.")
 
 				End If
 
@@ -260,7 +261,7 @@ Public Class IPSecureStream
 				count -= bytesWritten
 
 			Catch ex As Exception
-				Return
+				Throw
 
 			End Try
 		End While
@@ -585,9 +586,8 @@ Public Class IPSendThread
 	End Sub
 
 	Public Sub RequestStop()
-		' Only acts in THREAD_STARTED; a call while Send has not yet set that state is
-		' ignored.
-		If myThreadState = THREAD_STATE.THREAD_STARTED Then
+		' A call before Send has set THREAD_STARTED also stops it: Send then ends at once.
+		If myThreadState < THREAD_STATE.THREAD_ENDING Then
 			Me.ThreadState = THREAD_STATE.THREAD_ENDING
 			myShouldStop = True
 			myAutoResetEvent.Set()

@@ -34,15 +34,19 @@ Public Class SystemNotificationObserver
     ''' <param name="message"></param>
     ''' <remarks></remarks>
     Public Sub AddNotification(ByVal message As SYSTEM_NOTIFICATION)
-        If Not myMessages.Contains(message) Then
-            myMessages.Add(message)
-        End If
+        SyncLock myMessages
+            If Not myMessages.Contains(message) Then
+                myMessages.Add(message)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub RemoveNotification(ByVal message As SYSTEM_NOTIFICATION)
-        If myMessages.Contains(message) Then
-            myMessages.Remove(message)
-        End If
+        SyncLock myMessages
+            If myMessages.Contains(message) Then
+                myMessages.Remove(message)
+            End If
+        End SyncLock
     End Sub
 
     Public Sub PostNotification(ByVal message As SystemNotificationMessage)

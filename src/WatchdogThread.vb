@@ -77,13 +77,13 @@ Partial Public Class IPSystemTime
     End Sub
 
     ''' <summary>
-    ''' Waits only if the worker has already reached StartTicks. The worker sets THREAD_ENDED after
-    ''' its current one-second sleep, so this can block for about a second.
+    ''' Waits while the worker thread runs. The worker sets THREAD_ENDED after its current
+    ''' one-second sleep, so this can block for about a second.
     ''' </summary>
     Public Sub StopSystemTickCounter()
         If Not IsNothing(mySystemTick) Then
             mySystemTick.StopTicks()
-            If myThreadStateSystemTicks = THREAD_STATE.THREAD_STARTED Then
+            If mySystemTickThread.IsAlive Then
                 While myThreadStateSystemTicks <> THREAD_STATE.THREAD_ENDED
                     Threading.Thread.Sleep(1)
                 End While
