@@ -242,7 +242,7 @@ Partial Public Class RaProxy
     End Sub
 
     ''' <summary>
-    ''' Any exception in this handler is caught and dropped, so a failed reply raises no event.
+    ''' Any exception in this handler is caught and reported as a debug message.
     ''' </summary>
     Private Sub ExtRaClient_OnReceivedRpcMessage(ByVal sender As Object, ByVal e As ProxyRpcMessageArg)
         Dim result As JsonRpcMessage = e.JsonMessage
@@ -289,7 +289,7 @@ Partial Public Class RaProxy
 
 
                     Case "RpcConnectWithCpuResponseMessage"
-                        eventArgs = New ProxyRpcMessageArg(ProxyState.DisconnectedFromCpu, e.Message, result)
+                        eventArgs = New ProxyRpcMessageArg(ProxyState.CpuConnected_Successful, e.Message, result)
                         OnProxyStateChanged(eventArgs)
                         OnProxyReceivedRpc(eventArgs)
 
@@ -300,6 +300,7 @@ Partial Public Class RaProxy
                 End Select
             End SyncLock
         Catch ex As Exception
+            OnProxyDebugMessage(String.Format("Exception: {0}", ex.Message))
         End Try
     End Sub
 
@@ -311,10 +312,12 @@ Partial Public Class RaProxy
         Dim rpc As JsonRpcMessage = JSON.JsonConverter.Deserialize(Of JsonRpcMessage)(e.Message.RawRPC)
         OnProxyDebugMessage(String.Format("Proxy received RPC Error Code: {0} Message: {1} Data: {2}", rpc.[Error].Code, rpc.[Error].Message, rpc.[Error].Data))
         Dim eventArgs As ProxyRpcMessageArg = Nothing
-        Dim item As QueueItem = GetMemoryQueueItem(rpc.Id)
-        If Not item Is Nothing Then
-            m_memoryQueue.Remove(item.Item.Id)
-        End If
+        SyncLock m_lockObject
+            Dim item As QueueItem = GetMemoryQueueItem(rpc.Id)
+            If Not item Is Nothing Then
+                m_memoryQueue.Remove(item.Item.Id)
+            End If
+        End SyncLock
         ' Codes -32503 and -32501 raise a state change and an error event with new args. Every
         ' other code raises only the error event, passing on the original args.
         Select Case rpc.[Error].Code

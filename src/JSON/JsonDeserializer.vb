@@ -163,18 +163,19 @@ Public Class JsonDeserializer
         ' skip any verbose characters
         m_reader.SkipWhiteSpaces()
         ' check if there are any items
+        ' An empty array still goes through the conversion below.
         If m_reader.Peek() = "]"c Then
             m_reader.Read()
-            Return container
+        Else
+            ' walk the array and deserialize the items
+            While True
+                ' Each item is read with the element type, so nested lists and objects recurse through
+                ' DeserializeValue.
+                container.Add(DeserializeValue(itemType))
+                m_reader.SkipWhiteSpaces()
+                If m_reader.AssertNextIsDelimiterOrSeparator("]"c) Then Exit While
+            End While
         End If
-        ' walk the array and deserialize the items
-        While True
-            ' Each item is read with the element type, so nested lists and objects recurse through
-            ' DeserializeValue.
-            container.Add(DeserializeValue(itemType))
-            m_reader.SkipWhiteSpaces()
-            If m_reader.AssertNextIsDelimiterOrSeparator("]"c) Then Exit While
-        End While
         ' Convert ArrayList to array
         If listType.IsArray Then
             ' An array cannot grow while parsing, so the items are collected first and then copied
@@ -213,6 +214,7 @@ Public Class JsonDeserializer
             m_reader.AssertAndConsumeNull()
             Return Nothing
         End If
+        m_reader.AssertAndConsume("{"c)
 
         ' skip any verbose characters
         m_reader.SkipWhiteSpaces()
@@ -223,8 +225,8 @@ Public Class JsonDeserializer
         End If
         ' walk the dictionary
         While (True)
-            'assert that the next character is a string opening
-            m_reader.Read()
+            ' Move to the beginning of the next key
+            m_reader.SkipWhiteSpaces()
             ' deserialize the key
             Dim key As Object = DeserializeValue(genericArgs(0))
             ' assert the key value delimiter and consume it
@@ -264,6 +266,12 @@ Public Class JsonDeserializer
         Dim ctor As ConstructorInfo = TypeMethods.GetDefaultConstructor(type)
         Dim instance As Object = ctor.Invoke(Nothing)
 
+        ' An empty object keeps the constructor's values.
+        m_reader.SkipWhiteSpaces()
+        If m_reader.Peek() = "}"c Then
+            m_reader.Read()
+            Return instance
+        End If
         While True
             Dim fieldName As String
             Dim field As FieldInfo

@@ -82,7 +82,7 @@ Namespace RemoteAccess.Wrapper
                     RaiseEvent ProxyReceivedRpc(e.State, e.Message.DataType, result)
                 Case ProxyState.CpuConnected_Successful
                     Dim resultObj As Dictionary(Of String, String) = TryCast(e.JsonMessage.Result, Dictionary(Of String, String))
-                    Dim result(1) As String
+                    Dim result(0) As String
                     Dim serialNumber = resultObj("Serial")
                     Dim isOnline = resultObj("IsOnline")
                     Dim cpuClientId = resultObj("CpuApplicationClientId")

@@ -17,7 +17,7 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             If String.IsNullOrEmpty(serial) Then
                 Throw New ArgumentNullException("serial")
             End If
-            Me.RpcMessage = Me.CreateMessage(New String() {userClientId, cpuClientId})
+            Me.RpcMessage = Me.CreateMessage(New String() {userClientId, cpuClientId, serial})
         End Sub
 
         Private Function CreateMessage(obj As Object) As JsonRpcMessage

@@ -28,7 +28,7 @@ Namespace RemoteAccess.Events.Args
         End Sub
 
         Public Sub New(msg As String)
-            MyBase.New(ProxyState.DebugMessage)
+            MyBase.New(ProxyState.Debug)
             Me.Message = msg
         End Sub
     End Class
