@@ -205,7 +205,7 @@ Public Class Encryption
       Public Function EncryptBytes(ByVal bytes() As Byte, ByVal password As String) As Byte()
          Dim returnBytes() As Byte = {}
          Try
-            If Not myPassword = password Then
+            If myPassword Is Nothing OrElse myPassword <> password Then
                myPassword = password
                myAES = New RijndaelManaged
                myAES.Mode = CipherMode.ECB
@@ -225,7 +225,7 @@ Public Class Encryption
       Public Function DecryptBytes(ByVal bytes() As Byte, ByVal password As String) As Byte()
          Dim returnBytes() As Byte = {}
          Try
-            If Not myPassword = password Then
+            If myPassword Is Nothing OrElse myPassword <> password Then
                myPassword = password
                myAES = New RijndaelManaged
                myAES.Mode = CipherMode.ECB

@@ -134,6 +134,7 @@ Public Class FileIO
          bw = New BinaryWriter(fs)
          bw.Write(whichBytes)
       Catch ex As System.Exception
+         Throw
       Finally
          If bw IsNot Nothing Then
             bw.Flush()
@@ -169,6 +170,7 @@ Public Class FileIO
          bw = New BinaryWriter(fs)
          bw.Write(whichBytes)
       Catch ex As System.Exception
+         Throw
       Finally
          If bw IsNot Nothing Then
             bw.Flush()
@@ -227,7 +229,7 @@ Public Class FileIO
 
       Dim lineArray() As String
       If Len(fileString) > 0 Then
-         Dim h As String = Replace(fileString, vbLf, "")
+         Dim h As String = Replace(Replace(fileString, vbCrLf, vbCr), vbLf, vbCr)
          lineArray = h.Split(vbCr)
       Else
          Dim empty(-1) As String

@@ -112,14 +112,20 @@ Partial Public Class NOXclass
 
    Public Sub ConvertBmp2Png(ByVal inputFilename As String, ByVal outputFilename As String)
       Dim myImage As New Bitmap(inputFilename)
-      myImage.Save(outputFilename, Imaging.ImageFormat.Png)
-      myImage.Dispose()
+      Try
+         myImage.Save(outputFilename, Imaging.ImageFormat.Png)
+      Finally
+         myImage.Dispose()
+      End Try
    End Sub
 
    Public Sub ConvertPNG2BMP(ByVal inputFilename As String, ByVal outputFilename As String)
       Dim myImage As New Bitmap(inputFilename)
-      myImage.Save(outputFilename, ImageFormat.Bmp)
-      myImage.Dispose()
+      Try
+         myImage.Save(outputFilename, ImageFormat.Bmp)
+      Finally
+         myImage.Dispose()
+      End Try
    End Sub
 
 
@@ -129,14 +135,17 @@ Partial Public Class NOXclass
       ' "a.bmp" becomes "a.gif"; this assumes a three-letter extension.
       tempFilename = Left$(outputFilename, Len(outputFilename) - 3) + "gif"
       Dim myImage As New Bitmap(inputFilename)
-      ' The round trip through GIF reduces the image to a 256-colour palette, so the bitmap saved
-      ' below comes out 8 bits per pixel.
-      myImage.Save(tempFilename, Imaging.ImageFormat.Gif)
-      Dim myImage2 As New Bitmap(tempFilename)
-      myImage2.Save(outputFilename, ImageFormat.Bmp)
-
-      myImage.Dispose()
-      myImage2.Dispose()
+      Dim myImage2 As Bitmap = Nothing
+      Try
+         ' The round trip through GIF reduces the image to a 256-colour palette, so the bitmap saved
+         ' below comes out 8 bits per pixel.
+         myImage.Save(tempFilename, Imaging.ImageFormat.Gif)
+         myImage2 = New Bitmap(tempFilename)
+         myImage2.Save(outputFilename, ImageFormat.Bmp)
+      Finally
+         myImage.Dispose()
+         If myImage2 IsNot Nothing Then myImage2.Dispose()
+      End Try
 
       ' Deleted only after both bitmaps are disposed, because a Bitmap loaded from a file keeps
       ' that file locked until disposal.
@@ -185,7 +194,7 @@ Partial Public Class NOXclass
             'and has a value between 0 to 255.
             'If not return false
             If IsNumeric(res(cnt)) Then
-               If CInt(res(cnt)) > 255 Then
+               If CInt(res(cnt)) > 255 Or CInt(res(cnt)) < 0 Then
                   Return False
                Else
                   If CInt(res(cnt)) > 0 And CInt(res(cnt)) < 256 Then
@@ -309,6 +318,7 @@ Partial Public Class NOXclass
       End If
       If Mid$(whichDate, 3, 1) <> "." Then Return False
       If Mid$(whichDate, 6, 1) <> "." Then Return False
+      If Not (IsNumeric(Left$(whichDate, 2)) And IsNumeric(Mid$(whichDate, 4, 2)) And IsNumeric(Right$(whichDate, 4))) Then Return False
       Dim d As Short = CShort(Left$(whichDate, 2))
       Dim m As Short = CShort(Mid$(whichDate, 4, 2))
       Dim y As Short = CShort(Right$(whichDate, 4))

@@ -22,10 +22,9 @@ Partial Public Class NOXclass
             ' Val reads only the leading digits and stops at the first Chr(3) or other non-digit.
             ' Empty text gives 0.
             userID = CInt(Val(s))
-        End If
-        ' This check runs after the zero check, so a text ID of 65535 read there also takes this
-        ' path. The text from position 5 then needs at least one Chr(3), since arr(1) is read.
-        If userID = 65535 Then
+            ' Only a two-byte ID of 65535 takes the path below; a text ID of 65535 is kept. The
+            ' text from position 5 then needs at least one Chr(3), since arr(1) is read.
+        ElseIf userID = 65535 Then
             Dim s As String = Mid$(resultString, 5)
             Dim arr() As String = Split(s, Chr(3))
             details = CInt(Val(arr(0)))

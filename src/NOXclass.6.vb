@@ -22,6 +22,7 @@ Partial Public Class NOXclass
       ' Outputs are reset first so that a failed reply returns zero and empty values.
       unitNo = 0
       cardCode = ""
+      rawCode = ""
       siteCode = 0
 
       PCIF_xAutoCRDcode = lorvitorAsc((Mid(resultString, 2, 1)))

@@ -511,7 +511,7 @@ Partial Public Class NOXclass
                 sw.Write(whichString)
             End If
         Catch ex As Exception
-
+            Throw
         Finally
             If sw IsNot Nothing Then
                 sw.Flush() : sw.Close()
@@ -531,7 +531,7 @@ Partial Public Class NOXclass
             sw = New StreamWriter(fs, Encoding.UTF8)
             sw.Write(whichString) : sw.Flush()
         Catch ex As Exception
-
+            Throw
         Finally
             If sw IsNot Nothing Then
                 sw.Flush() : sw.Close()

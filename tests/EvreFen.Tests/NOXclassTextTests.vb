@@ -104,6 +104,12 @@ Public Class NOXclassTextTests
         Assert.True(nox.IsIpv4AddressEqual("127.000.000.001", "127.0.0.1"))
         Assert.Equal("127.0.0.1", nox.GetRealIP("127.000.000.001"))
         Assert.Equal("localhost", nox.GetRealIP("localhost"))
+        Assert.True(nox.IsDate("29.02.2024"))
+        Assert.False(nox.IsDate("ab.12.2024"))
+        ' Positions are 1-based and the last one is read; only a position past the end sets endflag.
+        Dim endflag As Boolean
+        Assert.Equal("ABC|False", nox.MakeStringFromArrayChr(New Byte() {65, 66, 67}, 1, 3, endflag) & "|" & endflag)
+        Assert.Equal("BC|True", nox.MakeStringFromArrayChr(New Byte() {65, 66, 67}, 2, 4, endflag) & "|" & endflag)
 
         Dim recs() As Rec = {New Rec With {.Name = "Door", .State = 1}, New Rec With {.Name = "Gate", .State = 0}}
         Assert.Equal("0:[Number]=0" & vbCrLf & "0:[Name]=Door" & vbCrLf & "1:[Number]=1" & vbCrLf & "1:[Name]=Gate" & vbCrLf,
