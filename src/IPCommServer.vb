@@ -264,6 +264,8 @@ Public Class IPCommServer
     '********************************************
     Public Sub Dispose()
         Dim idx As Int32
+        ' Stops the listener, the timer and the client threads first.
+        CloseAll()
         For idx = 0 To UBound(myConnections)
             If IsNothing(myConnections(idx).mySocket) = False Then
                 Try
@@ -281,8 +283,7 @@ Public Class IPCommServer
             End If
             myConnections(idx).mySocket = Nothing
         Next
-        ' Dispose stops no thread and no listener. After this line, members that use myConnections
-        ' fail or raise ExceptionError.
+        ' After this line, members that use myConnections fail or raise ExceptionError.
         myConnections = Nothing
     End Sub
     '********************************************
@@ -359,6 +360,9 @@ Public Class IPCommServer
                         End If
                     Next
                     If foundSpot = True Then
+                        ' The ticks are set before the socket, so the idle timer never judges the
+                        ' new client by the previous client's ticks.
+                        myConnections(useIP).LastMessageTicks = CurrentTicks()
                         myConnections(useIP).mySocket = acceptedTCPclient
                         arr = myConnections(useIP).mySocket.Client.RemoteEndPoint
                         ipstring = arr.Address.ToString
@@ -369,8 +373,7 @@ Public Class IPCommServer
                         RaiseEvent Connection(useIP, myConnections(useIP).ClientAddress)
                         ' This runs only after the Connection handlers return. Until then, no
                         ' other client is accepted and this client's receive thread has not
-                        ' started. A reused slot still holds the previous client's ticks until
-                        ' this line.
+                        ' started.
                         myConnections(useIP).LastMessageTicks = CurrentTicks()
                         myConnections(useIP).ClientThread = New System.Threading.Thread(AddressOf CreateClientThread)
                         ' The hash code is stored before Start, because CreateClientThread finds
@@ -378,6 +381,7 @@ Public Class IPCommServer
                         myConnections(useIP).ThreadHashCode = myConnections(useIP).ClientThread.GetHashCode()
                         myConnections(useIP).ClientThread.Start()
                     Else
+                        acceptedTCPclient.Close()
                         RaiseEvent ConnectionFailed("No more connections available")
                     End If
 
@@ -431,9 +435,8 @@ Public Class IPCommServer
                 Dim i As Integer
                 Dim sent As Boolean
                 For i = 0 To UBound(myConnections)
-                    ' ClientAddress stays set after a close, so closed slots can also match.
-                    ' DoSend skips them because their socket is Nothing.
-                    If myConnections(i).ClientAddress = IPaddress Then
+                    ' ClientAddress stays set after a close, so only connected slots count.
+                    If myConnections(i).ClientAddress = IPaddress And myConnections(i).isConnected Then
                         Me.DoSend(i, StringToSend)
                         sent = True
                     End If
@@ -512,6 +515,7 @@ Public Class IPCommServer
             If myConnections(WhichConnection).mySocket.Client.Connected Then
                 myConnections(WhichConnection).mySocket.GetStream.Write(byteArray, 0, byteArray.Length)
                 myConnections(WhichConnection).mySocket.GetStream.Flush()
+                myConnections(WhichConnection).LastMessageTicks = Me.CurrentTicks
             End If
 
         Catch e As Exception
@@ -584,11 +588,14 @@ Public Class IPCommServer
             ' Receive call can return.
             Dim byteArray(2048) As Byte
             Dim count As Int32
+            ' The thread reads only the socket it was started for; the idle timer may give the slot
+            ' to a new client before this thread ends.
+            Dim ownSocket As TcpClient = myConnections(ConnKy).mySocket
             While DoCloseAll = False
                 Try
                     RaiseEvent LogMessage("Begin Receive")
                     Try
-                        count = myConnections(ConnKy).mySocket.Client.Receive(byteArray, byteArray.Length, SocketFlags.None)
+                        count = ownSocket.Client.Receive(byteArray, byteArray.Length, SocketFlags.None)
                     Catch ex As Exception
                         count = 0
                     End Try
@@ -629,9 +636,11 @@ Public Class IPCommServer
             End While
             RaiseEvent LogMessage("Receive Loop Exit")
             ' The event is raised here, and CloseSocket then closes without raising it again. This
-            ' path therefore reports a close once.
-            RaiseEvent ConnectionClosed(ConnKy, myConnections(ConnKy).ClientAddress)
-            CloseSocket(ConnKy)
+            ' path therefore reports a close once, and not for a new client already in the slot.
+            If myConnections(ConnKy).mySocket Is Nothing OrElse myConnections(ConnKy).mySocket Is ownSocket Then
+                RaiseEvent ConnectionClosed(ConnKy, myConnections(ConnKy).ClientAddress)
+                CloseSocket(ConnKy)
+            End If
         Catch e As Exception
             RaiseEvent LogMessage("CreateClientThread Error:" & e.ToString)
             RaiseEvent ExceptionError("CreateClientThread Error:" & e.ToString)

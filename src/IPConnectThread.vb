@@ -263,8 +263,8 @@ Public Class IPConnectThread
                 ipEndPoint = New IPEndPoint(IPAddress.Parse(realIPAddress), mySession.Port)
             Else
                 Dim ipHostEntry As IPHostEntry = Dns.GetHostEntry(mySession.IPAddress)
-                ' if nothing or mulitple addresses are in the list, you need to decide what to connect to
-                ipEndPoint = New IPEndPoint(ipHostEntry.AddressList(0), mySession.Port)
+                ' The TcpClient is IPv4, so the first IPv4 address in the list is used.
+                ipEndPoint = New IPEndPoint(Array.Find(ipHostEntry.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork), mySession.Port)
             End If
 
         Catch ex As Exception

@@ -2,10 +2,10 @@ Partial Public Class PCIFComm
 
     Public Sub New()
         ' These limits are process-wide, so they apply to every thread-pool user in the host
-        ' application, not just this bridge. The Boolean results of both calls are ignored, so a
-        ' rejected value goes unreported.
-        System.Threading.ThreadPool.SetMinThreads(10000, 10000)
+        ' application, not just this bridge. The maximum is raised first, since a minimum above the
+        ' maximum is rejected. The Boolean results of both calls are ignored.
         System.Threading.ThreadPool.SetMaxThreads(32768, 32768)
+        System.Threading.ThreadPool.SetMinThreads(10000, 10000)
     End Sub
 
     Public Event PCIfSystemStatusResponse1 As PCIfSystemStatusResponse1EventHandler
@@ -191,16 +191,17 @@ Partial Public Class PCIFComm
     End Function
 
     Public Function SendBytes(ByVal connectionID As Integer, ByRef bytesToSend As Byte()) As Boolean
-        ' The result is True on every path, including no connection and a caught exception, so it
-        ' does not show whether the bytes went out.
+        ' True means the bytes were handed to a connected session; no connection, or a caught
+        ' exception, gives False.
         Try
             If myIPClient.IsConnected(connectionID) Then
                 myIPClient.SendBytes(connectionID, bytesToSend, PROTOCOL_TYPE.UNDEFINED, 0, False)
+                Return True
             End If
         Catch ex As Exception
             If myIsDebugging Then SendLogMessage(connectionID, "PCIf Send Error:" & ex.ToString)
         End Try
-        Return True
+        Return False
     End Function
 
     ''' <summary>
@@ -212,15 +213,15 @@ Partial Public Class PCIFComm
     Public Function SendMessage(ByVal messageToSend As IPMessage, Optional ByVal waitUntilBufferEmpty As Boolean = False) As IIPProtocol.IPPROTOCOL_STATUS_CODE
         Try
             ' A missing session is the only case reported as SESSION_MISSING. If messageToSend
-            ' itself is Nothing, the exception is caught and the result is FRAME_OK.
+            ' itself is Nothing, the exception is caught and the result is SESSION_INVALID.
             If IsNothing(messageToSend.Session) Then Return IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_MISSING
-            ' When the session is not connected, nothing is sent and FRAME_OK is still returned.
+            ' When the session is not connected, nothing is sent and SESSION_INVALID is returned.
             If myIPClient.IsConnected(messageToSend.Session.ID) Then Return myIPClient.SendMessage(messageToSend, waitUntilBufferEmpty)
         Catch ex As Exception
             ' Logged under connection 0 because the session may be unavailable at this point.
             If myIsDebugging Then SendLogMessage(0, "PCIf Send Error:" & ex.ToString)
         End Try
-        Return IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK
+        Return IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_INVALID
     End Function
 
     ''' <summary>

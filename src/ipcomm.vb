@@ -582,9 +582,8 @@ Public Class IPcomm
                 Else
                     'do an IP lookup to get the actual IP address.
                     hostEntry = Dns.GetHostEntry(ConnectionAddress)
-                    ' Only the first resolved address is used, and the socket below is
-                    ' InterNetwork (IPv4), so this address must be IPv4 for Connect to work.
-                    lep = New IPEndPoint(hostEntry.AddressList(0), myConnections(ConnectionID).Port)
+                    ' The socket below is InterNetwork (IPv4), so the first IPv4 address is used.
+                    lep = New IPEndPoint(Array.Find(hostEntry.AddressList, Function(a) a.AddressFamily = AddressFamily.InterNetwork), myConnections(ConnectionID).Port)
                 End If
                 'Now let's do the connect
                 myConnections(ConnectionID).mySocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)

@@ -140,6 +140,12 @@ Public Class IPcommTests
         Dim c = NewClient("C", False)
         s.Timeout = 1
         Connect(c, "C", s)
+        ' Sending counts as traffic: the connection stays while the server sends.
+        For i As Integer = 1 To 10
+            Assert.True(s.Send(0, "keep"))
+            Thread.Sleep(300)
+        Next
+        Assert.Equal(0, Count("S closed"))
         Assert.True(Saw("S closed 127.0.0.1", 1, 10000))
         Assert.True(Saw("C closed 0"))
         Assert.Equal(0, s.CurrentConnections)
@@ -157,6 +163,10 @@ Public Class IPcommTests
         Assert.True(s.SendToIPaddress("127.0.0.1", "hello"))
         Assert.True(Saw("A text hello"))
         Assert.True(Saw("B text hello"))
+        ' Both slots are taken: the server closes a third client at once.
+        Dim x = NewClient("X", False)
+        Assert.True(x.ConnectToHost("127.0.0.1", s.Port, 1, 1, -1))
+        Assert.True(Saw("X closed 0"))
         ' A closed connection keeps its address but is skipped.
         Assert.True(a.CloseSocket(0))
         Assert.True(Saw("S closed"))

@@ -199,6 +199,13 @@ Public Class PCIFCommTests
         Assert.Equal({Ev("PCIfTerminalMessage", CONN, 0, "Hello")}, Fire(166, "Hello"))
         ' An unknown code raises only IPCommandReceived.
         Assert.Empty(Fire(250, "x"))
+
+        ' After a disconnect, bytes and messages for the connection are reported as not sent.
+        Dim message As New IPMessage(New IPMessageParams(PROTOCOL_TYPE.RAW, False, 0)) With {.Session = CType(server.IPSessions.Item(CStr(serverConn)), IPSession)}
+        pc.Disconnect(CONN)
+        WaitFor(Ev("IPConnectionClosed", CONN))
+        Assert.False(pc.SendBytes(CONN, New Byte() {1}))
+        Assert.Equal(IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_INVALID, pc.SendMessage(message))
     End Sub
 
     <Fact>
