@@ -133,8 +133,6 @@ Public Class FileIO
          fs = New FileStream(fileName & ".temp", FileMode.Create, FileAccess.Write, FileShare.Write)
          bw = New BinaryWriter(fs)
          bw.Write(whichBytes)
-      Catch ex As System.Exception
-         Throw
       Finally
          If bw IsNot Nothing Then
             bw.Flush()
@@ -169,8 +167,6 @@ Public Class FileIO
          fs = New FileStream(fileName, FileMode.Create, FileAccess.Write, FileShare.Write)
          bw = New BinaryWriter(fs)
          bw.Write(whichBytes)
-      Catch ex As System.Exception
-         Throw
       Finally
          If bw IsNot Nothing Then
             bw.Flush()

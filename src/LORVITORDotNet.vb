@@ -249,21 +249,16 @@ Public Class IPSecureStream
 		' leaves 400. Raises when a send writes nothing or fails.
 		While (count > 0)
 
-			Try
-				bytesWritten = mySocket.Send(buffer, offset, count, SocketFlags.None)
+			bytesWritten = mySocket.Send(buffer, offset, count, SocketFlags.None)
 
-				If bytesWritten < 1 Then
-					Throw New IOException("Secure Stream Write sent no bytes.")
+			If bytesWritten < 1 Then
+				Throw New IOException("Secure Stream Write sent no bytes.")
 
-				End If
+			End If
 
-				offset += bytesWritten
-				count -= bytesWritten
+			offset += bytesWritten
+			count -= bytesWritten
 
-			Catch ex As Exception
-				Throw
-
-			End Try
 		End While
 
 	End Sub

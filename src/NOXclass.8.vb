@@ -510,8 +510,6 @@ Partial Public Class NOXclass
             Else
                 sw.Write(whichString)
             End If
-        Catch ex As Exception
-            Throw
         Finally
             If sw IsNot Nothing Then
                 sw.Flush() : sw.Close()
@@ -530,8 +528,6 @@ Partial Public Class NOXclass
             fs = New FileStream(fileName, FileMode.Append, FileAccess.Write, FileShare.Write)
             sw = New StreamWriter(fs, Encoding.UTF8)
             sw.Write(whichString) : sw.Flush()
-        Catch ex As Exception
-            Throw
         Finally
             If sw IsNot Nothing Then
                 sw.Flush() : sw.Close()
