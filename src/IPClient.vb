@@ -1092,7 +1092,7 @@ Imports Rebex.Security.Certificates
             End If
 
             If Not IsNothing(myWatchDog) And Not IsNothing(myWatchDog) Then
-                If CType(myWatchDog.ThreadState, Integer) >= 1 Then
+                If myWatchDog.ThreadState >= THREAD_STATE.THREAD_STARTED Then
 
                     ' After RequestStop, the loop below polls the watchdog state every 100 ms
                     ' until it reaches THREAD_ENDED or a later value.
@@ -1104,7 +1104,7 @@ Imports Rebex.Security.Certificates
 
                     ' Relies on THREAD_STATE being ordered so that every running state is below
                     ' THREAD_ENDED. Reordering that enum changes when this loop ends.
-                    While (CType(myWatchDog.ThreadState, Integer) < THREAD_STATE.THREAD_ENDED)
+                    While (myWatchDog.ThreadState < THREAD_STATE.THREAD_ENDED)
                         Thread.Sleep(100)
                         ' One log event is raised per 100 ms poll, so a full timeout produces
                         ' roughly 50 to 60 of these messages.
@@ -1286,16 +1286,16 @@ Imports Rebex.Security.Certificates
             ' Runs under the session list lock so that two callers cannot get the same ID between
             ' the increment and the Contains check.
             myNextSessionID = myNextSessionID + 1
-            If myNextSessionID > 200 Then
+            If myNextSessionID > MAX_SESSION_ID Then
                 myNextSessionID = 1
             End If
             While mySessions.Contains(CStr(myNextSessionID))
                 myNextSessionID = myNextSessionID + 1
-                If myNextSessionID > 200 Then
+                If myNextSessionID > MAX_SESSION_ID Then
                     myNextSessionID = 1
                 End If
                 sessionIDOverflows = sessionIDOverflows + 1
-                If sessionIDOverflows > 200 Then
+                If sessionIDOverflows > MAX_SESSION_ID Then
                     EventLogMessage(0, "GetNextSessionID: no more sessionID available! abort")
                     Return 0
                 End If

@@ -264,8 +264,7 @@ Partial Public Class IPServer
                     Thread.Sleep(1)
                 End While
             End If
-            ' This is logged only when the debug type is above 1.
-            If myDebugType > 1 Then
+            If myDebugType > DEBUG_TYPE.DEBUG_DEFAULT Then
                 EventLogMessage(0, "Thread ended: Listen for connections")
             End If
             CloseAllSessions()
@@ -922,19 +921,19 @@ Partial Public Class IPServer
         Dim indx As Integer
         SyncLock mySessions.SyncRoot
             myNextSessionID += 1
-            If myNextSessionID > 200 Then
+            If myNextSessionID > MAX_SESSION_ID Then
                 myNextSessionID = 1
             End If
             indx = 0
             While mySessions.Contains(myNextSessionID)
                 myNextSessionID += 1
-                If myNextSessionID > 200 Then
+                If myNextSessionID > MAX_SESSION_ID Then
                     myNextSessionID = 1
                 End If
                 indx += 1
                 ' indx counts the extra probes after the first pick; once it passes 200, all 200
                 ' IDs have been found in use.
-                If indx > 200 Then
+                If indx > MAX_SESSION_ID Then
                     EventLogMessage(0, "GetNextSessionID: no more sessionID available! abort")
                     Return 0
                 End If
