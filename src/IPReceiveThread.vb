@@ -297,7 +297,7 @@ Public Class IPReceiveThread
                                             End If
 
                                             If mySession.AcceptUpgradeConnection Then
-                                                If decrBytes(0) = 225 And decrBytes.Length = 2 Then
+                                                If decrBytes(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE And decrBytes.Length = 2 Then
                                                     'set client requested security Level
                                                     mySession.SetRequestedUpgradeSecurityLevel(CType((decrBytes(1) - 64), SECURITY_LEVEL))
                                                     mySession.UpgradeConnection()
@@ -375,7 +375,7 @@ Public Class IPReceiveThread
                                             End If
 
                                             If mySession.AcceptUpgradeConnection Then
-                                                If decrBytes(0) = 225 And decrBytes.Length = 2 Then
+                                                If decrBytes(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE And decrBytes.Length = 2 Then
                                                     'set client requested security Level
                                                     mySession.SetRequestedUpgradeSecurityLevel(CType((decrBytes(1) - 64), SECURITY_LEVEL))
                                                     mySession.UpgradeConnection()
@@ -495,7 +495,7 @@ Public Class IPReceiveThread
 
                                                 End If
 
-                                                If tmpArray(0) = 225 Then
+                                                If tmpArray(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE Then
                                                     'used for connection setup
                                                 ElseIf isRandomDataTick Then
                                                     'no random receive
