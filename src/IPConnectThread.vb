@@ -107,8 +107,7 @@ Public Class IPConnectThread
                     End If
                     mySession.TLSSocket = mySession.SecureStream.Connect(GetIPEndPoint)
 
-                    ' 10061 is the Winsock code for a refused connection.
-                    If mySession.SecureStream.LastError() = 10061 Then
+                    If mySession.SecureStream.LastError() = SocketError.ConnectionRefused Then
                         myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.CONNECTION_CLOSED_BY_REMOTE)
                     End If
 

@@ -126,12 +126,12 @@ Public Class IPSecureStream
 			End If
 
 			mySocket.Parameters.Certificate = myIPCertificateVerifier.GetCertificateChain()
-			mySocket.Parameters.CertificateVerifier = DirectCast(myIPCertificateVerifier, ICertificateVerifier)
+			mySocket.Parameters.CertificateVerifier = myIPCertificateVerifier
 
 			' The session ID goes in as a decimal string, e.g. 42 becomes "42".
 			mySocket.Parameters.CommonName = CStr(mySessionID)
 
-			mySocket.Parameters.Version = CType(8, TlsVersion)
+			mySocket.Parameters.Version = TlsVersion.TLS12
 			mySocket.Parameters.AllowedSuites = CType(33554432L, TlsCipherSuite)
 
 			' Cleared only when every parameter was set.
@@ -481,7 +481,7 @@ Public Class IPSendThread
 														' Stopping ends the outer loop, after which Send
 														' closes the session.
 														myShouldStop = True
-														If ex.ErrorCode <> 10054 Then
+														If ex.ErrorCode <> SocketError.ConnectionReset Then
 
 															' this exeption is called after this function sets the client disconnect
 															' to exclused false positve exeptions
