@@ -133,7 +133,7 @@ Imports Rebex.Security.Certificates
 
     Public Function Connect(ByVal params As IPParams, Optional ByVal tag1 As String = "", Optional ByVal tag2 As String = "", Optional ByVal connectionID As Integer = -1) As Integer
         Dim thisSession As IPSession = Nothing
-        Dim connection2ID As Integer = -1
+        Dim sessionID As Integer = -1
         Dim restartConnection As Boolean = False
 
         ' If an exception is thrown after an ID was chosen, that ID is still returned, whether or
@@ -152,33 +152,33 @@ Imports Rebex.Security.Certificates
                     StartWatchdog()
                     ' Find a session ID if need be. 
                     If connectionID = -1 Then
-                        connection2ID = Me.NextSessionID
+                        sessionID = Me.NextSessionID
                     Else
-                        connection2ID = connectionID 'Take the given connectionID
+                        sessionID = connectionID 'Take the given connectionID
                         ' A given ID that is already in the list is not an error: the existing
                         ' IPSession object is reused. Only Port, IPAddress and the tags are copied
                         ' onto it. Any other values in the new params are not applied to a reused
                         ' session.
-                        If mySessions.Contains(connection2ID) Then 'This connectionID is wrongly defined
+                        If mySessions.Contains(sessionID) Then 'This connectionID is wrongly defined
                             'but we'll try to reuse that connection.
                             restartConnection = True
-                            thisSession = CType(mySessions.Item(connection2ID), IPSession)
+                            thisSession = CType(mySessions.Item(sessionID), IPSession)
 
                             'Close possible sockets left open
                             ' Connect() may never be called twice on the same Session
                             If thisSession.IsConnected = True Then
                                 EventLogMessage(connectionID, "Connection already established:" & params.Port & ":" & params.IPAddress)
-                                Return connection2ID
+                                Return sessionID
                             End If
                         End If
                     End If
 
                     If Not restartConnection Then
                         ' An IPSession has to be created and added to the session list.
-                        thisSession = New IPSession(Me, connection2ID, params)
+                        thisSession = New IPSession(Me, sessionID, params)
                         ' The session joins the list before Connect is called, so it counts toward
                         ' the limit and holds its ID while still connecting.
-                        mySessions.Add(thisSession, connection2ID)
+                        mySessions.Add(thisSession, sessionID)
                     Else
                         ' Now update time stamps to avoid session timeouts
                         thisSession.ResetTimestamps(Me)
@@ -199,7 +199,7 @@ Imports Rebex.Security.Certificates
             EventExceptionError(connectionID, "ConnectToHostError:" & e.ToString)
         End Try
 
-        Return connection2ID
+        Return sessionID
 
     End Function
 
@@ -457,7 +457,7 @@ Imports Rebex.Security.Certificates
     ''' <summary>
     ''' Function to get a specific property of a Session
     ''' </summary> 
-    '''<param name="key">session1ID to search for</param> 
+    '''<param name="key">connection ID to search for</param> 
     '''<param name="prop">property to get</param> 
     '''<param name="para1">possible needed parameter</param> 
     '''<param name="def">default value to return if the property doesn't exist</param> 
@@ -729,7 +729,7 @@ Imports Rebex.Security.Certificates
         Get
             Dim connected As Boolean
             Dim thisSession As IPSession
-            Dim session As Integer
+            Dim index As Integer
 
             'Default error value
             connected = False
@@ -741,8 +741,8 @@ Imports Rebex.Security.Certificates
                     ' connected.
                     If connectionID = -1 Then
                         ' The loop runs from 1 to Count, so ItemList is indexed from 1 here.
-                        For session = 1 To mySessions.Count
-                            thisSession = CType(mySessions.ItemList(session), IPSession)
+                        For index = 1 To mySessions.Count
+                            thisSession = CType(mySessions.ItemList(index), IPSession)
                             If thisSession IsNot Nothing Then
                                 If thisSession.IsConnected Then
                                     'This session is connected so we can stop the loop and value 
@@ -882,7 +882,6 @@ Imports Rebex.Security.Certificates
     ''' </returns>
     Public Function Send(ByVal connectionID As Integer, ByVal stringToSend As String, Optional ByVal setProtocolType As PROTOCOL_TYPE = PROTOCOL_TYPE.UNDEFINED, Optional ByVal messageDelayMS As Integer = 0, Optional ByVal waitUntilBufferEmpty As Boolean = False) As Integer
         Dim thisSession As IPSession
-        Dim status As Integer
 
         Try
             ' Returns the session's send status. Returns -1 when the ID is not in the list, when
@@ -891,8 +890,7 @@ Imports Rebex.Security.Certificates
             If mySessions.Contains(CStr(connectionID)) Then
                 thisSession = CType(mySessions.Item(connectionID), IPSession)
                 If thisSession IsNot Nothing Then
-                    status = thisSession.Send(stringToSend, setProtocolType, messageDelayMS, waitUntilBufferEmpty)
-                    Return status
+                    Return thisSession.Send(stringToSend, setProtocolType, messageDelayMS, waitUntilBufferEmpty)
                 End If
             End If
         Catch ex As Exception
@@ -1177,11 +1175,7 @@ Imports Rebex.Security.Certificates
 
 
     Protected Sub EventExceptionError(ByVal threadID As THREAD_ID, ByVal err As String) Implements IPThreadDelegate.EventExceptionError
-        Dim myThreadID As Integer
-
-        myThreadID = 0
-
-        RaiseEvent IPExceptionError(myThreadID, err)
+        RaiseEvent IPExceptionError(0, err)
     End Sub
 
     <ComVisible(False)> _
