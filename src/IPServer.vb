@@ -449,7 +449,7 @@ Partial Public Class IPServer
     End Function
 
     Public Function GetValue(ByVal key As String, Optional ByVal connectionID As Integer = -1) As String
-        Dim mydef As String = ""
+        Dim defaultValue As String = ""
         Dim value As String
         Try
             ' Only -1 selects the server-wide values; any other ID, including other negative
@@ -467,7 +467,7 @@ Partial Public Class IPServer
         Catch ex As Exception
             EventExceptionError(-1, "GetValue Error:" & ex.ToString)
         End Try
-        Return mydef
+        Return defaultValue
     End Function
 
     'this method can be used to check if the listener is 'listening'
@@ -859,7 +859,7 @@ Partial Public Class IPServer
         End Get
     End Property
 
-    Private ReadOnly Property IPServerDelegate_getAltKeyDirection() As IPBlowfish.BLOWFISH_ALTKEY_DIRECTION Implements EvreFen.IPConnectionDelegate.AltKeyDirection
+    Private ReadOnly Property IPConnectionDelegate_AltKeyDirection() As IPBlowfish.BLOWFISH_ALTKEY_DIRECTION Implements EvreFen.IPConnectionDelegate.AltKeyDirection
         Get
             Return myAltKeyDirection
         End Get
@@ -918,22 +918,22 @@ Partial Public Class IPServer
     ''' SyncRoot makes the counter update one caller at a time.
     ''' </summary>
     Public Function NextSessionID() As Integer Implements EvreFen.IPConnectionDelegate.NextSessionID
-        Dim indx As Integer
+        Dim extraProbes As Integer
         SyncLock mySessions.SyncRoot
             myNextSessionID += 1
             If myNextSessionID > MAX_SESSION_ID Then
                 myNextSessionID = 1
             End If
-            indx = 0
+            extraProbes = 0
             While mySessions.Contains(myNextSessionID)
                 myNextSessionID += 1
                 If myNextSessionID > MAX_SESSION_ID Then
                     myNextSessionID = 1
                 End If
-                indx += 1
-                ' indx counts the extra probes after the first pick; once it passes 200, all 200
+                extraProbes += 1
+                ' extraProbes counts the probes after the first pick; once it passes 200, all 200
                 ' IDs have been found in use.
-                If indx > MAX_SESSION_ID Then
+                If extraProbes > MAX_SESSION_ID Then
                     EventLogMessage(0, "GetNextSessionID: no more sessionID available! abort")
                     Return 0
                 End If
