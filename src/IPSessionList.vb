@@ -18,7 +18,7 @@ Public Class IPSessionList
     ''' ids collected so far are still returned.
     ''' </summary>
     Public Function CurrentConnectionIDs() As ArrayList
-        Dim v As ArrayList = New ArrayList()
+        Dim connectionIDs As ArrayList = New ArrayList()
         Dim sess As IPSession
         SyncLock SyncRoot
             Try
@@ -27,7 +27,7 @@ Public Class IPSessionList
                     sess = CType(MyBase.ItemList(i), IPSession)
                     If Not sess Is Nothing Then
                         If sess.IsConnected Then
-                            v.Add(sess.ID)
+                            connectionIDs.Add(sess.ID)
                         End If
                     End If
                 Next
@@ -35,7 +35,7 @@ Public Class IPSessionList
                 ConnectionDelegate.EventExceptionError(-1, "CurrentConnectionIDs Error:" & ex.ToString)
             End Try
         End SyncLock
-        Return v
+        Return connectionIDs
     End Function
 
     ''' <summary>
@@ -166,14 +166,14 @@ Public Class IPSessionList
     ''' UNKWOWN is the fallback for negative or unknown ids and for errors.
     ''' </summary>
     Public Function GetConnectionType(ByVal connectionID As Integer) As CONNECTION_TYPE
-        Dim ct As CONNECTION_TYPE = CONNECTION_TYPE.UNKWOWN
+        Dim connectionType As CONNECTION_TYPE = CONNECTION_TYPE.UNKWOWN
         Try
             If connectionID >= 0 Then
                 SyncLock SyncRoot
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            ct = sess.ConnectionType
+                            connectionType = sess.ConnectionType
                         End If
                     End If
                 End SyncLock
@@ -182,20 +182,20 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "GetConnectionType Error:" & ex.ToString)
         End Try
 
-        Return ct
+        Return connectionType
     End Function
 
     ''' <summary>
     ''' Returns the object reference held by the session, or Nothing when the session is not found.
     ''' </summary>
     Public Function GetCustomObject(ByVal connectionID As Integer) As Object
-        Dim c As Object = Nothing
+        Dim customObject As Object = Nothing
         Try
             SyncLock SyncRoot
                 If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                     Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                     If Not sess Is Nothing Then
-                        c = sess.CustomObject
+                        customObject = sess.CustomObject
                     End If
                 End If
             End SyncLock
@@ -204,7 +204,7 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "GetCustomObject Error:" & ex.ToString)
         End Try
 
-        Return c
+        Return customObject
     End Function
 
     ''' <summary>
@@ -236,14 +236,14 @@ Public Class IPSessionList
     ''' UNDEFINED is returned for negative or unknown ids and for errors.
     ''' </summary>
     Public Function GetProtocolType(ByVal connectionID As Integer) As PROTOCOL_TYPE
-        Dim pt As PROTOCOL_TYPE = PROTOCOL_TYPE.UNDEFINED
+        Dim protocolType As PROTOCOL_TYPE = PROTOCOL_TYPE.UNDEFINED
         Try
             If connectionID >= 0 Then
                 SyncLock SyncRoot
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            pt = sess.ProtocolType
+                            protocolType = sess.ProtocolType
                         End If
                     End If
                 End SyncLock
@@ -252,21 +252,21 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "GetProtocolType Error:" & ex.ToString)
         End Try
 
-        Return pt
+        Return protocolType
     End Function
 
     ''' <summary>
     ''' UNDEFINED is returned for negative or unknown ids and for errors.
     ''' </summary>
     Public Function GetSecurityLevel(ByVal connectionID As Integer) As SECURITY_LEVEL
-        Dim sl As SECURITY_LEVEL = SECURITY_LEVEL.UNDEFINED
+        Dim securityLevel As SECURITY_LEVEL = SECURITY_LEVEL.UNDEFINED
         Try
             If connectionID >= 0 Then
                 SyncLock SyncRoot
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            sl = sess.SecurityLevel
+                            securityLevel = sess.SecurityLevel
                         End If
                     End If
                 End SyncLock
@@ -275,7 +275,7 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "GetSecurityLevel Error:" & ex.ToString)
         End Try
 
-        Return sl
+        Return securityLevel
     End Function
 
     ''' <summary>
@@ -304,7 +304,7 @@ Public Class IPSessionList
     ''' gives "", as does a stored empty value.
     ''' </summary>
     Public Function GetValue(ByVal key As String, Optional ByVal connectionID As Integer = -1) As String
-        Dim v As String = ""
+        Dim value As String = ""
         Try
             If connectionID >= 0 Then
                 SyncLock SyncRoot
@@ -312,7 +312,7 @@ Public Class IPSessionList
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
                             If sess.KeyValues.ContainsKey(key) Then
-                                v = sess.KeyValues.Item(key)
+                                value = sess.KeyValues.Item(key)
                             End If
                         End If
                     End If
@@ -321,11 +321,11 @@ Public Class IPSessionList
         Catch ex As Exception
             ConnectionDelegate.EventExceptionError(-1, "GetValue Error:" & ex.ToString)
         End Try
-        Return v
+        Return value
     End Function
 
     Public Function IsConnected(ByVal connectionID As Integer) As Boolean
-        Dim b As Boolean
+        Dim connected As Boolean
         Try
             ' Only -1 means "any session". Other negative ids go to the single-id branch and
             ' usually give False.
@@ -347,7 +347,7 @@ Public Class IPSessionList
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            b = sess.IsConnected
+                            connected = sess.IsConnected
                         End If
                     End If
                 End SyncLock
@@ -356,14 +356,14 @@ Public Class IPSessionList
             ConnectionDelegate.EventExceptionError(-1, "IsConnected Error:" & ex.ToString)
         End Try
         ' This stays False for an unknown id, a Nothing entry or a caught exception.
-        Return b
+        Return connected
     End Function
 
     ''' <summary>
     ''' -1 asks whether any session is connecting. Any other id checks just that session.
     ''' </summary>
     Public Function IsConnecting(Optional ByVal connectionID As Integer = -1) As Boolean
-        Dim b As Boolean = False
+        Dim connecting As Boolean = False
         Try
             If connectionID = -1 Then
                 SyncLock SyncRoot
@@ -383,7 +383,7 @@ Public Class IPSessionList
                     If MyBase.Contains(connectionID) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            b = sess.IsConnecting
+                            connecting = sess.IsConnecting
                         End If
                     End If
                 End SyncLock
@@ -391,7 +391,7 @@ Public Class IPSessionList
         Catch ex As Exception
             ConnectionDelegate.EventExceptionError(-1, "IsConnecting Error:" & ex.ToString)
         End Try
-        Return b
+        Return connecting
     End Function
 
     ''' <summary>
@@ -399,7 +399,7 @@ Public Class IPSessionList
     ''' matches.
     ''' </summary>
     Public Function IsConnectingTag(ByVal tag1 As String, ByVal tag2 As String) As Boolean
-        Dim b As Boolean = False
+        Dim connecting As Boolean = False
         Try
             SyncLock SyncRoot
                 Dim sess As IPSession = Nothing
@@ -407,7 +407,7 @@ Public Class IPSessionList
                     sess = CType(MyBase.ItemList(i), IPSession)
                     If Not sess Is Nothing Then
                         If sess.Tag1 = tag1 AndAlso sess.Tag2 = tag2 Then
-                            b = sess.IsConnecting
+                            connecting = sess.IsConnecting
                             Exit For
                         End If
                     End If
@@ -416,7 +416,7 @@ Public Class IPSessionList
         Catch ex As Exception
             ConnectionDelegate.EventExceptionError(-1, "IsConnectingTag Error:" & ex.ToString)
         End Try
-        Return b
+        Return connecting
     End Function
 
     ''' <summary>
@@ -501,7 +501,7 @@ redo:
     ''' session matches.
     ''' </summary>
     Public Function IsClosingTag(ByVal tag1 As String, ByVal tag2 As String) As Boolean
-        Dim b As Boolean = False
+        Dim closing As Boolean = False
         Try
             SyncLock SyncRoot
                 Dim sess As IPSession = Nothing
@@ -509,7 +509,7 @@ redo:
                     sess = CType(MyBase.ItemList(i), IPSession)
                     If Not sess Is Nothing Then
                         If sess.Tag1 = tag1 AndAlso sess.Tag2 = tag2 Then
-                            b = sess.IsClosing
+                            closing = sess.IsClosing
                             Exit For
                         End If
                     End If
@@ -518,7 +518,7 @@ redo:
         Catch ex As Exception
             ConnectionDelegate.EventExceptionError(-1, "IsClosingTag Error:" & ex.ToString)
         End Try
-        Return b
+        Return closing
     End Function
 
     ''' <summary>
@@ -526,7 +526,7 @@ redo:
     ''' disconnected.
     ''' </summary>
     Public Function IsDisconnected(Optional ByVal connectionID As Integer = -1) As Boolean
-        Dim b As Boolean = True
+        Dim disconnected As Boolean = True
         Try
             If connectionID = -1 Then
                 SyncLock SyncRoot
@@ -537,7 +537,7 @@ redo:
                             ' Or, not OrElse, so all three state properties are read for every
                             ' session. Any one of them being True means not disconnected.
                             If sess.IsConnecting Or sess.IsConnected Or sess.IsClosing Then
-                                b = False
+                                disconnected = False
                                 Exit For
                             End If
                         End If
@@ -549,7 +549,7 @@ redo:
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
                             If sess.IsConnecting Or sess.IsConnected Or sess.IsClosing Then
-                                b = False
+                                disconnected = False
                             End If
                         End If
                     End If
@@ -558,7 +558,7 @@ redo:
         Catch ex As Exception
             ConnectionDelegate.EventExceptionError(-1, "IsDisconnected Error:" & ex.ToString)
         End Try
-        Return b
+        Return disconnected
     End Function
 
     ''' <summary>
@@ -768,13 +768,13 @@ redo:
     ''' </summary>
     Public Property Tag1(ByVal connectionID As Integer) As String
         Get
-            Dim v As String = ""
+            Dim tag As String = ""
             Try
                 SyncLock SyncRoot
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            v = sess.Tag1
+                            tag = sess.Tag1
                         End If
                     End If
                 End SyncLock
@@ -782,7 +782,7 @@ redo:
                 ConnectionDelegate.EventExceptionError(-1, "Get Tag1 Error:" & ex.ToString)
             End Try
 
-            Return v
+            Return tag
         End Get
         Set(ByVal value As String)
             Try
@@ -806,13 +806,13 @@ redo:
     ''' </summary>
     Public Property Tag2(ByVal connectionID As Integer) As String
         Get
-            Dim v As String = ""
+            Dim tag As String = ""
             Try
                 SyncLock SyncRoot
                     If MyBase.Contains(connectionID) AndAlso Not IsNothing(MyBase.Item(connectionID)) Then
                         Dim sess As IPSession = CType(MyBase.Item(connectionID), IPSession)
                         If Not sess Is Nothing Then
-                            v = sess.Tag2
+                            tag = sess.Tag2
                         End If
                     End If
                 End SyncLock
@@ -820,7 +820,7 @@ redo:
                 ConnectionDelegate.EventExceptionError(-1, "Get Tag2 Error:" & ex.ToString)
             End Try
 
-            Return v
+            Return tag
         End Get
         Set(ByVal value As String)
             Try
