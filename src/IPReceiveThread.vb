@@ -92,8 +92,8 @@ Public Class IPReceiveThread
             If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "Thread started: Receive")
             End If
-            Dim mySoc As New StateObject
-            SetupReceive(mySoc)
+            Dim receiveState As New StateObject
+            SetupReceive(receiveState)
             Return
         Catch ex As Exception
             myIPConnectionDelegate.EventExceptionError(mySession.ID, "Receive Thread Exeption:" + ex.ToString())
@@ -137,22 +137,22 @@ Public Class IPReceiveThread
     End Function
     Private Sub Read_Callback(ByVal ar As IAsyncResult)
         Try
-            Dim mySoc As StateObject = CType(ar.AsyncState, StateObject)
+            Dim receiveState As StateObject = CType(ar.AsyncState, StateObject)
             Dim bytesReceived As Integer
             If myShouldStop Then Return
-            If Not IsNothing(mySoc.TLSSocket) Then
-                If mySoc.TLSSocket.Connected Then
+            If Not IsNothing(receiveState.TLSSocket) Then
+                If receiveState.TLSSocket.Connected Then
                     Try
-                        bytesReceived = mySoc.TLSSocket.EndReceive(ar)
+                        bytesReceived = receiveState.TLSSocket.EndReceive(ar)
                     Catch ex As Exception
                     End Try
 
                 End If
             Else
-                If Not IsNothing(mySoc.Socket) Then
-                    If mySoc.Socket.Connected Then
+                If Not IsNothing(receiveState.Socket) Then
+                    If receiveState.Socket.Connected Then
                         Try
-                            bytesReceived = mySoc.Socket.EndReceive(ar)
+                            bytesReceived = receiveState.Socket.EndReceive(ar)
                         Catch ex As Exception
                         End Try
 
@@ -188,8 +188,8 @@ Public Class IPReceiveThread
                 End If
                 mySession.TimeStampLastResponse = myIPConnectionDelegate.IPSystemTime.Ticks
 
-                ProcessData(mySoc.Buffer, bytesReceived)
-                SetupReceive(mySoc)
+                ProcessData(receiveState.Buffer, bytesReceived)
+                SetupReceive(receiveState)
             End If
 
         Catch ex As Exception
@@ -219,12 +219,12 @@ Public Class IPReceiveThread
     End Sub
     'we have to buffer the bytes as we do not know if wee have a complete message or only a part
     Private Sub ProcessData(bytes() As Byte, bytesReceived As Integer)
-        Dim myProcessRawBytes As Boolean = True 'processing of raw bytes is complete (loop closed when true)
+        Dim processRawBytes As Boolean = True 'bytes are left to process (the loop runs while true)
         Dim decrBytes() As Byte
-        Dim crc16 As Integer, msgLenRaw As Byte
+        Dim crc16 As Integer, expectedCounter As Byte
         Dim frameEnd As Integer = -1, msgLen As Integer = 0
-        Dim rawByteLen As Integer = 0, wait As Boolean, tmpArray() As Byte = Nothing, useAltKey As Boolean
-        Dim myIPMessage As IPMessage
+        Dim rawByteLen As Integer = 0, wait As Boolean, payload() As Byte = Nothing, useAltKey As Boolean
+        Dim message As IPMessage
         Dim ipMessageParams As IPMessageParams
         Try
             Dim oldBufferLen As Integer = myReceiveBuffer.Length
@@ -240,19 +240,19 @@ Public Class IPReceiveThread
 
             'check if buffer starts with valid start char
             If Not (myReceiveBuffer(0) = mySession.ProtocolFrameStartChr) And Not (mySession.ProtocolType = PROTOCOL_TYPE.RAW) And Not (mySession.ProtocolType = PROTOCOL_TYPE.CUSTOM) Then
-                myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
+                processRawBytes = RemoveBytesUntilNewPackage(-1)
             End If
 
 
-            If myProcessRawBytes And (mySession.ProtocolType = PROTOCOL_TYPE.V1 Or mySession.ProtocolType = PROTOCOL_TYPE.V2) Then
+            If processRawBytes And (mySession.ProtocolType = PROTOCOL_TYPE.V1 Or mySession.ProtocolType = PROTOCOL_TYPE.V2) Then
                 useAltKey = myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.BOTH Or myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.DECRYPTING
             End If
             ipMessageParams = New IPMessageParams(mySession.ProtocolType, mySession.ReceiveByteArray, mySession.RandomDataTicks)
             ipMessageParams.MessageDelegate = Me
             ipMessageParams.Session = mySession
-            Do While myProcessRawBytes And Not mySession.IsClosing
+            Do While processRawBytes And Not mySession.IsClosing
 
-                myProcessRawBytes = False
+                processRawBytes = False
 
 
                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
@@ -278,13 +278,13 @@ Public Class IPReceiveThread
                                     Try
 
                                         rawByteLen = frameEnd - 1
-                                        ReDim tmpArray(rawByteLen - 1)
-                                        Array.Copy(myReceiveBuffer, 1, tmpArray, 0, rawByteLen)
+                                        ReDim payload(rawByteLen - 1)
+                                        Array.Copy(myReceiveBuffer, 1, payload, 0, rawByteLen)
 
                                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 decrypt message")
                                         End If
-                                        decrBytes = IPBlowfish.DecryptBytes(tmpArray, useAltKey, True)
+                                        decrBytes = IPBlowfish.DecryptBytes(payload, useAltKey, True)
                                         If decrBytes.Length > 0 And Not mySession.IsClosing Then
                                             Dim byteLogLen As Integer
                                             If decrBytes.Length > 200 Then
@@ -307,19 +307,19 @@ Public Class IPReceiveThread
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
-                                                        myIPMessage = New IPMessage(ipMessageParams)
-                                                        myIPMessage.AddBytes(decrBytes)
+                                                        message = New IPMessage(ipMessageParams)
+                                                        message.AddBytes(decrBytes)
 
-                                                        PushReceivedData(myIPMessage, True)
+                                                        PushReceivedData(message, True)
                                                     End If
                                                 End If
                                             Else
                                                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 message length:" + CStr(decrBytes.Length))
                                                 End If
-                                                myIPMessage = New IPMessage(ipMessageParams)
-                                                myIPMessage.AddBytes(decrBytes)
-                                                PushReceivedData(myIPMessage, False)
+                                                message = New IPMessage(ipMessageParams)
+                                                message.AddBytes(decrBytes)
+                                                PushReceivedData(message, False)
                                             End If
 
                                         End If
@@ -329,8 +329,8 @@ Public Class IPReceiveThread
                                     'clean up buffer
 
 
-                                    myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
-                                    'myProcessRawBytes is true if bytes are left in buffer - frame end is end of this packages and the starting 2 chars 
+                                    processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
+                                    'processRawBytes is true if bytes are left in buffer - frame end is end of this packages and the starting 2 chars 
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -361,13 +361,13 @@ Public Class IPReceiveThread
 
                                     Try
                                         rawByteLen = msgLen - 5
-                                        ReDim tmpArray(rawByteLen - 1)
-                                        Array.Copy(myReceiveBuffer, 5, tmpArray, 0, rawByteLen)
+                                        ReDim payload(rawByteLen - 1)
+                                        Array.Copy(myReceiveBuffer, 5, payload, 0, rawByteLen)
 
                                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 decrypt message")
                                         End If
-                                        decrBytes = IPBlowfish.DecryptBytes(tmpArray, useAltKey, False)
+                                        decrBytes = IPBlowfish.DecryptBytes(payload, useAltKey, False)
                                         If decrBytes.Length > 0 And Not mySession.IsClosing Then
 
                                             If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
@@ -385,19 +385,19 @@ Public Class IPReceiveThread
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
-                                                        myIPMessage = New IPMessage(ipMessageParams)
-                                                        myIPMessage.AddBytes(decrBytes)
+                                                        message = New IPMessage(ipMessageParams)
+                                                        message.AddBytes(decrBytes)
 
-                                                        PushReceivedData(myIPMessage, True)
+                                                        PushReceivedData(message, True)
                                                     End If
                                                 End If
                                             Else
                                                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 message length:" + CStr(decrBytes.Length))
                                                 End If
-                                                myIPMessage = New IPMessage(ipMessageParams)
-                                                myIPMessage.AddBytes(decrBytes)
-                                                PushReceivedData(myIPMessage, False)
+                                                message = New IPMessage(ipMessageParams)
+                                                message.AddBytes(decrBytes)
+                                                PushReceivedData(message, False)
                                             End If
 
                                         End If
@@ -405,7 +405,7 @@ Public Class IPReceiveThread
                                         myIPConnectionDelegate.EventExceptionError(mySession.ID, "Exception decrypting V2:" + ex.ToString())
                                     End Try
 
-                                    myProcessRawBytes = RemoveBytesUntilNewPackage(msgLen)
+                                    processRawBytes = RemoveBytesUntilNewPackage(msgLen)
 
                                     wait = False
 
@@ -427,7 +427,7 @@ Public Class IPReceiveThread
                                 End If
                                 If msgLen > 16777216 And ipMessageParams.ProtocolType = PROTOCOL_TYPE.V2 Then
                                     'remove everything until next start chr
-                                    myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
+                                    processRawBytes = RemoveBytesUntilNewPackage(-1)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -451,7 +451,7 @@ Public Class IPReceiveThread
                                 Dim v3Len As Long = (CLng(myReceiveBuffer(1)) * 256 * 256 * 256) + (CLng(myReceiveBuffer(2)) * 256 * 256) + (CLng(myReceiveBuffer(3)) * 256) + CLng(myReceiveBuffer(4))
                                 If v3Len > 16777216 Then
                                     'remove everything until next start chr
-                                    myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
+                                    processRawBytes = RemoveBytesUntilNewPackage(-1)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -461,32 +461,32 @@ Public Class IPReceiveThread
                                 If v3Len <= 16777216 AndAlso myReceiveBuffer.Length >= rawByteLen + 10 Then
 
                                     Try
-                                        msgLenRaw = mySession.CounterReceiver
-                                        If msgLenRaw = 255 Then
-                                            msgLenRaw = 1
+                                        expectedCounter = mySession.CounterReceiver
+                                        If expectedCounter = 255 Then
+                                            expectedCounter = 1
                                         Else
-                                            msgLenRaw = CByte(msgLenRaw + 1)
+                                            expectedCounter = CByte(expectedCounter + 1)
                                         End If
 
                                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 Client has records send:" + CStr(myReceiveBuffer(5)) + " received:" + CStr(myReceiveBuffer(6)))
                                         End If
                                         'check counter
-                                        If msgLenRaw = myReceiveBuffer(5) Then
-                                            mySession.CounterReceiver = msgLenRaw
-                                            ReDim tmpArray(rawByteLen - 1)
-                                            Array.Copy(myReceiveBuffer, 7, tmpArray, 0, rawByteLen)
+                                        If expectedCounter = myReceiveBuffer(5) Then
+                                            mySession.CounterReceiver = expectedCounter
+                                            ReDim payload(rawByteLen - 1)
+                                            Array.Copy(myReceiveBuffer, 7, payload, 0, rawByteLen)
 
 
-                                            crc16 = mySession.CRC16(tmpArray)
+                                            crc16 = mySession.CRC16(payload)
                                             If mySession.IsClosing Then
                                                 Exit Try
                                             End If
                                             'check crc
                                             If crc16 = (CInt(myReceiveBuffer(7 + rawByteLen)) * 256) + CInt(myReceiveBuffer(8 + rawByteLen)) Then
                                                 Dim isRandomDataTick As Boolean = False
-                                                If tmpArray.Length >= 5 Then
-                                                    If tmpArray(0) = 68 And tmpArray(1) = 85 And tmpArray(2) = 77 And tmpArray(3) = 77 And tmpArray(4) = 89 Then
+                                                If payload.Length >= 5 Then
+                                                    If payload(0) = 68 And payload(1) = 85 And payload(2) = 77 And payload(3) = 77 And payload(4) = 89 Then
                                                         isRandomDataTick = True
                                                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_STATE Then
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received Random Data")
@@ -495,18 +495,18 @@ Public Class IPReceiveThread
 
                                                 End If
 
-                                                If tmpArray(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE Then
+                                                If payload(0) = PROTOCOL_CMD.UPGRADE_CONNECTION_TYPE Then
                                                     'used for connection setup
                                                 ElseIf isRandomDataTick Then
                                                     'no random receive
 
                                                 Else
                                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
-                                                        myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received " + CStr(tmpArray.Length) + " bytes " + IPMessage.ByteLog(tmpArray, True, 200))
+                                                        myIPConnectionDelegate.EventLogMessage(mySession.ID, "Received " + CStr(payload.Length) + " bytes " + IPMessage.ByteLog(payload, True, 200))
                                                     End If
 
                                                     If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_STATE Then
-                                                        myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 message length:" + CStr(tmpArray.Length))
+                                                        myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 message length:" + CStr(payload.Length))
                                                     End If
 
 
@@ -514,10 +514,10 @@ Public Class IPReceiveThread
                                                         myAutoResetEvent.WaitOne()
 
                                                     End If
-                                                    myIPMessage = New IPMessage(ipMessageParams)
-                                                    myIPMessage.AddBytes(tmpArray)
+                                                    message = New IPMessage(ipMessageParams)
+                                                    message.AddBytes(payload)
 
-                                                    PushReceivedData(myIPMessage, False)
+                                                    PushReceivedData(message, False)
                                                 End If
                                             Else
                                                 myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.WRONG_CRC)
@@ -526,7 +526,7 @@ Public Class IPReceiveThread
                                             End If
                                         Else
                                             If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
-                                                myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 Different counter:" + CStr(msgLenRaw) + " - " + CStr(myReceiveBuffer(5)))
+                                                myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 Different counter:" + CStr(expectedCounter) + " - " + CStr(myReceiveBuffer(5)))
                                             End If
 
                                             myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.WRONG_COUNTER_RECEIVER)
@@ -536,7 +536,7 @@ Public Class IPReceiveThread
                                     Catch ex As Exception
                                         myIPConnectionDelegate.EventExceptionError(mySession.ID, "Exception decrypting V3:" + ex.ToString())
                                     End Try
-                                    myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 10)
+                                    processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 10)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -554,43 +554,43 @@ Public Class IPReceiveThread
                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                         End If
-                        myIPMessage = New IPMessage(ipMessageParams)
-                        myIPMessage.AddBytes(myReceiveBuffer)
+                        message = New IPMessage(ipMessageParams)
+                        message.AddBytes(myReceiveBuffer)
 
-                        PushReceivedData(myIPMessage, False)
-                        myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen)
+                        PushReceivedData(message, False)
+                        processRawBytes = RemoveBytesUntilNewPackage(rawByteLen)
                     Case PROTOCOL_TYPE.RAW_FRAME
                         frameEnd = Array.IndexOf(myReceiveBuffer, CByte(3))
 
                         If frameEnd > 0 Then
                             rawByteLen = frameEnd - 1
-                            ReDim Preserve tmpArray(rawByteLen - 1)
-                            Array.Copy(myReceiveBuffer, 1, tmpArray, 0, rawByteLen)
+                            ReDim Preserve payload(rawByteLen - 1)
+                            Array.Copy(myReceiveBuffer, 1, payload, 0, rawByteLen)
 
                             If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW_FRAME" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 
-                            myIPMessage = New IPMessage(ipMessageParams)
-                            myIPMessage.AddBytes(tmpArray)
+                            message = New IPMessage(ipMessageParams)
+                            message.AddBytes(payload)
 
-                            PushReceivedData(myIPMessage, False)
+                            PushReceivedData(message, False)
 
-                            myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
+                            processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
                         End If
                     Case PROTOCOL_TYPE.CUSTOM
-                        myIPMessage = myCustomProtocol.BytesReceived(myReceiveBuffer, ipMessageParams)
-                        If myIPMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
+                        message = myCustomProtocol.BytesReceived(myReceiveBuffer, ipMessageParams)
+                        If message.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
 
                             If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "<-" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 
-                            PushReceivedData(myIPMessage, False)
-                            myProcessRawBytes = RemoveBytesUntilNewPackage(myIPMessage.Length())
+                            PushReceivedData(message, False)
+                            processRawBytes = RemoveBytesUntilNewPackage(message.Length())
 
                         Else
-                            If myIPMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.CHECKSUM_ERROR Then
+                            If message.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.CHECKSUM_ERROR Then
                                 myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.WRONG_CRC)
                                 mySession.ShouldRemove = True
                             End If
@@ -600,7 +600,7 @@ Public Class IPReceiveThread
                     Case Else
                         myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.UNKNOWN_PROTOCOL_TYPE)
                         'unknown protocol
-                        myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
+                        processRawBytes = RemoveBytesUntilNewPackage(-1)
                 End Select
             Loop
 
