@@ -192,17 +192,17 @@ Public Class IPMessage
                         SetFrameError(IIPProtocol.IPPROTOCOL_STATUS_CODE.SESSION_MISSING, "V3 frame without session")
                         Return
                     End If
-                    Dim n As Integer = myData.Length
+                    Dim dataLength As Integer = myData.Length
                     Dim crc As Integer = mySession.CRC16(myData)
-                    ReDim myFrame(n + 9)
+                    ReDim myFrame(dataLength + 9)
                     myFrame(0) = 2
-                    PutLength(myFrame, 1, n)
+                    PutLength(myFrame, 1, dataLength)
                     myFrame(5) = mySession.CounterSender
                     myFrame(6) = mySession.CounterReceiver
-                    Array.Copy(myData, 0, myFrame, 7, n)
-                    myFrame(7 + n) = CByte((crc >> 8) And &HFF)
-                    myFrame(8 + n) = CByte(crc And &HFF)
-                    myFrame(9 + n) = 3
+                    Array.Copy(myData, 0, myFrame, 7, dataLength)
+                    myFrame(7 + dataLength) = CByte((crc >> 8) And &HFF)
+                    myFrame(8 + dataLength) = CByte(crc And &HFF)
+                    myFrame(9 + dataLength) = 3
 
                 Case Else
                     SetFrameError(IIPProtocol.IPPROTOCOL_STATUS_CODE.PROTOCOL_MISSING, "No frame for protocol type " & CInt(myProtocolType))

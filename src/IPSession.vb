@@ -213,11 +213,11 @@ Partial Public Class IPSession
 			If myIPConnectionDelegate.IPSystemTime.Ticks > RandomDataTicks And RandomDataTicks > 0 Then
 				Dim randomBytes(4) As Byte
 				myRNGCrypto.GetBytes(randomBytes)
-				Dim intZ As UInt32 = BitConverter.ToUInt32(randomBytes, 0)
-				' intZ / 4 is a floating division that CInt rounds. Mod 2048 gives 0 to 2047,
+				Dim randomValue As UInt32 = BitConverter.ToUInt32(randomBytes, 0)
+				' randomValue / 4 is a floating division that CInt rounds. Mod 2048 gives 0 to 2047,
 				' which is then raised to at least 5. For example, seconds = 1234 gives a
 				' 1234-character message and the next send 5 ticks later.
-				Dim seconds As Integer = CInt(intZ / 4) Mod 2048
+				Dim seconds As Integer = CInt(randomValue / 4) Mod 2048
 				If seconds < 5 Then seconds = 5
 
 				' The message length equals seconds: five letters plus seconds - 5 spaces.
@@ -1041,11 +1041,11 @@ Partial Public Class IPSession
 			  &H685E, &H1CE1, &HD68, &H3FF3, &H2E7A, &HE70E, &HF687, &HC41C, &HD595, &HA12A, &HB0A3, &H8238, &H93B1, &H6B46, &H7ACF, &H4854, &H59DD,
 			  &H2D62, &H3CEB, &HE70, &H1FF9, &HF78F, &HE606, &HD49D, &HC514, &HB1AB, &HA022, &H92B9, &H8330, &H7BC7, &H6A4E, &H58D5, &H495C, &H3DE3,
 			  &H2C6A, &H1EF1, &HF78}
-		Dim num As Integer
+		Dim index As Integer
 		Dim item As Byte
-		For num = 0 To buffer.Length - 1
+		For index = 0 To buffer.Length - 1
 			' The low byte of the running CRC XOR the data byte selects the table entry.
-			item = CByte((CRC16 Xor buffer(num)) And &HFF)
+			item = CByte((CRC16 Xor buffer(index)) And &HFF)
 			CRC16 = ((CRC16 >> 8) Xor crcTable(item))
 		Next
 
