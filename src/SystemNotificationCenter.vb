@@ -1,15 +1,15 @@
 Public Class SystemNotificationCenter
 
     ''' <summary>
-    ''' NotificationCenter storage variable
+    ''' Storage of the observer list; used only through myObservers
     ''' </summary>
     ''' <remarks></remarks>
-    Private ReadOnly myArrayList As New ArrayList
+    Private ReadOnly myObserversUnsynchronized As New ArrayList
     ''' <summary>
     ''' List of Notification observers
     ''' </summary>
     ''' <remarks></remarks>
-    Private ReadOnly myNotificationCenter As ArrayList = ArrayList.Synchronized(myArrayList)
+    Private ReadOnly myObservers As ArrayList = ArrayList.Synchronized(myObserversUnsynchronized)
 
     ''' <summary>
     ''' Create new notification center
@@ -24,8 +24,8 @@ Public Class SystemNotificationCenter
     ''' <param name="observer"></param>
     ''' <remarks></remarks>
     Public Sub AddObserver(ByVal observer As SystemNotificationObserver)
-        If Not Me.myNotificationCenter.Contains(observer) Then
-            myNotificationCenter.Add(observer)
+        If Not Me.myObservers.Contains(observer) Then
+            myObservers.Add(observer)
         End If
     End Sub
 
@@ -39,15 +39,15 @@ Public Class SystemNotificationCenter
         Try
             ' Remove delegate by reference
             If Not IsNothing(observer) Then
-                If Me.myNotificationCenter.Contains(observer) Then
-                    myNotificationCenter.Remove(observer)
+                If Me.myObservers.Contains(observer) Then
+                    myObservers.Remove(observer)
                 End If
             ElseIf name.Length > 0 Then
                 ' If delegate reference is nothing remove  by name   
-                Dim objectDelegate As SystemNotificationObserver
-                For Each objectDelegate In Me.myNotificationCenter.ToArray()
-                    If objectDelegate.Name = name Then
-                        myNotificationCenter.Remove(objectDelegate)
+                Dim registeredObserver As SystemNotificationObserver
+                For Each registeredObserver In Me.myObservers.ToArray()
+                    If registeredObserver.Name = name Then
+                        myObservers.Remove(registeredObserver)
                     End If
                 Next
             End If
@@ -61,7 +61,7 @@ Public Class SystemNotificationCenter
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub Clear()
-        myNotificationCenter.Clear()
+        myObservers.Clear()
     End Sub
 
     ''' <summary>
@@ -70,15 +70,15 @@ Public Class SystemNotificationCenter
     ''' <param name="message"></param>
     ''' <remarks></remarks>
     Public Sub PostNotification(ByVal message As SystemNotificationMessage)
-        Dim itm As SystemNotificationObserver
-        For Each itm In Me.myNotificationCenter
-            itm.PostNotification(message)
+        Dim observer As SystemNotificationObserver
+        For Each observer In Me.myObservers
+            observer.PostNotification(message)
         Next
     End Sub
 
     Public ReadOnly Property Count() As Integer
         Get
-            Return Me.myNotificationCenter.Count
+            Return Me.myObservers.Count
         End Get
     End Property
 

@@ -5,12 +5,12 @@ Public Class SystemNotificationObserver
     ''' </summary>
     ''' <remarks></remarks>
     Private ReadOnly myDelegate As ISystemNotification
-    Private ReadOnly myArrayList As New ArrayList
+    Private ReadOnly myMessagesUnsynchronized As New ArrayList
     ''' <summary>
     ''' List of observer notification messages
     ''' </summary>
     ''' <remarks></remarks>
-    Private ReadOnly myMessages As ArrayList = ArrayList.Synchronized(Me.myArrayList)
+    Private ReadOnly myMessages As ArrayList = ArrayList.Synchronized(Me.myMessagesUnsynchronized)
     ''' <summary>
     ''' Notification center observer name. Default is "".
     ''' </summary>
