@@ -349,7 +349,7 @@ Public Class IPSendThread
 	End Property
 
 	Public Sub Send()
-		Dim messagesSend As Integer
+		Dim blockSize As Integer
 		Dim tosleep As Integer
 		Dim blockcount As Integer
 		Dim altKey As Boolean = False
@@ -376,22 +376,22 @@ Public Class IPSendThread
 							' the first.
 							If mySession.SendBlockCount = -1 Then
 								If mySession.SendMessageBuffer.Count > 100 Then
-									messagesSend = 100
+									blockSize = 100
 									If mySession.SendBlockDelay = -1 Then
 										tosleep = 20
 									End If
 								ElseIf mySession.SendMessageBuffer.Count > 50 Then
-									messagesSend = 50
+									blockSize = 50
 									If mySession.SendBlockDelay = -1 Then
 										tosleep = 20
 									End If
 								ElseIf mySession.SendMessageBuffer.Count > 10 Then
-									messagesSend = 10
+									blockSize = 10
 									If mySession.SendBlockDelay = -1 Then
 										tosleep = 10
 									End If
 								Else
-									messagesSend = 5
+									blockSize = 5
 									If mySession.SendBlockDelay = -1 Then
 										tosleep = 10
 									End If
@@ -399,14 +399,14 @@ Public Class IPSendThread
 							Else
 								' A SendBlockCount of 0 makes the check below never true, so
 								' the whole queue goes out in one block.
-								messagesSend = mySession.SendBlockCount
+								blockSize = mySession.SendBlockCount
 								If mySession.SendBlockDelay >= 0 Then
 									tosleep = mySession.SendBlockDelay
 								End If
 							End If
 
 							' Drains until the queue is empty, the session starts closing, a
-							' stop is requested, or one block of messagesSend messages has
+							' stop is requested, or one block of blockSize messages has
 							' gone out.
 							Do While mySession.SendMessageBuffer.Count > 0 AndAlso Not mySession.IsClosing AndAlso Not myShouldStop
 								If myIPConnectionDelegate.DebugType > DEBUG_TYPE.DEBUG_OFF Then
@@ -522,9 +522,9 @@ Public Class IPSendThread
 								Thread.CurrentThread.Priority = ThreadPriority.Normal
 
 								blockcount = blockcount + 1
-								' Only a positive messagesSend limits the block; 0 or negative
+								' Only a positive blockSize limits the block; 0 or negative
 								' sends until the queue is empty.
-								If messagesSend > 0 And blockcount = messagesSend Then
+								If blockSize > 0 And blockcount = blockSize Then
 									Exit Do
 								End If
 
