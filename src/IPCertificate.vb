@@ -141,7 +141,7 @@ Public Class IPCertificate
         Else
             Try
                 myDERCertStream = New MemoryStream(LoadCertificate())
-                myDERPKStream = New MemoryStream(LoaderPrivateKey())
+                myDERPKStream = New MemoryStream(LoadPrivateKey())
                 myCertificate = Certificate.LoadDerWithKey(myDERCertStream, myDERPKStream, "")
                 myCertificateChain = Rebex.Security.Certificates.CertificateChain.BuildFrom(myCertificate)
             Catch ex As Exception
@@ -159,7 +159,7 @@ Public Class IPCertificate
         Return Convert.FromBase64String(PEM_CERTIFICATE_BASE64_1)
     End Function
 
-    Private Shared Function LoaderPrivateKey() As Byte()
+    Private Shared Function LoadPrivateKey() As Byte()
         Return Convert.FromBase64String(PEM_PRIVATE_KEY_BASE64_1)
     End Function
 
