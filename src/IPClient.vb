@@ -459,9 +459,9 @@ Imports Rebex.Security.Certificates
     ''' </summary> 
     '''<param name="key">connection ID to search for</param> 
     '''<param name="prop">property to get</param> 
-    '''<param name="para1">possible needed parameter</param> 
+    '''<param name="valueKey">name of the value to read, for KEY_VALUE</param> 
     '''<param name="def">default value to return if the property doesn't exist</param> 
-    Private Function SessionProperty(ByVal key As String, ByVal prop As SESSION_PROPERTIES, ByVal def As Object, Optional ByVal para1 As Object = Nothing) As Object
+    Private Function SessionProperty(ByVal key As String, ByVal prop As SESSION_PROPERTIES, ByVal def As Object, Optional ByVal valueKey As Object = Nothing) As Object
         Dim thisSession As IPSession
         Dim value As Object
 
@@ -499,10 +499,10 @@ Imports Rebex.Security.Certificates
                             Case SESSION_PROPERTIES.SEND_MESSAGE_BUFFER_COUNT
                                 value = thisSession.SendMessageBufferCount
 
-                            ' For KEY_VALUE, para1 carries the key name to look up.
+                            ' For KEY_VALUE, valueKey carries the key name to look up.
                             Case SESSION_PROPERTIES.KEY_VALUE
-                                If thisSession.KeyValues.ContainsKey(CType(para1, String)) Then
-                                    value = thisSession.KeyValues.Item(CType(para1, String))
+                                If thisSession.KeyValues.ContainsKey(CType(valueKey, String)) Then
+                                    value = thisSession.KeyValues.Item(CType(valueKey, String))
                                 End If
 
                             Case SESSION_PROPERTIES.CLIENT_ADDRESS
