@@ -16,7 +16,7 @@ Public Enum LOGIN_RESPONSE_CODE As Integer
     VALID_LOGIN_WITH_USERCODE ' The user used the superuser usercode '*******'
     USER_BLOCKED 'The user state is checked and is blocked
     USER_NOT_ACTIVE_ANYMORE 'User state shows, that he is not longer active
-    NO_DAYCODE_ENTERED 'If requested, the código has to be entered
+    NO_DAYCODE_ENTERED 'If requested, the daycode has to be entered
     USER_NOT_IN_SERVICE 'The user is not in his allowed serivice time
     VALID_LOGIN_WITH_USERNAME_PASSWORD ' The user used a valid combination of username and password
     INVALID_USER_NAME 'The user used an invalid user name (no username and password login yet done)
