@@ -63,12 +63,12 @@ Public Class IPCloseThread
     Public Sub Close()
         ' Read before CloseSocket and declared outside the Try so the Finally block can use
         ' it. If reading the session fails, it stays False and no closed event is raised.
-        Dim socketWasRemovedFromIPThread As Boolean
+        Dim shouldSendConnectionClosed As Boolean
 
         Try
             myThreadState = THREAD_STATE.THREAD_STARTED
 
-            socketWasRemovedFromIPThread = mySession.ShouldSendConnectionClosed
+            shouldSendConnectionClosed = mySession.ShouldSendConnectionClosed
 
             If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Closing session")
 
@@ -88,10 +88,10 @@ Public Class IPCloseThread
                     ' sets myShouldStop, or once IPSystemTime is more than 10 ticks past this
                     ' start value. It polls every 100 ms, so a thread that never ends delays
                     ' Close only by that much.
-                    Dim timeout As Integer = myIPDelegate.IPSystemTime.Ticks
+                    Dim waitStart As Integer = myIPDelegate.IPSystemTime.Ticks
                     While mySession.ConnectThread.ThreadState < THREAD_STATE.THREAD_ENDED And Not myShouldStop
                         System.Threading.Thread.Sleep(100)
-                        If myIPDelegate.IPSystemTime.Ticks - timeout > 10 Then Exit While
+                        If myIPDelegate.IPSystemTime.Ticks - waitStart > 10 Then Exit While
                     End While
                 End If
             End If
@@ -102,10 +102,10 @@ Public Class IPCloseThread
 
                 If mySession.SendThread.ThreadState < THREAD_STATE.THREAD_ENDED Then
                     If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Send Thread end")
-                    Dim timeout As Integer = myIPDelegate.IPSystemTime.Ticks
+                    Dim waitStart As Integer = myIPDelegate.IPSystemTime.Ticks
                     While Not mySession.SendThread.ThreadState = THREAD_STATE.THREAD_ENDED And Not myShouldStop
                         System.Threading.Thread.Sleep(100)
-                        If myIPDelegate.IPSystemTime.Ticks - timeout > 10 Then Exit While
+                        If myIPDelegate.IPSystemTime.Ticks - waitStart > 10 Then Exit While
                     End While
                 End If
             End If
@@ -116,10 +116,10 @@ Public Class IPCloseThread
 
                 If mySession.ReceiveThread.ThreadState < THREAD_STATE.THREAD_ENDED Then
                     If myIPDelegate.DebugType > DEBUG_TYPE.DEBUG_DEFAULT Then myIPDelegate.EventLogMessage(mySession.ID, "Waiting for Receive Thread end")
-                    Dim timeout As Integer = myIPDelegate.IPSystemTime.Ticks
+                    Dim waitStart As Integer = myIPDelegate.IPSystemTime.Ticks
                     While Not mySession.ReceiveThread.ThreadState = THREAD_STATE.THREAD_ENDED And Not myShouldStop
                         System.Threading.Thread.Sleep(100)
-                        If myIPDelegate.IPSystemTime.Ticks - timeout > 10 Then Exit While
+                        If myIPDelegate.IPSystemTime.Ticks - waitStart > 10 Then Exit While
                     End While
                 End If
             End If
@@ -137,7 +137,7 @@ Public Class IPCloseThread
                 ' to THREAD_ENDED.
                 Dim sID As Integer = mySession.ID
 
-                If socketWasRemovedFromIPThread Then myIPDelegate.EventConnectionClosed(sID)
+                If shouldSendConnectionClosed Then myIPDelegate.EventConnectionClosed(sID)
 
                 ' Cleared so a repeated Close does not raise EventConnectionClosed a second
                 ' time.
