@@ -1096,8 +1096,8 @@ Imports Rebex.Security.Certificates
                     ' until it reaches THREAD_ENDED or a later value.
                     myWatchDog.RequestStop()
 
-                    Dim initialEnd As Date
-                    initialEnd = Now
+                    Dim waitStart As Date
+                    waitStart = Now
                     EventLogMessage(-1, "Waiting for Watchdog stopped")
 
                     ' Relies on THREAD_STATE being ordered so that every running state is below
@@ -1106,12 +1106,12 @@ Imports Rebex.Security.Certificates
                         Thread.Sleep(100)
                         ' One log event is raised per 100 ms poll, so a full timeout produces
                         ' roughly 50 to 60 of these messages.
-                        EventLogMessage(-1, "Waiting for Watchdog stop: " & Math.Abs(DateDiff(DateInterval.Second, initialEnd, Now)))
+                        EventLogMessage(-1, "Waiting for Watchdog stop: " & Math.Abs(DateDiff(DateInterval.Second, waitStart, Now)))
                         ' DateDiff counts whole-second boundaries crossed, so the wait gives up
                         ' once more than 5 have passed, which is about 5 to 6 seconds. A timeout
                         ' is only reported through IPExceptionError. The method then returns
                         ' normally, and the thread may still be running.
-                        If Math.Abs(DateDiff(DateInterval.Second, initialEnd, Now)) > 5 Then
+                        If Math.Abs(DateDiff(DateInterval.Second, waitStart, Now)) > 5 Then
                             EventExceptionError(-1, "Unable to stop WatchDog")
                             Exit While
                         End If
