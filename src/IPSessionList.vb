@@ -423,23 +423,23 @@ Public Class IPSessionList
     ''' -1 asks whether any session is closing. Any other id checks just that session.
     ''' </summary>
     Public Function IsClosing(Optional ByVal connectionID As Integer = -1) As Boolean
-        Dim item As IPSession
+        Dim sess As IPSession
         ' pos records how far the single-id lookup got before an exception. The error text then
         ' names the failing step, e.g. "pos 5" means the entry existed but the cast to IPSession
         ' threw.
         Dim pos As Integer = 0
-        Dim bClosing As Boolean = False
+        Dim closing As Boolean = False
         Try
             If connectionID = -1 Then
                 pos = 1
                 SyncLock SyncRoot
                     For i As Int32 = 1 To MyBase.Count
-                        item = CType(MyBase.ItemList(i), IPSession)
-                        If Not item Is Nothing Then
-                            If item.IsClosing Then
+                        sess = CType(MyBase.ItemList(i), IPSession)
+                        If Not sess Is Nothing Then
+                            If sess.IsClosing Then
                                 ' A Return inside SyncLock still releases the lock, so exiting
                                 ' early from the scan is fine.
-                                bClosing = True
+                                closing = True
                                 Return True
                             End If
                         End If
@@ -453,11 +453,11 @@ Public Class IPSessionList
                         pos = 4
                         If Not IsNothing(MyBase.Item(connectionID)) Then
                             pos = 5
-                            item = CType(MyBase.Item(connectionID), IPSession)
+                            sess = CType(MyBase.Item(connectionID), IPSession)
                             pos = 6
-                            If Not item Is Nothing Then
+                            If Not sess Is Nothing Then
                                 pos = 7
-                                bClosing = item.IsClosing
+                                closing = sess.IsClosing
                                 pos = 8
                             End If
                         End If
@@ -493,7 +493,7 @@ redo:
 
         ' This is False when the id is unknown, when the entry is Nothing, or when the lookup
         ' threw and the cleanup ran.
-        Return bClosing
+        Return closing
     End Function
 
     ''' <summary>
