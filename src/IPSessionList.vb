@@ -43,7 +43,7 @@ Public Class IPSessionList
     ''' not counted. After an exception the partial count is returned.
     ''' </summary>
     Public Function CurrentConnections() As Integer
-        Dim count As Int32 = 0
+        Dim connectedCount As Int32 = 0
         Dim sess As IPSession
         SyncLock SyncRoot
             Try
@@ -51,7 +51,7 @@ Public Class IPSessionList
                     sess = CType(MyBase.ItemList(i), IPSession)
                     If Not sess Is Nothing Then
                         If sess.IsConnected Then
-                            count = count + 1
+                            connectedCount = connectedCount + 1
                         End If
                     End If
                 Next
@@ -60,7 +60,7 @@ Public Class IPSessionList
             End Try
         End SyncLock
 
-        Return count
+        Return connectedCount
     End Function
 
     ''' <summary>
