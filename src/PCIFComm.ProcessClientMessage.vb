@@ -44,290 +44,292 @@ Partial Public Class PCIFComm
                         ' Locals are declared per case. Strings start as "" so a field the parser
                         ' leaves alone reaches the handler as an empty string, not Nothing.
                         ' Numeric fields left alone arrive as 0.
-                        Dim userID As Short
-                        Dim username As String = ""
-                        Dim profileID As Integer
-                        Dim profileName As String = ""
+                        Dim ringID As Short
+                        Dim ringName As String = ""
+                        Dim numberUsersInRing As Integer
+                        Dim userList As String = ""
 
-                        ReturnCode = myLORVITOR.PCIF_xAccessControlRing(messageString, userID, username, profileID, profileName)
-                        RaiseEvent PCIfAccessControlRing(whichConnection, ReturnCode, userID, username, profileID, profileName)
+                        ReturnCode = myLORVITOR.PCIF_xAccessControlRing(messageString, ringID, ringName, numberUsersInRing, userList)
+                        RaiseEvent PCIfAccessControlRing(whichConnection, ReturnCode, ringID, ringName, numberUsersInRing, userList)
 
                     Case 123
-                        Dim errD As Short
-                        Dim spID As Short
+                        Dim specialdayID As Short
+                        Dim timeprofileID As Short
 
-                        ReturnCode = myLORVITOR.PCIF_xAddSpecialdayToTimeprofile_Response(messageString, errD, spID)
+                        ReturnCode = myLORVITOR.PCIF_xAddSpecialdayToTimeprofile_Response(messageString, specialdayID, timeprofileID)
                         'Ereignis vorbereiten
-                        RaiseEvent PCIFAddSpecialdayToTimeprofileResponse(whichConnection, ReturnCode, errD, spID)
+                        RaiseEvent PCIFAddSpecialdayToTimeprofileResponse(whichConnection, ReturnCode, specialdayID, timeprofileID)
 
                     Case 147
-                        Dim pNo As Short
-                        Dim userInfo As Short
+                        Dim IRISunitNo As Short
+                        Dim queueCount As Short
 
-                        ReturnCode = myLORVITOR.PCIF_xAddToIRISqueue_Response(messageString, pNo, userInfo)
-                        RaiseEvent PCIfAddToIRISqueueResponse(whichConnection, ReturnCode, pNo, userInfo)
+                        ReturnCode = myLORVITOR.PCIF_xAddToIRISqueue_Response(messageString, IRISunitNo, queueCount)
+                        RaiseEvent PCIfAddToIRISqueueResponse(whichConnection, ReturnCode, IRISunitNo, queueCount)
                     Case 27
-                        Dim alarmPoint As String = ""
-                        Dim unitID As String = ""
-                        Dim userInfo As String = ""
-                        Dim status As Short
-                        Dim alarmcode As Integer
-                        Dim alarmnumber As Short
-                        Dim commentType As Short
-                        Dim errorcode As Byte
-                        Dim alarmFlag1 As Boolean
-                        Dim alarmFlag2 As Boolean
-                        ' The call order differs from the Dim order: alarmPoint comes after
-                        ' errorcode, followed by alarmFlag1, unitID, alarmFlag2 and userInfo. The
-                        ' event repeats the call's order.
-                        ReturnCode = myLORVITOR.PCIF_xAlarm(messageString, status, alarmcode, alarmnumber, commentType, errorcode, alarmPoint, alarmFlag1, unitID, alarmFlag2, userInfo)
-                        RaiseEvent PCIfAlarm(whichConnection, ReturnCode, status, alarmcode, alarmnumber, commentType, errorcode, alarmPoint, alarmFlag1, unitID, alarmFlag2, userInfo)
+                        Dim alarmID As String = ""
+                        Dim additionalInfo As String = ""
+                        Dim specificInputTextForAlarm As String = ""
+                        Dim areaID As Short
+                        Dim dateTime As Integer
+                        Dim inputID As Short
+                        Dim alarmtype As Short
+                        Dim isDuress As Byte
+                        Dim alarmSeen As Boolean
+                        Dim updateExistingAlarm As Boolean
+                        ' The call order differs from the Dim order: alarmID comes after
+                        ' isDuress, followed by alarmSeen, additionalInfo, updateExistingAlarm
+                        ' and specificInputTextForAlarm. The event repeats the call's order.
+                        ReturnCode = myLORVITOR.PCIF_xAlarm(messageString, areaID, dateTime, inputID, alarmtype, isDuress, alarmID, alarmSeen, additionalInfo, updateExistingAlarm, specificInputTextForAlarm)
+                        RaiseEvent PCIfAlarm(whichConnection, ReturnCode, areaID, dateTime, inputID, alarmtype, isDuress, alarmID, alarmSeen, additionalInfo, updateExistingAlarm, specificInputTextForAlarm)
                     Case 30
-                        Dim unitID As Short
-                        Dim commentstring As String = ""
-                        Dim alarmcode As Integer
-                        Dim ackState As Byte
-                        Dim alarmnumber As Integer
-                        Dim alarmPoint As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xAlarmAcknowledged(messageString, unitID, alarmcode, ackState, commentstring, alarmnumber, alarmPoint)
-                        RaiseEvent PCIfAlarmAcknowledged(whichConnection, ReturnCode, unitID, alarmcode, ackState, commentstring, alarmnumber, alarmPoint)
+                        Dim inputID As Short
+                        Dim alarmID As String = ""
+                        Dim alarmDateTime As Integer
+                        Dim ackAlarmResponse As Byte
+                        Dim byUserID As Integer
+                        Dim byUsername As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xAlarmAcknowledged(messageString, inputID, alarmDateTime, ackAlarmResponse, alarmID, byUserID, byUsername)
+                        RaiseEvent PCIfAlarmAcknowledged(whichConnection, ReturnCode, inputID, alarmDateTime, ackAlarmResponse, alarmID, byUserID, byUsername)
                     Case 69
-                        Dim unitID As Short
+                        Dim alarmTypeID As Short
                         Dim name As String = ""
-                        Dim comment As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xAlarmTypeNames_Response(messageString, unitID, name, comment)
-                        RaiseEvent PCifAlarmTypeNamesResponse(whichConnection, ReturnCode, unitID, name, comment)
+                        Dim fullName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xAlarmTypeNames_Response(messageString, alarmTypeID, name, fullName)
+                        RaiseEvent PCifAlarmTypeNamesResponse(whichConnection, ReturnCode, alarmTypeID, name, fullName)
 
                     Case 71
-                        Dim areaNo As Short
-                        Dim sensor As String = ""
-                        Dim states As Byte
-                        Dim numAreas As Short
-                        Dim areaNo2 As Short
-                        Dim states2 As Short
+                        Dim areaID As Short
+                        Dim areaStateList As String = ""
+                        Dim hasDetectorReset As Byte
+                        Dim numberOfInputsInArea As Short
+                        Dim numberOfActiveInputsInArea As Short
+                        Dim numberOfDeactivatedInputsInArea As Short
                         ' Type 71 has two layouts. When the third character equals the
-                        ' lorvitorChr(&HFF) marker, the full parser runs and also fills numAreas,
-                        ' areaNo2 and states2. If the message is shorter than three characters,
-                        ' Mid returns an empty string and the short parser is used.
+                        ' lorvitorChr(&HFF) marker, the full parser runs and also fills
+                        ' numberOfInputsInArea, numberOfActiveInputsInArea and
+                        ' numberOfDeactivatedInputsInArea. If the message is shorter than three
+                        ' characters, Mid returns an empty string and the short parser is used.
                         If Mid(messageString, 3, 1) = NOXclass.lorvitorChr(&HFF) Then
-                            ReturnCode = myLORVITOR.PCIF_xAllowedAreaStatesFull(messageString, areaNo, sensor, states, numAreas, areaNo2, states2)
+                            ReturnCode = myLORVITOR.PCIF_xAllowedAreaStatesFull(messageString, areaID, areaStateList, hasDetectorReset, numberOfInputsInArea, numberOfActiveInputsInArea, numberOfDeactivatedInputsInArea)
                         Else
-                            ' In this branch numAreas, areaNo2 and states2 stay 0. The same event
-                            ' is still raised, so a handler cannot tell this form from a full
-                            ' message whose extra values are 0.
-                            ReturnCode = myLORVITOR.PCIF_xAllowedAreaStates(messageString, areaNo, sensor, states)
+                            ' In this branch numberOfInputsInArea, numberOfActiveInputsInArea and
+                            ' numberOfDeactivatedInputsInArea stay 0. The same event is still
+                            ' raised, so a handler cannot tell this form from a full message whose
+                            ' extra values are 0.
+                            ReturnCode = myLORVITOR.PCIF_xAllowedAreaStates(messageString, areaID, areaStateList, hasDetectorReset)
                         End If
-                        RaiseEvent PCIfAllowedAreaStates(whichConnection, ReturnCode, areaNo, sensor, states, numAreas, areaNo2, states2)
+                        RaiseEvent PCIfAllowedAreaStates(whichConnection, ReturnCode, areaID, areaStateList, hasDetectorReset, numberOfInputsInArea, numberOfActiveInputsInArea, numberOfDeactivatedInputsInArea)
                     Case 65
-                        Dim unitNo As Short
-                        Dim areaNo As Byte
+                        Dim areaID As Short
+                        Dim areaState As Byte
                         Dim areaName As String = ""
-                        Dim areacomment As String = ""
-                        Dim areaList As String = ""
-                        Dim formular As String = ""
-                        Dim userinfo As String = ""
-                        Dim areaGroupNo As Short
-                        Dim sectionNo As Short
-                        Dim areaNo2 As Short
-                        Dim numberAll As Integer
-                        Dim areaNos As Byte
-                        Dim areaNos2 As Integer
-                        ReturnCode = myLORVITOR.PCIF_xAreas_Response(messageString, unitNo, areaNo, areaName, areacomment, areaList, formular, userinfo, areaGroupNo, sectionNo, areaNo2, numberAll, areaNos, areaNos2)
-                        RaiseEvent PCIfAreas(whichConnection, ReturnCode, unitNo, areaNo, areaName, areacomment, areaList, formular, userinfo, areaGroupNo, sectionNo, areaNo2, numberAll, areaNos, areaNos2)
+                        Dim fullAreaName As String = ""
+                        Dim allowedAreaStates As String = ""
+                        Dim inputsInArea As String = ""
+                        Dim slaveAreas As String = ""
+                        Dim timeProfile As Short
+                        Dim detResetTime As Short
+                        Dim areaType As Short
+                        Dim timeOfLastAreaStateChange As Integer
+                        Dim inAccessTime As Byte
+                        Dim sortingID As Integer
+                        ReturnCode = myLORVITOR.PCIF_xAreas_Response(messageString, areaID, areaState, areaName, fullAreaName, allowedAreaStates, inputsInArea, slaveAreas, timeProfile, detResetTime, areaType, timeOfLastAreaStateChange, inAccessTime, sortingID)
+                        RaiseEvent PCIfAreas(whichConnection, ReturnCode, areaID, areaState, areaName, fullAreaName, allowedAreaStates, inputsInArea, slaveAreas, timeProfile, detResetTime, areaType, timeOfLastAreaStateChange, inAccessTime, sortingID)
 
                     Case 18
-                        Dim unitNo As Short
-                        Dim areaNo As Byte
-                        Dim statescount As Short
-                        Dim newstates As Integer
-                        Dim state As String = ""
-                        Dim userinfo As String = ""
-                        Dim numberAll As Integer
-                        Dim areaNo2 As Byte
-                        Dim newstates2 As Byte
-                        ' newstates2 is passed before areaNo2, the reverse of their Dim order. The
-                        ' event uses the same order as the call.
-                        ReturnCode = myLORVITOR.PCIF_xAreaState_Response(messageString, unitNo, areaNo, statescount, newstates, state, userinfo, numberAll, newstates2, areaNo2)
-                        RaiseEvent PCIfAreaState(whichConnection, ReturnCode, unitNo, areaNo, statescount, newstates, state, userinfo, numberAll, newstates2, areaNo2)
+                        Dim areaID As Short
+                        Dim newState As Byte
+                        Dim tempTime As Short
+                        Dim byUserID As Integer
+                        Dim byUserName As String = ""
+                        Dim allowedTargetAreaStates As String = ""
+                        Dim timeOfLastAreaStateChange As Integer
+                        Dim isDisarmedState As Byte
+                        Dim inAccessTime As Byte
+                        ' inAccessTime is passed before isDisarmedState, the reverse of their Dim
+                        ' order. The event uses the same order as the call.
+                        ReturnCode = myLORVITOR.PCIF_xAreaState_Response(messageString, areaID, newState, tempTime, byUserID, byUserName, allowedTargetAreaStates, timeOfLastAreaStateChange, inAccessTime, isDisarmedState)
+                        RaiseEvent PCIfAreaState(whichConnection, ReturnCode, areaID, newState, tempTime, byUserID, byUserName, allowedTargetAreaStates, timeOfLastAreaStateChange, inAccessTime, isDisarmedState)
 
                     Case 67
-                        Dim unitNo As Short
-                        Dim areaName As String = ""
-                        Dim areaNo As String = ""
-                        Dim areastate As String = ""
-                        Dim userinfo As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xAreaStateName_Response(messageString, unitNo, areaName, areaNo, areastate, userinfo)
-                        RaiseEvent PCIfAreaStateNameResponse(whichConnection, ReturnCode, unitNo, areaName, areaNo, areastate, userinfo)
+                        Dim areaStateID As Short
+                        Dim areaStateName As String = ""
+                        Dim allowedAreaStatesList As String = ""
+                        Dim areaStateColor As String = ""
+                        Dim fullName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xAreaStateName_Response(messageString, areaStateID, areaStateName, allowedAreaStatesList, areaStateColor, fullName)
+                        RaiseEvent PCIfAreaStateNameResponse(whichConnection, ReturnCode, areaStateID, areaStateName, allowedAreaStatesList, areaStateColor, fullName)
                     Case 195
-                        Dim CRDcode As String = ""
-                        Dim userinfo As String = ""
-                        Dim crdType As Short
-                        Dim crdNumber As Integer
-                        ReturnCode = myLORVITOR.PCIF_xAutoCRDcode(messageString, crdType, CRDcode, userinfo, crdNumber)
-                        RaiseEvent PCIfAutoCRDCode(whichConnection, ReturnCode, crdType, CRDcode, userinfo, crdNumber)
+                        Dim cardCode As String = ""
+                        Dim rawCode As String = ""
+                        Dim unitNo As Short
+                        Dim siteCode As Integer
+                        ReturnCode = myLORVITOR.PCIF_xAutoCRDcode(messageString, unitNo, cardCode, rawCode, siteCode)
+                        RaiseEvent PCIfAutoCRDCode(whichConnection, ReturnCode, unitNo, cardCode, rawCode, siteCode)
 
                     Case 199
-                        Dim xbusversion As String = ""
-                        Dim usbversion As String = ""
-                        Dim clientCount As Byte
-                        Dim flags As Short
-                        Dim usbCount As Byte
-                        Dim usbFlags As Short
-                        ReturnCode = myLORVITOR.PCIF_xBusInfo(messageString, clientCount, xbusversion, usbversion, flags, usbCount, usbFlags)
-                        RaiseEvent PCIfBusInfo(whichConnection, ReturnCode, clientCount, xbusversion, usbversion, flags, usbCount, usbFlags)
+                        Dim unitAddress As String = ""
+                        Dim unitType As String = ""
+                        Dim busNo As Byte
+                        Dim unitVersion As Short
+                        Dim configOk As Byte
+                        Dim unitNumber As Short
+                        ReturnCode = myLORVITOR.PCIF_xBusInfo(messageString, busNo, unitAddress, unitType, unitVersion, configOk, unitNumber)
+                        RaiseEvent PCIfBusInfo(whichConnection, ReturnCode, busNo, unitAddress, unitType, unitVersion, configOk, unitNumber)
 
                     Case 165
                         ReturnCode = myLORVITOR.PCIF_xChangeAccessControlRing_Response(messageString)
                         RaiseEvent PCIfChangeAccessControlRingResponse(whichConnection, ReturnCode)
                     Case 119
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xChangeAccessTimeInTimeprofile_Response(messageString, errDataNo)
-                        RaiseEvent PCIfChangeAccessTimeInTimeprofileResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim timeProfileID As Short
+                        ReturnCode = myLORVITOR.PCIF_xChangeAccessTimeInTimeprofile_Response(messageString, timeProfileID)
+                        RaiseEvent PCIfChangeAccessTimeInTimeprofileResponse(whichConnection, ReturnCode, timeProfileID)
 
                     Case 46
                         ReturnCode = myLORVITOR.PCIF_xChangeAddress_Response(messageString)
                         RaiseEvent PCIfChangeAddressResponse(whichConnection, ReturnCode)
 
                     Case 203
-                        Dim errDataNo As Byte
-                        ReturnCode = myLORVITOR.PCIF_xChangeConfig_Response(messageString, errDataNo)
-                        RaiseEvent PCIfChangeConfigResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim configType As Byte
+                        ReturnCode = myLORVITOR.PCIF_xChangeConfig_Response(messageString, configType)
+                        RaiseEvent PCIfChangeConfigResponse(whichConnection, ReturnCode, configType)
 
                     Case 209
                         ReturnCode = myLORVITOR.PCIF_xChangeConfigRecord_Response(messageString)
                         RaiseEvent PCIfChangeConfigRecordResponse(whichConnection, ReturnCode)
 
                     Case 96
-                        Dim errDataNo As Short
-                        Dim areaNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xChangeInputInAreaResponse(messageString, errDataNo, areaNo)
-                        RaiseEvent PCIfChangeInputInAreaResponse(whichConnection, ReturnCode, errDataNo, areaNo)
+                        Dim inputID As Short
+                        Dim areaID As Short
+                        ReturnCode = myLORVITOR.PCIF_xChangeInputInAreaResponse(messageString, inputID, areaID)
+                        RaiseEvent PCIfChangeInputInAreaResponse(whichConnection, ReturnCode, inputID, areaID)
 
                     Case 84
-                        Dim errDataNo As Byte
-                        Dim errDataNo2 As Short
-                        Dim nameType As Byte
-                        Dim name As String = ""
-                        Dim userInfo As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xChangeName_Response(messageString, errDataNo, errDataNo2, nameType, name, userInfo)
-                        RaiseEvent PCIfChangeNameResponse(whichConnection, ReturnCode, errDataNo, errDataNo2, nameType, name, userInfo)
+                        Dim whichName As Byte
+                        Dim whichID As Short
+                        Dim language As Byte
+                        Dim newText As String = ""
+                        Dim fullText As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xChangeName_Response(messageString, whichName, whichID, language, newText, fullText)
+                        RaiseEvent PCIfChangeNameResponse(whichConnection, ReturnCode, whichName, whichID, language, newText, fullText)
 
                     Case 174
-                        Dim errDataNo As Integer
-                        Dim groupInUse As Boolean
-                        ReturnCode = myLORVITOR.PCIF_xCheckIfAreaGroupInUse_Response(messageString, errDataNo, groupInUse)
-                        RaiseEvent PCIfCheckIfAreaGroupInUseResponse(whichConnection, ReturnCode, errDataNo, groupInUse)
+                        Dim areaGroupNumber As Integer
+                        Dim stillInUse As Boolean
+                        ReturnCode = myLORVITOR.PCIF_xCheckIfAreaGroupInUse_Response(messageString, areaGroupNumber, stillInUse)
+                        RaiseEvent PCIfCheckIfAreaGroupInUseResponse(whichConnection, ReturnCode, areaGroupNumber, stillInUse)
                     Case 121
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xChangeSpecialday_Response(messageString, errDataNo)
-                        RaiseEvent PCIFChangeSpecialdayResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim specialDayID As Short
+                        ReturnCode = myLORVITOR.PCIF_xChangeSpecialday_Response(messageString, specialDayID)
+                        RaiseEvent PCIFChangeSpecialdayResponse(whichConnection, ReturnCode, specialDayID)
 
                     Case 133
-                        Dim errDataNo As Short
-                        Dim errDataNo2 As Short
-                        ' The parser fills errDataNo2 first and errDataNo second. The event keeps
+                        Dim details As Short
+                        Dim timeProfileID As Short
+                        ' The parser fills timeProfileID first and details second. The event keeps
                         ' that order.
-                        ReturnCode = myLORVITOR.PCIF_xChange_TimeProfile_Response(messageString, errDataNo2, errDataNo)
-                        RaiseEvent PCIfChangeTimeProfileResponse(whichConnection, ReturnCode, errDataNo2, errDataNo)
+                        ReturnCode = myLORVITOR.PCIF_xChange_TimeProfile_Response(messageString, timeProfileID, details)
+                        RaiseEvent PCIfChangeTimeProfileResponse(whichConnection, ReturnCode, timeProfileID, details)
 
                     Case 23
-                        Dim errDataNo As Integer
-                        Dim pid As Integer
+                        Dim details As Integer
+                        Dim userID As Integer
                         ' Type 23 is parsed by PCIF_xUserResponse but reported as
-                        ' PCIfChangeUserResponseEvent. pid comes before errDataNo in both.
-                        ReturnCode = myLORVITOR.PCIF_xUserResponse(messageString, pid, errDataNo)
-                        RaiseEvent PCIfChangeUserResponse(whichConnection, ReturnCode, pid, errDataNo)
+                        ' PCIfChangeUserResponseEvent. userID comes before details in both.
+                        ReturnCode = myLORVITOR.PCIF_xUserResponse(messageString, userID, details)
+                        RaiseEvent PCIfChangeUserResponse(whichConnection, ReturnCode, userID, details)
 
                     Case 86
-                        Dim errDataNo As Integer
-                        Dim pid As Short
-                        ReturnCode = myLORVITOR.PCIF_xChangeUserProfile_Response(messageString, pid, errDataNo)
-                        RaiseEvent PCIfChangeUserProfileResponse(whichConnection, ReturnCode, pid, errDataNo)
+                        Dim details As Integer
+                        Dim userProfileID As Short
+                        ReturnCode = myLORVITOR.PCIF_xChangeUserProfile_Response(messageString, userProfileID, details)
+                        RaiseEvent PCIfChangeUserProfileResponse(whichConnection, ReturnCode, userProfileID, details)
 
                     Case 111
-                        Dim crdUnit As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetCRDunitList_Response(messageString, crdUnit)
-                        RaiseEvent PCIFGetCRDunitListResponse(whichConnection, ReturnCode, crdUnit)
+                        Dim unitList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetCRDunitList_Response(messageString, unitList)
+                        RaiseEvent PCIFGetCRDunitListResponse(whichConnection, ReturnCode, unitList)
 
                     Case 137
                         Dim counterID As Short
-                        Dim comment As String = ""
-                        Dim ackState As Integer
-                        Dim userinfo As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xCounterStatus(messageString, counterID, comment, ackState, userinfo)
-                        RaiseEvent PCIfCounterStatus(whichConnection, ReturnCode, counterID, comment, ackState, userinfo)
+                        Dim counterName As String = ""
+                        Dim currentValue As Integer
+                        Dim loginUserList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xCounterStatus(messageString, counterID, counterName, currentValue, loginUserList)
+                        RaiseEvent PCIfCounterStatus(whichConnection, ReturnCode, counterID, counterName, currentValue, loginUserList)
 
                     Case 221
                         'inform about counter or ring value
-                        Dim isRing As Boolean
-                        Dim counterNo As Short
-                        Dim newCounter As Integer
-                        Dim comment As String = ""
-                        Dim ownCounter As Boolean
-                        Dim unitID As Short
-                        Dim ringCounter As Integer
-                        Dim pText As String = ""
-                        Dim userinfo As String = ""
-                        Dim profileName As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xCounterOrRingValueChanged(messageString, isRing, counterNo, newCounter, comment, ownCounter, unitID, ringCounter, pText, userinfo, profileName)
-                        RaiseEvent PCIfCounterOrRingValueChanged(whichConnection, ReturnCode, isRing, counterNo, newCounter, comment, ownCounter, unitID, ringCounter, pText, userinfo, profileName)
+                        Dim ringChanged As Boolean
+                        Dim ringID As Short
+                        Dim usersInRing As Integer
+                        Dim ringUserList As String = ""
+                        Dim counterChanged As Boolean
+                        Dim counterID As Short
+                        Dim counterNewValue As Integer
+                        Dim counterUserList As String = ""
+                        Dim userNameAdded As String = ""
+                        Dim userNameRemoved As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xCounterOrRingValueChanged(messageString, ringChanged, ringID, usersInRing, ringUserList, counterChanged, counterID, counterNewValue, counterUserList, userNameAdded, userNameRemoved)
+                        RaiseEvent PCIfCounterOrRingValueChanged(whichConnection, ReturnCode, ringChanged, ringID, usersInRing, ringUserList, counterChanged, counterID, counterNewValue, counterUserList, userNameAdded, userNameRemoved)
 
                     Case 149
-                        Dim areaNo As Short
-                        Dim status As Short
-                        Dim givesWarning As Boolean
-                        ReturnCode = myLORVITOR.PCIF_xDeactivationAllowed_Response(messageString, areaNo, status, givesWarning)
-                        RaiseEvent PCIFDeactivationAllowedResponse(whichConnection, ReturnCode, areaNo, status, givesWarning)
+                        Dim inputID As Short
+                        Dim testForDeactivation As Short
+                        Dim allowed As Boolean
+                        ReturnCode = myLORVITOR.PCIF_xDeactivationAllowed_Response(messageString, inputID, testForDeactivation, allowed)
+                        RaiseEvent PCIFDeactivationAllowedResponse(whichConnection, ReturnCode, inputID, testForDeactivation, allowed)
 
                     Case 125
-                        Dim errDataNo As Short
-                        Dim spID As Short
-                        ReturnCode = myLORVITOR.PCIF_xDeleteSpecialdayFromTimeprofile_Response(messageString, errDataNo, spID)
-                        RaiseEvent PCIFDeleteSpecialdayFromTimeprofileResponse(whichConnection, ReturnCode, errDataNo, spID)
+                        Dim specialDayId As Short
+                        Dim timeProfileID As Short
+                        ReturnCode = myLORVITOR.PCIF_xDeleteSpecialdayFromTimeprofile_Response(messageString, specialDayId, timeProfileID)
+                        RaiseEvent PCIFDeleteSpecialdayFromTimeprofileResponse(whichConnection, ReturnCode, specialDayId, timeProfileID)
 
                     Case 135
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xDeleteTimeProfile_Response(messageString, errDataNo)
-                        RaiseEvent PCIFDeleteTimeProfileResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim timeProfileID As Short
+                        ReturnCode = myLORVITOR.PCIF_xDeleteTimeProfile_Response(messageString, timeProfileID)
+                        RaiseEvent PCIFDeleteTimeProfileResponse(whichConnection, ReturnCode, timeProfileID)
 
                     Case 25
-                        Dim errDataNo As Integer
-                        ReturnCode = myLORVITOR.PCIF_xDeleteUser_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDeleteUserResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim userID As Integer
+                        ReturnCode = myLORVITOR.PCIF_xDeleteUser_Response(messageString, userID)
+                        RaiseEvent PCIfDeleteUserResponse(whichConnection, ReturnCode, userID)
 
                     Case 88
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xDeleteUserProfile_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDeleteUserProfileResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim userProfileID As Short
+                        ReturnCode = myLORVITOR.PCIF_xDeleteUserProfile_Response(messageString, userProfileID)
+                        RaiseEvent PCIfDeleteUserProfileResponse(whichConnection, ReturnCode, userProfileID)
 
                     Case 44
-                        Dim errDataNo As Short
-                        Dim errDataNo2 As Byte
-                        ReturnCode = myLORVITOR.PCIF_xDisableInput_Response(messageString, errDataNo, errDataNo2)
-                        RaiseEvent PCIfDisableInputResponse(whichConnection, ReturnCode, errDataNo, errDataNo2)
+                        Dim inputID As Short
+                        Dim detailedInfo As Byte
+                        ReturnCode = myLORVITOR.PCIF_xDisableInput_Response(messageString, inputID, detailedInfo)
+                        RaiseEvent PCIfDisableInputResponse(whichConnection, ReturnCode, inputID, detailedInfo)
 
                     Case 176
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xDisableOutput_Response(messageString, errDataNo)
-                        RaiseEvent PCIfDisableOutputResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim outputID As Short
+                        ReturnCode = myLORVITOR.PCIF_xDisableOutput_Response(messageString, outputID)
+                        RaiseEvent PCIfDisableOutputResponse(whichConnection, ReturnCode, outputID)
 
                     Case 100
-                        Dim name As String = ""
-                        Dim content As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xFile(messageString, name, content)
-                        RaiseEvent PCIfFile(whichConnection, ReturnCode, name, content)
+                        Dim fileName As String = ""
+                        Dim file As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xFile(messageString, fileName, file)
+                        RaiseEvent PCIfFile(whichConnection, ReturnCode, fileName, file)
 
                     Case 172
-                        Dim areas As String = ""
-                        Dim areaGroups As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetAreasUserHasAccessTo_Response(messageString, areas, areaGroups)
-                        RaiseEvent PCIfGetAreasUserHasAccessToResponse(whichConnection, ReturnCode, areas, areaGroups)
+                        Dim userName As String = ""
+                        Dim areaList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetAreasUserHasAccessTo_Response(messageString, userName, areaList)
+                        RaiseEvent PCIfGetAreasUserHasAccessToResponse(whichConnection, ReturnCode, userName, areaList)
 
                     Case 201
-                        Dim allowedStates As Byte
-                        Dim states As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetFormulaOperatorStates_Response(messageString, allowedStates, states)
-                        RaiseEvent PCIfGetFormulaOperatorStatesResponse(whichConnection, ReturnCode, allowedStates, states)
+                        Dim totalResult As Byte
+                        Dim formulaResultString As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetFormulaOperatorStates_Response(messageString, totalResult, formulaResultString)
+                        RaiseEvent PCIfGetFormulaOperatorStatesResponse(whichConnection, ReturnCode, totalResult, formulaResultString)
 
                     Case 2
                         ' Nothing in this message is parsed. The event carries only the
@@ -335,164 +337,164 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfGetLifeSignResponse(whichConnection)
 
                     Case 151
-                        Dim commentType As Byte
+                        Dim whichLog As Byte
 
-                        Dim comment As String = ""
+                        Dim logs As String = ""
                         ' Type 151 is parsed by PCIF_xLogMessagesAll and reported as
                         ' PCIFGetLogAllResponseEvent.
-                        ReturnCode = myLORVITOR.PCIF_xLogMessagesAll(messageString, commentType, comment)
-                        RaiseEvent PCIFGetLogAllResponse(whichConnection, ReturnCode, commentType, comment)
+                        ReturnCode = myLORVITOR.PCIF_xLogMessagesAll(messageString, whichLog, logs)
+                        RaiseEvent PCIFGetLogAllResponse(whichConnection, ReturnCode, whichLog, logs)
 
                     Case 145
-                        Dim logState As Byte
-                        Dim newMessageCount As Integer
-                        ReturnCode = myLORVITOR.PCIF_xGetLogCount_Response(messageString, logState, newMessageCount)
-                        RaiseEvent PCIFGetLogCountResponse(whichConnection, ReturnCode, logState, newMessageCount)
+                        Dim whichLog As Byte
+                        Dim logEntryCount As Integer
+                        ReturnCode = myLORVITOR.PCIF_xGetLogCount_Response(messageString, whichLog, logEntryCount)
+                        RaiseEvent PCIFGetLogCountResponse(whichConnection, ReturnCode, whichLog, logEntryCount)
 
                     Case 227
-                        Dim optionString As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetDebugOptionsResponse(messageString, optionString)
-                        RaiseEvent PCIFGetDebugOptionsResponse(whichConnection, ReturnCode, optionString)
+                        Dim options As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetDebugOptionsResponse(messageString, options)
+                        RaiseEvent PCIFGetDebugOptionsResponse(whichConnection, ReturnCode, options)
 
                     Case 127
-                        Dim errDataNo As Short
-                        Dim errDataNo2 As Short
-                        Dim spDay As Short
-                        Dim group As Short
-                        Dim spName As String = ""
-                        Dim spComment As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetSpecialday_Response(messageString, errDataNo, errDataNo2, spDay, group, spName, spComment)
-                        RaiseEvent PCIFGetSpecialDayResponse(whichConnection, ReturnCode, errDataNo, errDataNo2, spDay, group, spName, spComment)
+                        Dim specialdayID As Short
+                        Dim year As Short
+                        Dim dayStart As Short
+                        Dim dayEnd As Short
+                        Dim accessTimes As String = ""
+                        Dim name As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetSpecialday_Response(messageString, specialdayID, year, dayStart, dayEnd, accessTimes, name)
+                        RaiseEvent PCIFGetSpecialDayResponse(whichConnection, ReturnCode, specialdayID, year, dayStart, dayEnd, accessTimes, name)
 
                     Case 113
-                        Dim data As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetSpecialDayList_Response(messageString, data)
-                        RaiseEvent PCIFGetSpecialDayListResponse(whichConnection, ReturnCode, data)
+                        Dim specialDayList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetSpecialDayList_Response(messageString, specialDayList)
+                        RaiseEvent PCIFGetSpecialDayListResponse(whichConnection, ReturnCode, specialDayList)
 
                     Case 8
-                        Dim unitNo As Byte
-                        Dim maxInputs As Byte
-                        Dim maxOutputs As Byte
-                        Dim xmlStructure As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetStructure_Response(messageString, unitNo, maxInputs, maxOutputs, xmlStructure)
-                        RaiseEvent PCIfGetStructureResponse(whichConnection, ReturnCode, unitNo, maxInputs, maxOutputs, xmlStructure)
+                        Dim whichStructure As Byte
+                        Dim onlyChanged As Byte
+                        Dim isCompressed As Byte
+                        Dim structureData As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetStructure_Response(messageString, whichStructure, onlyChanged, isCompressed, structureData)
+                        RaiseEvent PCIfGetStructureResponse(whichConnection, ReturnCode, whichStructure, onlyChanged, isCompressed, structureData)
 
                     Case 129
-                        Dim variableName As String = ""
-                        Dim variableValue As String = ""
-                        Dim counterNo As Integer
-                        Dim userInfo As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetStructVar_Response(messageString, variableName, variableValue, counterNo, userInfo)
-                        RaiseEvent PCIfGetStructVarResponse(whichConnection, ReturnCode, variableName, variableValue, counterNo, userInfo)
+                        Dim whichStructure As String = ""
+                        Dim whichVar As String = ""
+                        Dim number As Integer
+                        Dim varValue As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetStructVar_Response(messageString, whichStructure, whichVar, number, varValue)
+                        RaiseEvent PCIfGetStructVarResponse(whichConnection, ReturnCode, whichStructure, whichVar, number, varValue)
 
                     Case 117
-                        Dim errDataNo As String = ""
-                        Dim data As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetTimeprofileAccessTimeList_Response(messageString, errDataNo, data)
-                        RaiseEvent PCIfGetTimeprofileAccessTimeListResponse(whichConnection, ReturnCode, errDataNo, data)
+                        Dim accessTimeList As String = ""
+                        Dim specialDayList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetTimeprofileAccessTimeList_Response(messageString, accessTimeList, specialDayList)
+                        RaiseEvent PCIfGetTimeprofileAccessTimeListResponse(whichConnection, ReturnCode, accessTimeList, specialDayList)
 
                     Case 115
-                        Dim data As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xGetTimeprofileList_Response(messageString, data)
-                        RaiseEvent PCIfGetTimeprofileListResponse(whichConnection, ReturnCode, data)
+                        Dim timeProfileList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xGetTimeprofileList_Response(messageString, timeProfileList)
+                        RaiseEvent PCIfGetTimeprofileListResponse(whichConnection, ReturnCode, timeProfileList)
 
                     Case 168
-                        Dim errDataNo As String = ""
-                        Dim data1 As String = ""
-                        Dim data2 As String = ""
+                        Dim areaList As String = ""
+                        Dim userProfileList As String = ""
+                        Dim userProfileAreas As String = ""
 
-                        ReturnCode = myLORVITOR.PCIF_xGetTimeProfileUsage_Response(messageString, errDataNo, data1, data2)
-                        RaiseEvent PCIFGetTimeProfileUsageResponse(whichConnection, ReturnCode, errDataNo, data1, data2)
+                        ReturnCode = myLORVITOR.PCIF_xGetTimeProfileUsage_Response(messageString, areaList, userProfileList, userProfileAreas)
+                        RaiseEvent PCIFGetTimeProfileUsageResponse(whichConnection, ReturnCode, areaList, userProfileList, userProfileAreas)
 
                     Case 161
-                        Dim datastring As String = ""
-                        Dim userID As Short
-                        ReturnCode = myLORVITOR.PCIF_xGetUserInfo_Response(messageString, userID, datastring)
-                        RaiseEvent PCIFGetUserInfoResponse(whichConnection, ReturnCode, userID, datastring)
+                        Dim userList As String = ""
+                        Dim accessToArea As Short
+                        ReturnCode = myLORVITOR.PCIF_xGetUserInfo_Response(messageString, accessToArea, userList)
+                        RaiseEvent PCIFGetUserInfoResponse(whichConnection, ReturnCode, accessToArea, userList)
 
                     Case 170
-                        Dim errDataNo As Short
-                        Dim data As String = ""
-                        Dim users As Integer
-                        ReturnCode = myLORVITOR.PCIF_xGetUserListWithAccessToArea_Response(messageString, errDataNo, data, users)
-                        RaiseEvent PCIfGetUserListWithAccessToAreaResponse(whichConnection, ReturnCode, errDataNo, data, users)
+                        Dim areaID As Short
+                        Dim userNameList As String = ""
+                        Dim timeStamp As Integer
+                        ReturnCode = myLORVITOR.PCIF_xGetUserListWithAccessToArea_Response(messageString, areaID, userNameList, timeStamp)
+                        RaiseEvent PCIfGetUserListWithAccessToAreaResponse(whichConnection, ReturnCode, areaID, userNameList, timeStamp)
 
                     Case 157
-                        Dim elementname As String = ""
-                        Dim fieldname As String = ""
-                        Dim fieldvalue As String = ""
-                        Dim fieldId As Integer
-                        ' fieldId sits between elementname and fieldname in both the call and the
-                        ' event.
-                        ReturnCode = myLORVITOR.PCIF_xGetXMLfield_Response(messageString, elementname, fieldId, fieldname, fieldvalue)
-                        RaiseEvent PCIfGetXMLfieldResponse(whichConnection, ReturnCode, elementname, fieldId, fieldname, fieldvalue)
+                        Dim XMLfileName As String = ""
+                        Dim fieldName As String = ""
+                        Dim recordValue As String = ""
+                        Dim recordNumber As Integer
+                        ' recordNumber sits between XMLfileName and fieldName in both the call and
+                        ' the event.
+                        ReturnCode = myLORVITOR.PCIF_xGetXMLfield_Response(messageString, XMLfileName, recordNumber, fieldName, recordValue)
+                        RaiseEvent PCIfGetXMLfieldResponse(whichConnection, ReturnCode, XMLfileName, recordNumber, fieldName, recordValue)
 
                     Case 61
-                        Dim unitID As Short
-                        Dim areaNo As Short
-                        Dim accesstimeOnly As Byte
-                        Dim inputlist As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xInputsInArea(messageString, unitID, areaNo, accesstimeOnly, inputlist)
-                        RaiseEvent PCIfInputsInArea(whichConnection, ReturnCode, unitID, areaNo, accesstimeOnly, inputlist)
+                        Dim areaID As Short
+                        Dim inputID As Short
+                        Dim state As Byte
+                        Dim inputStateName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xInputsInArea(messageString, areaID, inputID, state, inputStateName)
+                        RaiseEvent PCIfInputsInArea(whichConnection, ReturnCode, areaID, inputID, state, inputStateName)
 
                     Case 63
-                        Dim unitID As Short
-                        Dim inputNo As Short
                         Dim inputID As Short
-                        Dim inputName As String = ""
-                        Dim inputState As String = ""
-                        Dim AreaID As String = ""
-                        Dim areaName As String = ""
-                        Dim sensor As Short
-                        Dim userinfo As String = ""
-                        ' inputState is filled before inputID, not in Dim order. The event matches
+                        Dim inputProfile As Short
+                        Dim inArea As Short
+                        Dim name As String = ""
+                        Dim dno As String = ""
+                        Dim fullName As String = ""
+                        Dim inputUnitType As String = ""
+                        Dim inUnit As Short
+                        Dim inputProfileName As String = ""
+                        ' dno is filled before inArea, not in Dim order. The event matches
                         ' the call.
-                        ReturnCode = myLORVITOR.PCIF_xResultInputNames(messageString, unitID, inputNo, inputState, inputID, inputName, AreaID, areaName, sensor, userinfo)
-                        RaiseEvent PCIfInputName(whichConnection, ReturnCode, unitID, inputNo, inputState, inputID, inputName, AreaID, areaName, sensor, userinfo)
+                        ReturnCode = myLORVITOR.PCIF_xResultInputNames(messageString, inputID, inputProfile, dno, inArea, name, fullName, inputUnitType, inUnit, inputProfileName)
+                        RaiseEvent PCIfInputName(whichConnection, ReturnCode, inputID, inputProfile, dno, inArea, name, fullName, inputUnitType, inUnit, inputProfileName)
 
                     Case 32
-                        Dim unitNo As Short
-                        Dim inputNo As Byte
-                        Dim statesCount As Byte
-                        Dim inputName As String = ""
-                        Dim inputState As String = ""
-                        Dim areaNo As String = ""
-                        Dim areaName As String = ""
-                        Dim groupNo As String = ""
-                        Dim userinfo As String = ""
-                        Dim numberAll As Integer
-                        ' numberAll comes right after areaNo, ahead of areaName. The event matches
-                        ' the call.
-                        ReturnCode = myLORVITOR.PCIF_xInputStates_Response(messageString, unitNo, inputNo, statesCount, inputName, inputState, areaNo, numberAll, areaName, groupNo, userinfo)
-                        RaiseEvent PCIfInputState(whichConnection, ReturnCode, unitNo, inputNo, statesCount, inputName, inputState, areaNo, numberAll, areaName, groupNo, userinfo)
+                        Dim inputID As Short
+                        Dim state As Byte
+                        Dim txMpower As Byte
+                        Dim areaList As String = ""
+                        Dim dno As String = ""
+                        Dim loggedUserName As String = ""
+                        Dim timeOfLastInputStateChange As String = ""
+                        Dim inputValue As String = ""
+                        Dim inputStateName As String = ""
+                        Dim loggedUserTime As Integer
+                        ' loggedUserTime comes right after loggedUserName, ahead of
+                        ' timeOfLastInputStateChange. The event matches the call.
+                        ReturnCode = myLORVITOR.PCIF_xInputStates_Response(messageString, inputID, state, txMpower, areaList, dno, loggedUserName, loggedUserTime, timeOfLastInputStateChange, inputValue, inputStateName)
+                        RaiseEvent PCIfInputState(whichConnection, ReturnCode, inputID, state, txMpower, areaList, dno, loggedUserName, loggedUserTime, timeOfLastInputStateChange, inputValue, inputStateName)
 
                     Case 107
-                        Dim sort As Short
+                        Dim inputProfileID As Short
                         Dim name As String = ""
-                        Dim comment As String = ""
-                        Dim created As String = ""
-                        Dim lastModified As String = ""
-                        Dim user As String = ""
-                        Dim group As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xInputProfileNames_Response(messageString, sort, name, comment, created, lastModified, user, group)
-                        RaiseEvent PCIFInputProfileNamesResponse(whichConnection, ReturnCode, sort, name, comment, created, lastModified, user, group)
+                        Dim inputStateNameClosed As String = ""
+                        Dim inputStateNameOpen As String = ""
+                        Dim inputStateNameOpen2 As String = ""
+                        Dim inputStateNameSabClosed As String = ""
+                        Dim inputStateNameSabOpen As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xInputProfileNames_Response(messageString, inputProfileID, name, inputStateNameClosed, inputStateNameOpen, inputStateNameOpen2, inputStateNameSabClosed, inputStateNameSabOpen)
+                        RaiseEvent PCIFInputProfileNamesResponse(whichConnection, ReturnCode, inputProfileID, name, inputStateNameClosed, inputStateNameOpen, inputStateNameOpen2, inputStateNameSabClosed, inputStateNameSabOpen)
 
                     Case 4
                         ' Logged before parsing, so this entry appears even when the parse below
                         ' throws.
                         RaiseEvent IPLogMessage(whichConnection, " Received Login Response ")
-                        Dim protocoll As Short
-                        Dim maxInputs As Integer
-                        Dim config As Short
-                        Dim runtimeCfg As Byte
-                        Dim fwType As Byte
-                        Dim maxCounter As Byte
-                        Dim systemType As Byte
-                        Dim clientID As Integer
-                        Dim protocollPID As Short
-                        Dim radomDataCountSupported As Integer
-                        Dim errdata As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xLogin_Response(messageString, protocoll, maxInputs, config, runtimeCfg, errdata, fwType, maxCounter, systemType, clientID, protocollPID, radomDataCountSupported)
+                        Dim userProfileID As Short
+                        Dim configDate As Integer
+                        Dim autoLogoutTime As Short
+                        Dim whichChannel As Byte
+                        Dim slaveID As Byte
+                        Dim language As Byte
+                        Dim youAreInDuress As Byte
+                        Dim loginUserID As Integer
+                        Dim protocolVersion As Short
+                        Dim supportsRandomData As Integer
+                        Dim loginUserName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xLogin_Response(messageString, userProfileID, configDate, autoLogoutTime, whichChannel, loginUserName, slaveID, language, youAreInDuress, loginUserID, protocolVersion, supportsRandomData)
                         ' ReturnCode is a byte, so it is turned into a character with lorvitorChr
                         ' before the comparison with PCIF_Response_OK. Connection setup runs only
                         ' on this OK result. A rejected login still raises PCIfLoginResponseEvent
@@ -500,180 +502,180 @@ Partial Public Class PCIFComm
                         If NOXclass.lorvitorChr(ReturnCode) = myLORVITOR.PCIF_Response_OK Then
                             RaiseEvent IPLogMessage(whichConnection, " Received Login Response OK ")
                             ' Only BLOWFISH connections take the protocol type given in
-                            ' protocollPID. For any other connection type the value is only passed
+                            ' protocolVersion. For any other connection type the value is only passed
                             ' on to the event.
                             If myIPClient.GetConnectionType(whichConnection) = CONNECTION_TYPE.BLOWFISH Then
-                                myIPClient.SetProtocolType(whichConnection, protocollPID)
+                                myIPClient.SetProtocolType(whichConnection, protocolVersion)
                             End If
                             ' Runs for every connection type after an OK login, using the count
-                            ' the panel reported in radomDataCountSupported.
-                            myIPClient.EnableRandomData(whichConnection, radomDataCountSupported)
+                            ' the panel reported in supportsRandomData.
+                            myIPClient.EnableRandomData(whichConnection, supportsRandomData)
                         End If
                         ' Raised after the connection has been configured. A handler reacting to
                         ' the login therefore already sees the new protocol type and random-data
                         ' setting.
-                        RaiseEvent PCIfLoginResponse(whichConnection, ReturnCode, protocoll, maxInputs, config, runtimeCfg, errdata, fwType, maxCounter, systemType, clientID, protocollPID, radomDataCountSupported)
+                        RaiseEvent PCIfLoginResponse(whichConnection, ReturnCode, userProfileID, configDate, autoLogoutTime, whichChannel, loginUserName, slaveID, language, youAreInDuress, loginUserID, protocolVersion, supportsRandomData)
 
                     Case 16
-                        Dim commentTime As Integer
-                        Dim commentType As Byte
-                        Dim commentNumber As Integer
-                        Dim commentText As String = ""
-                        Dim alarmPoint As String = ""
-                        Dim userinfo As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xLogMessage(messageString, commentType, commentTime, commentNumber, commentText, alarmPoint, userinfo)
-                        RaiseEvent PCIfLogMessage(whichConnection, ReturnCode, commentType, commentTime, commentNumber, commentText, alarmPoint, userinfo)
+                        Dim logEntryNumber As Integer
+                        Dim whichLog As Byte
+                        Dim dateTime As Integer
+                        Dim logText As String = ""
+                        Dim rawLogText As String = ""
+                        Dim byUserName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xLogMessage(messageString, whichLog, logEntryNumber, dateTime, logText, rawLogText, byUserName)
+                        RaiseEvent PCIfLogMessage(whichConnection, ReturnCode, whichLog, logEntryNumber, dateTime, logText, rawLogText, byUserName)
 
                     Case 6
                         ReturnCode = myLORVITOR.PCIF_xLogout_Response(messageString)
                         RaiseEvent PCIfLogoutResponse(whichConnection, ReturnCode)
 
                     Case 153
-                        Dim encryptstring As String = ""
-                        Dim rndString As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xMD5(messageString, encryptstring, rndString)
-                        RaiseEvent PCIfMD5(whichConnection, ReturnCode, encryptstring, rndString)
+                        Dim fileName As String = ""
+                        Dim md5 As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xMD5(messageString, fileName, md5)
+                        RaiseEvent PCIfMD5(whichConnection, ReturnCode, fileName, md5)
 
                     Case 82
-                        Dim unitID As Short
-                        Dim name As String = ""
-                        Dim number As String = ""
+                        Dim outputNumber As Short
+                        Dim outputName As String = ""
+                        Dim outputID As String = ""
 
-                        ReturnCode = myLORVITOR.PCIF_xResultOutputNames(messageString, unitID, name, number)
-                        RaiseEvent PCIfOutputName(whichConnection, ReturnCode, unitID, name, number)
+                        ReturnCode = myLORVITOR.PCIF_xResultOutputNames(messageString, outputNumber, outputName, outputID)
+                        RaiseEvent PCIfOutputName(whichConnection, ReturnCode, outputNumber, outputName, outputID)
 
                     Case 36
-                        Dim unitNo As Short
-                        Dim outputno As Byte
-                        Dim state As Integer
-                        Dim userinfo As Integer
-                        ReturnCode = myLORVITOR.PCIF_xOutputState(messageString, unitNo, outputno, state, userinfo)
-                        RaiseEvent PCIfOutputState(whichConnection, ReturnCode, unitNo, outputno, state, userinfo)
+                        Dim outputID As Short
+                        Dim outputState As Byte
+                        Dim timeOfLastStateChange As Integer
+                        Dim timeOfStateChange As Integer
+                        ReturnCode = myLORVITOR.PCIF_xOutputState(messageString, outputID, outputState, timeOfLastStateChange, timeOfStateChange)
+                        RaiseEvent PCIfOutputState(whichConnection, ReturnCode, outputID, outputState, timeOfLastStateChange, timeOfStateChange)
 
                     Case 218
 
-                        Dim sht1 As String = ""
-                        Dim sht2 As String = ""
-                        Dim sht3 As String = ""
-                        Dim sht4 As String = ""
-                        Dim sht5 As String = ""
-                        Dim sht6 As String = ""
-                        Dim sht7 As String = ""
-                        Dim sht8 As String = ""
-                        Dim sht9 As String = ""
+                        Dim akkuSpannung As String = ""
+                        Dim akkuEndLadeSpannung As String = ""
+                        Dim ps5Temp As String = ""
+                        Dim ps5Strom1mA As String = ""
+                        Dim ps5Strom2mA As String = ""
+                        Dim ps5Strom3mA As String = ""
+                        Dim gesamtStromMa As String = ""
+                        Dim akkuStrom As String = ""
+                        Dim akkuTemperatur As String = ""
 
-                        Dim g1 As String = ""
-                        Dim g2 As String = ""
+                        Dim sensor1 As String = ""
+                        Dim sensor2 As String = ""
 
-                        Dim i1 As String = ""
-                        Dim i2 As String = ""
+                        Dim chargeUsoll As String = ""
+                        Dim accuTestImA As String = ""
 
-                        Dim d1 As String = ""
-                        Dim d2 As String = ""
+                        Dim accuTestDropU As String = ""
+                        Dim accuTestTime As String = ""
 
-                        Dim mov As String = ""
-                        Dim sov As String = ""
+                        Dim akkuLaufzeit As String = ""
+                        Dim batteryType As String = ""
 
-                        Dim l1 As Boolean
-                        Dim l2 As Boolean
-                        Dim maxHeatingVoltageLevel As Boolean
-                        Dim batteryVoltageAging As Boolean
-                        Dim asicTemperature As Boolean
-                        Dim batteryTemperature As Boolean
-                        Dim systemInterlock As Boolean
-                        Dim maxVoltageReached As Boolean
-                        Dim minVoltageReached As Boolean
-                        Dim maxVoltageState As Boolean
-                        Dim minVoltageState As Boolean
-                        Dim batteryEmpty As Boolean
-                        Dim interLockState As Boolean
-                        Dim maxCurrentReached As Boolean
-                        Dim maxCurrentState As Boolean
-                        Dim currentTime As Boolean
-                        Dim batteryCurrent As Boolean
-                        Dim sensorVoltage As Boolean
-                        Dim acOK As Boolean
-                        Dim aliveState As Boolean
-                        Dim aliveRelayState As Boolean
-                        Dim nightSensorState As Boolean
-                        Dim watchdogRelayState As Boolean
-                        Dim runState As Boolean
-                        Dim heaterState As Boolean
-                        Dim commLost As Boolean
+                        Dim errNoInU As Boolean
+                        Dim errWrongInU As Boolean
+                        Dim errOut1F As Boolean
+                        Dim errOut2F As Boolean
+                        Dim errOut3F As Boolean
+                        Dim errHighOutI As Boolean
+                        Dim errHighPcbTemp As Boolean
+                        Dim errFaultyChargeU As Boolean
+                        Dim errFaultyS1 As Boolean
+                        Dim errNoAccu As Boolean
+                        Dim errFaultyAccuF As Boolean
+                        Dim errFaultyAccu As Boolean
+                        Dim errFaultyAccuOl As Boolean
+                        Dim errEmptyAccu As Boolean
+                        Dim errExtTempSensor As Boolean
+                        Dim errNoCommAl1 As Boolean
+                        Dim errNoCommAl2 As Boolean
+                        Dim errOutU As Boolean
+                        Dim al1State As Boolean
+                        Dim al2State As Boolean
+                        Dim errOut1Fet As Boolean
+                        Dim errOut2Fet As Boolean
+                        Dim errOut3Fet As Boolean
+                        Dim errNoCommElSi As Boolean
+                        Dim errExtTemp As Boolean
+                        Dim belastungstestAktiv As Boolean
 
-                        Dim wdI1 As Boolean
-                        Dim wdI2 As Boolean
-                        Dim ups As Boolean
-                        Dim ext As Boolean
-                        Dim watchdog As Boolean
-                        Dim errFlags As Byte
-                        Dim bitsCount As Integer
-                        Dim proaRate As Short
+                        Dim led1 As Boolean
+                        Dim led2 As Boolean
+                        Dim led3 As Boolean
+                        Dim led4 As Boolean
+                        Dim errOut As Boolean
+                        Dim inputOpenState As Byte
+                        Dim gesamtStromMa24H As Integer
+                        Dim unitNo As Short
 
-                        ' A single parse fills every PS5B output. Near the end sov comes before
-                        ' mov, and bitsCount is last.
-                        ReturnCode = myLORVITOR.PCIF_xPS5Bstatus(messageString, proaRate, sht1, sht2, sht3, sht4, sht5, sht6, sht7, sht8, sht9, g1, g2, i1, i2, d1, d2, l1, l2, maxHeatingVoltageLevel, batteryVoltageAging, asicTemperature, batteryTemperature, systemInterlock, maxVoltageReached, minVoltageReached, maxVoltageState, minVoltageState, batteryEmpty, interLockState, maxCurrentReached, maxCurrentState, currentTime, batteryCurrent, sensorVoltage, acOK, aliveState, aliveRelayState, nightSensorState, watchdogRelayState, runState, heaterState, commLost, wdI1, wdI2, ups, ext, watchdog, errFlags, sov, mov, bitsCount)
+                        ' A single parse fills every PS5B output. Near the end batteryType comes
+                        ' before akkuLaufzeit, and gesamtStromMa24H is last.
+                        ReturnCode = myLORVITOR.PCIF_xPS5Bstatus(messageString, unitNo, akkuSpannung, akkuEndLadeSpannung, ps5Temp, ps5Strom1mA, ps5Strom2mA, ps5Strom3mA, gesamtStromMa, akkuStrom, akkuTemperatur, sensor1, sensor2, chargeUsoll, accuTestImA, accuTestDropU, accuTestTime, errNoInU, errWrongInU, errOut1F, errOut2F, errOut3F, errHighOutI, errHighPcbTemp, errFaultyChargeU, errFaultyS1, errNoAccu, errFaultyAccuF, errFaultyAccu, errFaultyAccuOl, errEmptyAccu, errExtTempSensor, errNoCommAl1, errNoCommAl2, errOutU, al1State, al2State, errOut1Fet, errOut2Fet, errOut3Fet, errNoCommElSi, errExtTemp, belastungstestAktiv, led1, led2, led3, led4, errOut, inputOpenState, batteryType, akkuLaufzeit, gesamtStromMa24H)
 
                         ' The PS5B values are spread over three events, raised in order 1, 2, 3
                         ' from that one parse. A handler that needs values from more than one of
                         ' them has to keep them until the third arrives.
-                        RaiseEvent PCIfPS5Bstatus1(whichConnection, ReturnCode, proaRate, sht1, sht2, sht3, sht4, sht5, sht6, sht7, sht8, sht9, g1, g2, i1, i2, d1, d2)
-                        RaiseEvent PCIfPS5Bstatus2(whichConnection, ReturnCode, l1, l2, maxHeatingVoltageLevel, batteryVoltageAging, asicTemperature, batteryTemperature, systemInterlock, maxVoltageReached, minVoltageReached, maxVoltageState, minVoltageState, batteryEmpty, interLockState, maxCurrentReached, maxCurrentState, currentTime, batteryCurrent, sensorVoltage, acOK, aliveState, aliveRelayState, nightSensorState, watchdogRelayState, runState, heaterState, commLost)
-                        RaiseEvent PCIfPS5Bstatus3(wdI1, wdI2, ups, ext, watchdog, errFlags, sov, mov, bitsCount)
+                        RaiseEvent PCIfPS5Bstatus1(whichConnection, ReturnCode, unitNo, akkuSpannung, akkuEndLadeSpannung, ps5Temp, ps5Strom1mA, ps5Strom2mA, ps5Strom3mA, gesamtStromMa, akkuStrom, akkuTemperatur, sensor1, sensor2, chargeUsoll, accuTestImA, accuTestDropU, accuTestTime)
+                        RaiseEvent PCIfPS5Bstatus2(whichConnection, ReturnCode, errNoInU, errWrongInU, errOut1F, errOut2F, errOut3F, errHighOutI, errHighPcbTemp, errFaultyChargeU, errFaultyS1, errNoAccu, errFaultyAccuF, errFaultyAccu, errFaultyAccuOl, errEmptyAccu, errExtTempSensor, errNoCommAl1, errNoCommAl2, errOutU, al1State, al2State, errOut1Fet, errOut2Fet, errOut3Fet, errNoCommElSi, errExtTemp, belastungstestAktiv)
+                        RaiseEvent PCIfPS5Bstatus3(led1, led2, led3, led4, errOut, inputOpenState, batteryType, akkuLaufzeit, gesamtStromMa24H)
 
                     Case 215
-                        Dim entryCount As Short
-                        Dim entryNumber As Byte
-                        Dim errorText As String = ""
-                        Dim errorValue As Single
-                        Dim nominalValue As Single
-                        Dim referenceId As String = ""
-                        Dim tolerance As String = ""
+                        Dim unitNo As Short
+                        Dim whichDb As Byte
+                        Dim dbData As String = ""
+                        Dim an10Vvalue As Single
+                        Dim an110Vvalue As Single
+                        Dim einheit As String = ""
+                        Dim einheitenFormat As String = ""
 
-                        ReturnCode = myLORVITOR.PCIF_xPSUDatabase(messageString, entryCount, entryNumber, errorText, errorValue, nominalValue, referenceId, tolerance)
-                        RaiseEvent PCIfPSUDatabase(whichConnection, ReturnCode, entryCount, entryNumber, errorText, errorValue, nominalValue, referenceId, tolerance)
+                        ReturnCode = myLORVITOR.PCIF_xPSUDatabase(messageString, unitNo, whichDb, dbData, an10Vvalue, an110Vvalue, einheit, einheitenFormat)
+                        RaiseEvent PCIfPSUDatabase(whichConnection, ReturnCode, unitNo, whichDb, dbData, an10Vvalue, an110Vvalue, einheit, einheitenFormat)
                     Case 214
 
-                        Dim integrationTime As Short
-                        Dim status As String = ""
-                        Dim sensorVoltage As String = ""
-                        Dim sensorResistance As String = ""
-                        Dim errFlags As String = ""
-                        Dim batteryVoltage As String = ""
-                        Dim labelText As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xPSUstatus(messageString, integrationTime, status, sensorVoltage, sensorResistance, errFlags, batteryVoltage, labelText)
-                        RaiseEvent PCIfPSUstatus(whichConnection, ReturnCode, integrationTime, status, sensorVoltage, sensorResistance, errFlags, batteryVoltage, labelText)
+                        Dim unitNo As Short
+                        Dim akkuSpannung As String = ""
+                        Dim PSUstrom As String = ""
+                        Dim PSUtemp As String = ""
+                        Dim PSUac As String = ""
+                        Dim PSUstrom2 As String = ""
+                        Dim PSUstrom3 As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xPSUstatus(messageString, unitNo, akkuSpannung, PSUstrom, PSUtemp, PSUac, PSUstrom2, PSUstrom3)
+                        RaiseEvent PCIfPSUstatus(whichConnection, ReturnCode, unitNo, akkuSpannung, PSUstrom, PSUtemp, PSUac, PSUstrom2, PSUstrom3)
 
                     Case 224
 
-                        Dim programVersion As String = ""
-                        Dim bootVersion As String = ""
-                        Dim dateOfFreeze As String = ""
-                        Dim supplyVoltage As String = ""
-                        Dim uptime As String = ""
-                        Dim temperature As Integer
-                        Dim lightSensorState As Boolean
-                        Dim hardwareState As Boolean
-                        Dim batteryVoltageState As Boolean
-                        Dim batteryVoltageOK As Boolean
-                        Dim buzzerState As Boolean
-                        Dim buzzerActivated As Boolean
-                        Dim adcRunning As Boolean
-                        Dim watchdog As Boolean
-                        Dim printerOK As Boolean
-                        Dim printerBusy As Boolean
-                        Dim printerPaper As Boolean
-                        Dim status As String = ""
-                        Dim macAddress As String = ""
-                        Dim ipAddress As String = ""
-                        Dim hostname As String = ""
-                        Dim adrMode As Byte
-                        Dim bitsCount As Short
+                        Dim akkuVoltage As String = ""
+                        Dim akkuCurrentI As String = ""
+                        Dim totalCurrentI As String = ""
+                        Dim busVoltage As String = ""
+                        Dim sensorValue As String = ""
+                        Dim gesamtStromMa24H As Integer
+                        Dim saboState As Boolean
+                        Dim extSaboState As Boolean
+                        Dim failAC As Boolean
+                        Dim akkuExists As Boolean
+                        Dim akkuOverload As Boolean
+                        Dim state5V As Boolean
+                        Dim currentHigh As Boolean
+                        Dim busUstate As Boolean
+                        Dim led1State As Boolean
+                        Dim led2State As Boolean
+                        Dim led3State As Boolean
+                        Dim inputStates As String = ""
+                        Dim outputStates As String = ""
+                        Dim PCBtemp As String = ""
+                        Dim akkuLaufzeit As String = ""
+                        Dim firmwareVersion As Byte
+                        Dim unitNo As Short
                         '
-                        ReturnCode = myLORVITOR.PCIF_xNX1status(messageString, bitsCount, programVersion, bootVersion, dateOfFreeze, supplyVoltage, uptime, lightSensorState, hardwareState, batteryVoltageState, batteryVoltageOK, buzzerState, buzzerActivated, adcRunning, watchdog, printerOK, printerBusy, printerPaper, status, macAddress, ipAddress, adrMode, hostname, temperature)
-                        ' The event repeats the parser's output order, with bitsCount first and
-                        ' temperature last.
-                        RaiseEvent PCIfNX1status(whichConnection, ReturnCode, bitsCount, programVersion, bootVersion, dateOfFreeze, supplyVoltage, uptime, lightSensorState, hardwareState, batteryVoltageState, batteryVoltageOK, buzzerState, buzzerActivated, adcRunning, watchdog, printerOK, printerBusy, printerPaper, status, macAddress, ipAddress, adrMode, hostname, temperature)
+                        ReturnCode = myLORVITOR.PCIF_xNX1status(messageString, unitNo, akkuVoltage, akkuCurrentI, totalCurrentI, busVoltage, sensorValue, saboState, extSaboState, failAC, akkuExists, akkuOverload, state5V, currentHigh, busUstate, led1State, led2State, led3State, inputStates, outputStates, PCBtemp, firmwareVersion, akkuLaufzeit, gesamtStromMa24H)
+                        ' The event repeats the parser's output order, with unitNo first and
+                        ' gesamtStromMa24H last.
+                        RaiseEvent PCIfNX1status(whichConnection, ReturnCode, unitNo, akkuVoltage, akkuCurrentI, totalCurrentI, busVoltage, sensorValue, saboState, extSaboState, failAC, akkuExists, akkuOverload, state5V, currentHigh, busUstate, led1State, led2State, led3State, inputStates, outputStates, PCBtemp, firmwareVersion, akkuLaufzeit, gesamtStromMa24H)
 
 
                     Case 211
@@ -681,101 +683,101 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfReInitUnitResponse(whichConnection, ReturnCode)
 
                     Case 42
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xResetDetector_Response(messageString, errDataNo)
-                        RaiseEvent PCIfResetDetectorResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim areaID As Short
+                        ReturnCode = myLORVITOR.PCIF_xResetDetector_Response(messageString, areaID)
+                        RaiseEvent PCIfResetDetectorResponse(whichConnection, ReturnCode, areaID)
 
                     Case 76
-                        Dim intLogCount As Integer
-                        ReturnCode = myLORVITOR.PCIF_xPCIF_SaveLogs2File_done(messageString, intLogCount)
-                        RaiseEvent PCIfSaveLogs2FileResponse(whichConnection, ReturnCode, intLogCount)
+                        Dim endCMUpos As Integer
+                        ReturnCode = myLORVITOR.PCIF_xPCIF_SaveLogs2File_done(messageString, endCMUpos)
+                        RaiseEvent PCIfSaveLogs2FileResponse(whichConnection, ReturnCode, endCMUpos)
 
                     Case 74
                         ReturnCode = myLORVITOR.PCIF_xPCIF_SavePSU2File_done(messageString)
                         RaiseEvent PCIfSavePSUs2FileResponse(whichConnection, ReturnCode)
 
                     Case 155
-                        Dim pid As Integer
-                        Dim data As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xSearchUser_Reponse(messageString, pid, data)
-                        RaiseEvent PCIFSearchUserReponse(whichConnection, ReturnCode, pid, data)
+                        Dim userID As Integer
+                        Dim userName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xSearchUser_Reponse(messageString, userID, userName)
+                        RaiseEvent PCIFSearchUserReponse(whichConnection, ReturnCode, userID, userName)
 
                     Case 205
                         ReturnCode = myLORVITOR.PCIF_xSendConfigFile_Response(messageString)
                         RaiseEvent PCIfSendConfigFileResponse(whichConnection, ReturnCode)
 
                     Case 220
-                        Dim value As Short
-                        Dim sensorNo As Byte
-                        Dim unitNo As Byte
-                        Dim stateCount As Byte
+                        Dim unitNo As Short
+                        Dim sensorValue1 As Byte
+                        Dim sensorValue2 As Byte
+                        Dim sensorStrom As Byte
 
-                        ReturnCode = myLORVITOR.PCIF_xSensorValue(messageString, value, sensorNo, unitNo, stateCount)
-                        RaiseEvent PCIfSensorValue(whichConnection, ReturnCode, value, sensorNo, unitNo, stateCount)
+                        ReturnCode = myLORVITOR.PCIF_xSensorValue(messageString, unitNo, sensorValue1, sensorValue2, sensorStrom)
+                        RaiseEvent PCIfSensorValue(whichConnection, ReturnCode, unitNo, sensorValue1, sensorValue2, sensorStrom)
 
                     Case 98
-                        Dim sensorID As Short
-                        Dim value As Short
-                        Dim minv As Byte
-                        Dim maxV As Integer
-                        Dim maxAL As Integer
-                        Dim nominalCurence As Integer
-                        Dim maxCurrent As Integer
-                        Dim minVoltage As Short
-                        Dim maxVoltage As Short
-                        Dim minR As Short
-                        Dim maxR As Short
-                        Dim varianceTime As Integer
-                        Dim polling As Byte
-                        Dim direction As Single
-                        Dim sensorname As String = ""
-                        Dim unit As String = ""
-                        Dim userinfo As String = ""
+                        Dim unitID As Short
+                        Dim temperature As Short
+                        Dim humidity As Byte
+                        Dim temperatureWarningUpperLevel As Integer
+                        Dim temperatureWarningLowerLevel As Integer
+                        Dim temperatureAlarmUpperLevel As Integer
+                        Dim temperatureAlarmLowerLevel As Integer
+                        Dim humidityWarningUpperLevel As Short
+                        Dim humidityWarningLowerLevel As Short
+                        Dim humidityAlarmUpperLevel As Short
+                        Dim humidityAlarmLowerLevel As Short
+                        Dim unitIDnumber As Integer
+                        Dim an1Value As Byte
+                        Dim an1Realvalue As Single
+                        Dim unitName As String = ""
+                        Dim einheitenname As String = ""
+                        Dim anzeigeFormat As String = ""
 
-                        ' sensorname is filled after maxR and before varianceTime, not in Dim
-                        ' order. The event uses the call's order.
+                        ' unitName is filled after humidityAlarmLowerLevel and before
+                        ' unitIDnumber, not in Dim order. The event uses the call's order.
                         ReturnCode = myLORVITOR.PCIF_xSensorValues(messageString,
-                                                        sensorID,
-                                                        value,
-                                                        minv,
-                                                        maxV,
-                                                        maxAL,
-                                                        nominalCurence,
-                                                        maxCurrent,
-                                                        minVoltage,
-                                                        maxVoltage,
-                                                        minR,
-                                                        maxR,
-                                                        sensorname,
-                                                        varianceTime,
-                                                        polling,
-                                                        direction,
-                                                        unit,
-                                                        userinfo)
+                                                        unitID,
+                                                        temperature,
+                                                        humidity,
+                                                        temperatureWarningUpperLevel,
+                                                        temperatureWarningLowerLevel,
+                                                        temperatureAlarmUpperLevel,
+                                                        temperatureAlarmLowerLevel,
+                                                        humidityWarningUpperLevel,
+                                                        humidityWarningLowerLevel,
+                                                        humidityAlarmUpperLevel,
+                                                        humidityAlarmLowerLevel,
+                                                        unitName,
+                                                        unitIDnumber,
+                                                        an1Value,
+                                                        an1Realvalue,
+                                                        einheitenname,
+                                                        anzeigeFormat)
                         RaiseEvent PCIfSensorValues(whichConnection,
                                                          ReturnCode,
-                                                         sensorID,
-                                                         value,
-                                                         minv,
-                                                         maxV,
-                                                         maxAL,
-                                                         nominalCurence,
-                                                         maxCurrent,
-                                                         minVoltage,
-                                                         maxVoltage,
-                                                         minR,
-                                                         maxR,
-                                                         sensorname,
-                                                         varianceTime,
-                                                         polling,
-                                                         direction,
-                                                         unit,
-                                                         userinfo)
+                                                         unitID,
+                                                         temperature,
+                                                         humidity,
+                                                         temperatureWarningUpperLevel,
+                                                         temperatureWarningLowerLevel,
+                                                         temperatureAlarmUpperLevel,
+                                                         temperatureAlarmLowerLevel,
+                                                         humidityWarningUpperLevel,
+                                                         humidityWarningLowerLevel,
+                                                         humidityAlarmUpperLevel,
+                                                         humidityAlarmLowerLevel,
+                                                         unitName,
+                                                         unitIDnumber,
+                                                         an1Value,
+                                                         an1Realvalue,
+                                                         einheitenname,
+                                                         anzeigeFormat)
 
                     Case 48
-                        Dim errDataNo As Byte
-                        ReturnCode = myLORVITOR.PCIF_xSetServiceLevel_Response(messageString, errDataNo)
-                        RaiseEvent PCIfSetServiceLevelResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim newServiceLevel As Byte
+                        ReturnCode = myLORVITOR.PCIF_xSetServiceLevel_Response(messageString, newServiceLevel)
+                        RaiseEvent PCIfSetServiceLevelResponse(whichConnection, ReturnCode, newServiceLevel)
 
                     Case 52
                         ReturnCode = myLORVITOR.PCIF_xSetOutputTestsOff_Response(messageString)
@@ -787,140 +789,140 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIFServiceLevel(whichConnection, ReturnCode, serviceLevel)
 
                     Case 20
-                        Dim errDataNo As Short
-                        Dim areaNo As Integer
-                        Dim userinfo As String = ""
-                        Dim areaName As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xSetArea_Response(messageString, errDataNo, areaNo, userinfo, areaName)
-                        RaiseEvent PCIfSetAreaResponse(whichConnection, ReturnCode, errDataNo, areaNo, userinfo, areaName)
+                        Dim areaID As Short
+                        Dim setAreaResponse As Integer
+                        Dim openInputList As String = ""
+                        Dim areaList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xSetArea_Response(messageString, areaID, setAreaResponse, openInputList, areaList)
+                        RaiseEvent PCIfSetAreaResponse(whichConnection, ReturnCode, areaID, setAreaResponse, openInputList, areaList)
 
                     Case 54
-                        Dim errDataNo As Short
-                        ReturnCode = myLORVITOR.PCIF_xSetOutput_Response(messageString, errDataNo)
-                        RaiseEvent PCIfSetOutputResponse(whichConnection, ReturnCode, errDataNo)
+                        Dim outputID As Short
+                        ReturnCode = myLORVITOR.PCIF_xSetOutput_Response(messageString, outputID)
+                        RaiseEvent PCIfSetOutputResponse(whichConnection, ReturnCode, outputID)
 
                     Case 159
-                        Dim elementname As String = ""
-                        Dim fieldname As String = ""
-                        Dim userinfo As String = ""
-                        Dim fieldId As Integer
-                        ReturnCode = myLORVITOR.PCIF_xSetXMLfield_Response(messageString, elementname, fieldId, fieldname, userinfo)
+                        Dim XMLfileName As String = ""
+                        Dim fieldName As String = ""
+                        Dim newValue As String = ""
+                        Dim recordNumber As Integer
+                        ReturnCode = myLORVITOR.PCIF_xSetXMLfield_Response(messageString, XMLfileName, recordNumber, fieldName, newValue)
 
-                        RaiseEvent PCIfSetXMLfieldResponse(whichConnection, ReturnCode, elementname, fieldId, fieldname, userinfo)
+                        RaiseEvent PCIfSetXMLfieldResponse(whichConnection, ReturnCode, XMLfileName, recordNumber, fieldName, newValue)
                     Case 109
-                        Dim unit As Byte
-                        Dim errData As Short
-                        ReturnCode = myLORVITOR.PCIF_xSimulateInputStateChange_Response(messageString, unit, errData)
-                        RaiseEvent PCIfSimulateInputStateChangeResponse(whichConnection, ReturnCode, unit, errData)
+                        Dim moreResult As Byte
+                        Dim inputID As Short
+                        ReturnCode = myLORVITOR.PCIF_xSimulateInputStateChange_Response(messageString, moreResult, inputID)
+                        RaiseEvent PCIfSimulateInputStateChangeResponse(whichConnection, ReturnCode, moreResult, inputID)
 
                     Case 38
 
-                        Dim areaCount As Integer
-                        Dim alarmCount As Short
-                        Dim warningCount As Short
-                        Dim errCount As Short
-                        Dim commentCount As Short
-                        Dim reportCount As Short
-                        Dim definedAreaCount As Short
-                        Dim unitCount As Short
-                        Dim commErrCount As Short
-                        Dim accessTimeCount As Short
-                        Dim accessControlEvents As Short
-                        Dim globalOutputsCount As Short
-                        Dim globalCounterCount As Short
-                        Dim availableMemory As Integer
-                        Dim currentTime As Integer
-                        Dim currentDate As Short
-                        Dim temperature As Short
-                        Dim temperature2 As Short
-                        Dim reportCountaddNewUser As Short
-                        Dim reportCountsimpleTest As Short
-                        Dim reportCountareaTest As Short
-                        Dim reportCountdeviceTest As Short
-                        Dim alarmType As Short
-                        Dim isClient As Boolean
-                        Dim sendOutput As Boolean
-                        Dim sendCrdField As Boolean
-                        Dim sendArea As Boolean
-                        Dim collectivedef As Boolean
-                        Dim overview As Boolean
-                        Dim alarmCounter As Integer
-                        Dim counter As String = ""
-                        Dim statusNumber1 As Integer
-                        Dim statusNumber2 As Integer
-                        Dim statusNumber3 As Integer
-                        Dim systemType As Byte
-                        Dim ext As String = ""
-                        Dim hwVersion As Byte
-                        Dim bitsCount As Short
-                        Dim mov As String = ""
-                        Dim statusValue1 As Short
-                        Dim statusValue2 As Short
-                        Dim statusByte1 As Byte
-                        Dim statusByte2 As Byte
-                        Dim sov As String = ""
-                        Dim warning As String = ""
-                        Dim alarm As String = ""
-                        Dim statusNumber4 As Integer
-                        Dim error_Renamed As String = ""
-                        Dim errQueuesize As String = ""
-                        Dim statusText1 As String = ""
-                        Dim statusText2 As String = ""
-                        Dim statusText3 As String = ""
-                        Dim statusText4 As String = ""
-                        Dim statusText5 As String = ""
-                        Dim statusValue3 As Short
-                        Dim statusValue4 As Short
-                        Dim statusValue5 As Short
-                        Dim statusNumber5 As Integer
-                        Dim statusNumber6 As Integer
+                        Dim freeMemKBytes As Integer
+                        Dim noOfAlarmTypes As Short
+                        Dim noOfAreas As Short
+                        Dim noOfAreaStates As Short
+                        Dim noOfInpProfs As Short
+                        Dim noOfInputs As Short
+                        Dim noOfMmi As Short
+                        Dim noOfOutputs As Short
+                        Dim noOfPrinters As Short
+                        Dim noOfSpecialdays As Short
+                        Dim noOfTimeProfs As Short
+                        Dim noOfUnits As Short
+                        Dim noOfUserProfs As Short
+                        Dim noOfUsers As Integer
+                        Dim dateOfLastRestart As Integer
+                        Dim version As Short
+                        Dim noAlarmlog As Short
+                        Dim noUserlog As Short
+                        Dim noInternallog As Short
+                        Dim perfCounterFormula As Short
+                        Dim perfCounterCom As Short
+                        Dim perfCounterTotal As Short
+                        Dim perfCounterPCif As Short
+                        Dim configChangedUnits As Boolean
+                        Dim configChangedUsers As Boolean
+                        Dim configChangedUserProfs As Boolean
+                        Dim configChangedTimeprofs As Boolean
+                        Dim configChangedSpecialdays As Boolean
+                        Dim configChangedComplete As Boolean
+                        Dim configVersion As Integer
+                        Dim customerName As String = ""
+                        Dim freeDisk As Integer
+                        Dim freeFlash As Integer
+                        Dim lastChange As Integer
+                        Dim CRDused As Byte
+                        Dim usedLanguages As String = ""
+                        Dim scrambledCodesUsed As Byte
+                        Dim performanceCounterSecondsTimer As Short
+                        Dim busTraffic As String = ""
+                        Dim CRDwithKey As Short
+                        Dim numberCounters As Short
+                        Dim onlyAllowUsersBySims As Byte
+                        Dim isInSiemensMode As Byte
+                        Dim areaGroupsConfig As String = ""
+                        Dim networkSetup As String = ""
+                        Dim minorVersion As String = ""
+                        Dim slaveStatus As Integer
+                        Dim kernelVersion As String = ""
+                        Dim networkSetupMasterIP As String = ""
+                        Dim systemLicence As String = ""
+                        Dim systemLicenseFileDate As String = ""
+                        Dim systemMacAddress As String = ""
+                        Dim serialNumberCPU As String = ""
+                        Dim systemMacAddress2 As String = ""
+                        Dim numberOfAccessRings As Short
+                        Dim numberOfTPAs As Short
+                        Dim numberOfIOS As Short
+                        Dim PCcontrolPanelLightMode As Integer
+                        Dim PCcontrolPanelHideDuressTime As Integer
                         ' The system status is read by two parses of the same messageString. This
                         ' first call's return value is not stored, so ReturnCode in all four
                         ' events comes from the second parse alone.
-                        myLORVITOR.PCIF_xGetSystemStatus_Response(messageString, areaCount, alarmCount, warningCount, errCount, commentCount, reportCount, definedAreaCount, unitCount, commErrCount, accessTimeCount, accessControlEvents, globalOutputsCount, globalCounterCount, availableMemory, currentTime, currentDate, temperature, temperature2, reportCountaddNewUser, reportCountsimpleTest, reportCountareaTest, reportCountdeviceTest, alarmType, isClient, sendOutput, sendCrdField, sendArea, collectivedef, overview, alarmCounter, counter, statusNumber1, statusNumber2, statusNumber3, systemType, ext, hwVersion, bitsCount, mov, statusValue1, statusValue2, statusByte1, statusByte2, sov, warning, alarm, statusNumber4, error_Renamed, errQueuesize, statusText1, statusText2, statusText3, statusText4, statusValue3, statusValue4, statusValue5, statusNumber5, statusNumber6)
+                        myLORVITOR.PCIF_xGetSystemStatus_Response(messageString, freeMemKBytes, noOfAlarmTypes, noOfAreas, noOfAreaStates, noOfInpProfs, noOfInputs, noOfMmi, noOfOutputs, noOfPrinters, noOfSpecialdays, noOfTimeProfs, noOfUnits, noOfUserProfs, noOfUsers, dateOfLastRestart, version, noAlarmlog, noUserlog, noInternallog, perfCounterFormula, perfCounterCom, perfCounterTotal, perfCounterPCif, configChangedUnits, configChangedUsers, configChangedUserProfs, configChangedTimeprofs, configChangedSpecialdays, configChangedComplete, configVersion, customerName, freeDisk, freeFlash, lastChange, CRDused, usedLanguages, scrambledCodesUsed, performanceCounterSecondsTimer, busTraffic, CRDwithKey, numberCounters, onlyAllowUsersBySims, isInSiemensMode, areaGroupsConfig, networkSetup, minorVersion, slaveStatus, kernelVersion, networkSetupMasterIP, systemLicence, systemLicenseFileDate, systemMacAddress, serialNumberCPU, numberOfAccessRings, numberOfTPAs, numberOfIOS, PCcontrolPanelLightMode, PCcontrolPanelHideDuressTime)
 
-                        Dim statusText6 As String = ""
-                        Dim statusByte3 As Byte
-                        Dim statusNumber7 As Integer
-                        Dim statusNumber8 As Integer
-                        Dim statusNumber9 As Integer
-                        Dim statusNumber10 As Integer
-                        Dim statusNumber11 As Integer
-                        Dim statusNumber12 As Integer
-                        Dim statusNumber13 As Integer
-                        Dim statusNumber14 As Integer
-                        Dim statusNumber15 As Integer
-                        Dim statusNumber16 As Integer
-                        Dim statusByte4 As Byte
-                        Dim statusByte5 As Byte
-                        Dim userDefinedRing As Boolean
-                        Dim statusByte6 As Byte
-                        Dim statusValue6 As Short
-                        Dim statusText7 As String = ""
-                        Dim statusByte7 As Byte
-                        Dim statusByte8 As Byte
-                        Dim collectivekvit As Boolean
-                        Dim statusText8 As String = ""
-                        Dim statusNumber17 As Integer
-                        Dim statusNumber18 As Integer
-                        Dim statusNumber19 As Integer
-                        Dim mcrdTest As Boolean
-                        Dim statusText9 As String = ""
-                        Dim testdoc As Boolean
-                        Dim statusText10 As String = ""
-                        Dim statusText11 As String = ""
-                        ' statusText5 is declared with the first group but is only passed to this
-                        ' second parse. It is reported in the fourth event.
-                        ReturnCode = myLORVITOR.PCIF_xGetSystemStatus_Response2(messageString, statusText6, statusByte3, statusNumber7, statusNumber8, statusNumber9, statusNumber10, statusNumber11, statusNumber12, statusNumber13, statusNumber14, statusNumber15, statusNumber16, statusByte4, statusByte5, userDefinedRing, statusByte6, statusValue6, statusText7, statusByte7, statusByte8, collectivekvit, statusText8, statusNumber17, statusNumber18, statusNumber19, statusText5, mcrdTest, statusText9, testdoc, statusText10, statusText11)
+                        Dim defaultDuress As String = ""
+                        Dim randomCodeLength As Byte
+                        Dim logAlarmFromDate As Integer
+                        Dim logAlarmToDate As Integer
+                        Dim logUserFromDate As Integer
+                        Dim logUserToDate As Integer
+                        Dim logInternalFromDate As Integer
+                        Dim logInternalToDate As Integer
+                        Dim amountEntriesAlarmLog As Integer
+                        Dim amountEntriesUserLog As Integer
+                        Dim amountEntriesInternalLog As Integer
+                        Dim noUserlogInclArchive As Integer
+                        Dim hasSsh As Byte
+                        Dim hasIphone As Byte
+                        Dim connectedToSlave As Boolean
+                        Dim runningMainBackup As Byte
+                        Dim numberOfTHSs As Short
+                        Dim PCcontrolPanelAreaSorting As String = ""
+                        Dim currentCPUload As Byte
+                        Dim slaveRunningMode As Byte
+                        Dim serviceLevelConfirm As Boolean
+                        Dim configInformation As String = ""
+                        Dim temperatureCPUcore As Integer
+                        Dim temperatureCPUmodule As Integer
+                        Dim termSendBufferCount As Integer
+                        Dim hasUserCheck As Boolean
+                        Dim TBSserverIP As String = ""
+                        Dim hasPMX As Boolean
+                        Dim variables As String = ""
+                        Dim areaTypes As String = ""
+                        ' systemMacAddress2 is declared with the first group but is only passed to
+                        ' this second parse. It is reported in the fourth event.
+                        ReturnCode = myLORVITOR.PCIF_xGetSystemStatus_Response2(messageString, defaultDuress, randomCodeLength, logAlarmFromDate, logAlarmToDate, logUserFromDate, logUserToDate, logInternalFromDate, logInternalToDate, amountEntriesAlarmLog, amountEntriesUserLog, amountEntriesInternalLog, noUserlogInclArchive, hasSsh, hasIphone, connectedToSlave, runningMainBackup, numberOfTHSs, PCcontrolPanelAreaSorting, currentCPUload, slaveRunningMode, serviceLevelConfirm, configInformation, temperatureCPUcore, temperatureCPUmodule, termSendBufferCount, systemMacAddress2, hasUserCheck, TBSserverIP, hasPMX, variables, areaTypes)
 
                         ' Ereignis vorbereiten
-                        RaiseEvent PCIfSystemStatusResponse1(whichConnection, ReturnCode, areaCount, alarmCount, warningCount, errCount, commentCount, reportCount, definedAreaCount, unitCount, commErrCount, accessTimeCount, accessControlEvents, globalOutputsCount, globalCounterCount, availableMemory, currentTime, currentDate, temperature, temperature2, reportCountaddNewUser, reportCountsimpleTest, reportCountareaTest, reportCountdeviceTest, alarmType, isClient, sendOutput, sendCrdField, sendArea, collectivedef)
+                        RaiseEvent PCIfSystemStatusResponse1(whichConnection, ReturnCode, freeMemKBytes, noOfAlarmTypes, noOfAreas, noOfAreaStates, noOfInpProfs, noOfInputs, noOfMmi, noOfOutputs, noOfPrinters, noOfSpecialdays, noOfTimeProfs, noOfUnits, noOfUserProfs, noOfUsers, dateOfLastRestart, version, noAlarmlog, noUserlog, noInternallog, perfCounterFormula, perfCounterCom, perfCounterTotal, perfCounterPCif, configChangedUnits, configChangedUsers, configChangedUserProfs, configChangedTimeprofs, configChangedSpecialdays)
                         ' The values of both parses are split over four events, raised in order 1
-                        ' to 4. statusNumber5 and statusNumber6 come from the first parse but
-                        ' travel in the third event.
-                        RaiseEvent PCIfSystemStatusResponse2(whichConnection, ReturnCode, overview, alarmCounter, counter, statusNumber1, statusNumber2, statusNumber3, systemType, ext, hwVersion, bitsCount, mov, statusValue1, statusValue2, statusByte1, statusByte2, sov, warning, alarm, statusNumber4, error_Renamed, errQueuesize, statusText1, statusText2, statusText3, statusText4, statusValue3, statusValue4, statusValue5)
-                        RaiseEvent PCIfSystemStatusResponse3(whichConnection, ReturnCode, statusNumber5, statusNumber6, statusText6, statusByte3, statusNumber7, statusNumber8, statusNumber9, statusNumber10, statusNumber11, statusNumber12, statusNumber13, statusNumber14, statusNumber15, statusNumber16, statusByte4, statusByte5, userDefinedRing, statusByte6, statusValue6, statusText7, statusByte7, statusByte8, collectivekvit, statusText8, statusNumber17, statusNumber18, statusNumber19)
-                        RaiseEvent PCIfSystemStatusResponse4(whichConnection, ReturnCode, statusText5, mcrdTest, statusText9, testdoc, statusText10, statusText11)
+                        ' to 4. PCcontrolPanelLightMode and PCcontrolPanelHideDuressTime come from
+                        ' the first parse but travel in the third event.
+                        RaiseEvent PCIfSystemStatusResponse2(whichConnection, ReturnCode, configChangedComplete, configVersion, customerName, freeDisk, freeFlash, lastChange, CRDused, usedLanguages, scrambledCodesUsed, performanceCounterSecondsTimer, busTraffic, CRDwithKey, numberCounters, onlyAllowUsersBySims, isInSiemensMode, areaGroupsConfig, networkSetup, minorVersion, slaveStatus, kernelVersion, networkSetupMasterIP, systemLicence, systemLicenseFileDate, systemMacAddress, serialNumberCPU, numberOfAccessRings, numberOfTPAs, numberOfIOS)
+                        RaiseEvent PCIfSystemStatusResponse3(whichConnection, ReturnCode, PCcontrolPanelLightMode, PCcontrolPanelHideDuressTime, defaultDuress, randomCodeLength, logAlarmFromDate, logAlarmToDate, logUserFromDate, logUserToDate, logInternalFromDate, logInternalToDate, amountEntriesAlarmLog, amountEntriesUserLog, amountEntriesInternalLog, noUserlogInclArchive, hasSsh, hasIphone, connectedToSlave, runningMainBackup, numberOfTHSs, PCcontrolPanelAreaSorting, currentCPUload, slaveRunningMode, serviceLevelConfirm, configInformation, temperatureCPUcore, temperatureCPUmodule, termSendBufferCount)
+                        RaiseEvent PCIfSystemStatusResponse4(whichConnection, ReturnCode, systemMacAddress2, hasUserCheck, TBSserverIP, hasPMX, variables, areaTypes)
 
                     Case 166
                         Dim printString As String = ""
@@ -928,238 +930,239 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfTerminalMessage(whichConnection, ReturnCode, printString)
 
                     Case 40
-                        Dim errorDataNo As Short
-                        Dim areaNo As Integer
-                        Dim ausag As String = ""
-                        Dim eindi As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xTestArea_Response(messageString, errorDataNo, areaNo, ausag, eindi)
-                        RaiseEvent PCIfTestAreaResponse(whichConnection, ReturnCode, errorDataNo, areaNo, ausag, eindi)
+                        Dim areaID As Short
+                        Dim setAreaResponse As Integer
+                        Dim openInputList As String = ""
+                        Dim areaList As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xTestArea_Response(messageString, areaID, setAreaResponse, openInputList, areaList)
+                        RaiseEvent PCIfTestAreaResponse(whichConnection, ReturnCode, areaID, setAreaResponse, openInputList, areaList)
 
                     Case 34
-                        Dim errDataNo As Byte
-                        Dim result As Integer
-                        ReturnCode = myLORVITOR.PCIF_xTime_Response(messageString, errDataNo, result)
-                        RaiseEvent PCIfTimeResponse(whichConnection, ReturnCode, errDataNo, result)
+                        Dim setGet As Byte
+                        Dim systemTime As Integer
+                        ReturnCode = myLORVITOR.PCIF_xTime_Response(messageString, setGet, systemTime)
+                        RaiseEvent PCIfTimeResponse(whichConnection, ReturnCode, setGet, systemTime)
 
                     Case 92
-                        Dim versionNo As String = ""
-                        Dim scanfunctionStatus As Integer
-                        Dim connectionStatus As Byte
-                        Dim numberOfCRDunits As Byte
-                        Dim configConsistency As Short
-                        Dim CRDversion As String = ""
-                        Dim p801version As String = ""
-                        Dim p802version As String = ""
-                        Dim unitText As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xUnitInfoResponse(messageString, versionNo, CRDversion, connectionStatus, numberOfCRDunits, configConsistency, p801version, p802version, unitText, scanfunctionStatus)
-                        RaiseEvent PCIfUnitInfoResponse(whichConnection, ReturnCode, versionNo, CRDversion, connectionStatus, numberOfCRDunits, configConsistency, p801version, p802version, unitText, scanfunctionStatus)
+                        Dim unitAddress As String = ""
+                        Dim FUEalarmTime As Integer
+                        Dim unitPower As Byte
+                        Dim unitOnline As Byte
+                        Dim unitID As Short
+                        Dim unitType As String = ""
+                        Dim unitName As String = ""
+                        Dim lastPower As String = ""
+                        Dim errorRate As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xUnitInfoResponse(messageString, unitAddress, unitType, unitPower, unitOnline, unitID, unitName, lastPower, errorRate, FUEalarmTime)
+                        RaiseEvent PCIfUnitInfoResponse(whichConnection, ReturnCode, unitAddress, unitType, unitPower, unitOnline, unitID, unitName, lastPower, errorRate, FUEalarmTime)
 
                     Case 90
-                        Dim profileID As Short
+                        Dim userProfileID As Short
                         Dim name As String = ""
-                        Dim guiLevel As Byte
-                        Dim guiPLevel As Short
-                        Dim comment As String = ""
-                        Dim service As String = ""
-                        Dim code As String = ""
-                        Dim area As String = ""
-                        Dim pacs2 As String = ""
-                        Dim pacs1 As String = ""
-                        Dim iRISsend As String = ""
-                        Dim fileReceive As String = ""
-                        Dim uDappend As String = ""
-                        Dim fileSend As String = ""
-                        Dim lsend As String = ""
-                        Dim user As String = ""
-                        Dim control As String = ""
-                        Dim pdAppend As String = ""
-                        Dim insAppend As String = ""
-                        Dim urDappend As String = ""
-                        Dim farea As String = ""
-                        Dim parealist As String = ""
-                        Dim programm As String = ""
-                        Dim sysoverview As String = ""
-                        Dim edit As String = ""
-                        Dim controllar As String = ""
-                        Dim pTel As String = ""
-                        Dim pdEmail As String = ""
-                        Dim pCorrect As String = ""
-                        Dim userInfo As String = ""
-                        Dim edit_at As String = ""
-                        Dim edit_ct As String = ""
-                        Dim edit_syst As String = ""
-                        Dim edit_crd As String = ""
-                        Dim edit_ring As String = ""
-                        Dim edit_t_profile As String = ""
-                        Dim edit_spdays As String = ""
-                        Dim maxRing As Byte = 0
-                        Dim supervisor As Boolean
-                        Dim sareafilter As Integer
+                        Dim alwaysAccess As Byte
+                        Dim timeProfileID As Short
+                        Dim areaOps As String = ""
+                        Dim ackAlarms As String = ""
+                        Dim disableInputProfiles As String = ""
+                        Dim commands As String = ""
+                        Dim userCreate As String = ""
+                        Dim MMIlist As String = ""
+                        Dim onlyService As String = ""
+                        Dim disarmAreasInBlocktime As String = ""
+                        Dim areaGroups As String = ""
+                        Dim plusAreasWithGroups As String = ""
+                        Dim ackAlarmAreas As String = ""
+                        Dim allowAddAreas As String = ""
+                        Dim limitAreasLORVITOR As String = ""
+                        Dim limitAreasPCbed As String = ""
+                        Dim limitAreasTPA As String = ""
+                        Dim limitAreasIOS As String = ""
+                        Dim limitAreasSSH As String = ""
+                        Dim userPlusAreas As String = ""
+                        Dim limitTimeProfilesLORVITOR As String = ""
+                        Dim limitTimeProfilesPCbed As String = ""
+                        Dim limitTimeProfilesTPA As String = ""
+                        Dim limitTimeProfilesIOS As String = ""
+                        Dim limitTimeProfilesSSH As String = ""
+                        Dim limitTHSnox As String = ""
+                        Dim limitTHSpcBed As String = ""
+                        Dim limitTHStpa As String = ""
+                        Dim limitTHSios As String = ""
+                        Dim limitTHSssh As String = ""
+                        Dim limitCRDnox As String = ""
+                        Dim limitCRDpcBed As String = ""
+                        Dim limitCRDtpa As String = ""
+                        Dim limitCRDios As String = ""
+                        Dim limitCRDssh As String = ""
+                        Dim alsoBlocked As Byte = 0
+                        Dim autoDisableUser As Boolean
+                        Dim autoDisableUserTimeDays As Integer
                         ReturnCode = myLORVITOR.PCIF_xUserProfile(messageString,
-                                                       profileID,
+                                                       userProfileID,
                                                        name,
-                                                       guiLevel,
-                                                       guiPLevel,
-                                                       comment,
-                                                       service,
-                                                       code,
-                                                       area,
-                                                       pacs2,
-                                                       pacs1,
-                                                       iRISsend,
-                                                       fileReceive,
-                                                       uDappend,
-                                                       fileSend,
-                                                       lsend,
-                                                       user,
-                                                       control,
-                                                       pdAppend,
-                                                       insAppend,
-                                                       urDappend,
-                                                       farea,
-                                                       parealist,
-                                                       programm,
-                                                       sysoverview,
-                                                       edit,
-                                                       controllar,
-                                                       pTel,
-                                                       pdEmail,
-                                                       pCorrect,
-                                                       userInfo,
-                                                       edit_at,
-                                                       edit_ct,
-                                                       edit_syst,
-                                                       edit_crd,
-                                                       edit_ring,
-                                                       edit_t_profile,
-                                                       edit_spdays,
-                                                       maxRing,
-                                                       supervisor,
-                                                       sareafilter)
+                                                       alwaysAccess,
+                                                       timeProfileID,
+                                                       areaOps,
+                                                       ackAlarms,
+                                                       disableInputProfiles,
+                                                       commands,
+                                                       userCreate,
+                                                       MMIlist,
+                                                       onlyService,
+                                                       disarmAreasInBlocktime,
+                                                       areaGroups,
+                                                       plusAreasWithGroups,
+                                                       ackAlarmAreas,
+                                                       allowAddAreas,
+                                                       limitAreasLORVITOR,
+                                                       limitAreasPCbed,
+                                                       limitAreasTPA,
+                                                       limitAreasIOS,
+                                                       limitAreasSSH,
+                                                       userPlusAreas,
+                                                       limitTimeProfilesLORVITOR,
+                                                       limitTimeProfilesPCbed,
+                                                       limitTimeProfilesTPA,
+                                                       limitTimeProfilesIOS,
+                                                       limitTimeProfilesSSH,
+                                                       limitTHSnox,
+                                                       limitTHSpcBed,
+                                                       limitTHStpa,
+                                                       limitTHSios,
+                                                       limitTHSssh,
+                                                       limitCRDnox,
+                                                       limitCRDpcBed,
+                                                       limitCRDtpa,
+                                                       limitCRDios,
+                                                       limitCRDssh,
+                                                       alsoBlocked,
+                                                       autoDisableUser,
+                                                       autoDisableUserTimeDays)
                         RaiseEvent PCIfUserProfile(whichConnection,
                                                         ReturnCode,
-                                                        profileID,
+                                                        userProfileID,
                                                         name,
-                                                        guiLevel,
-                                                        guiPLevel,
-                                                        comment,
-                                                        service,
-                                                        code,
-                                                        area,
-                                                        pacs2,
-                                                        pacs1,
-                                                        iRISsend,
-                                                        fileReceive,
-                                                        uDappend,
-                                                        fileSend,
-                                                        lsend,
-                                                        user,
-                                                        control,
-                                                        pdAppend,
-                                                        insAppend,
-                                                        urDappend,
-                                                        farea,
-                                                        parealist,
-                                                        programm,
-                                                        sysoverview,
-                                                        edit,
-                                                        controllar,
-                                                        pTel,
-                                                        pdEmail,
-                                                        pCorrect,
-                                                        userInfo,
-                                                        edit_at,
-                                                        edit_ct,
-                                                        edit_syst,
-                                                        edit_crd,
-                                                        edit_ring,
-                                                        edit_t_profile,
-                                                        edit_spdays,
-                                                        maxRing,
-                                                        supervisor,
-                                                        sareafilter)
-                    ' errDataNo is parsed first, and its value decides below which event is
+                                                        alwaysAccess,
+                                                        timeProfileID,
+                                                        areaOps,
+                                                        ackAlarms,
+                                                        disableInputProfiles,
+                                                        commands,
+                                                        userCreate,
+                                                        MMIlist,
+                                                        onlyService,
+                                                        disarmAreasInBlocktime,
+                                                        areaGroups,
+                                                        plusAreasWithGroups,
+                                                        ackAlarmAreas,
+                                                        allowAddAreas,
+                                                        limitAreasLORVITOR,
+                                                        limitAreasPCbed,
+                                                        limitAreasTPA,
+                                                        limitAreasIOS,
+                                                        limitAreasSSH,
+                                                        userPlusAreas,
+                                                        limitTimeProfilesLORVITOR,
+                                                        limitTimeProfilesPCbed,
+                                                        limitTimeProfilesTPA,
+                                                        limitTimeProfilesIOS,
+                                                        limitTimeProfilesSSH,
+                                                        limitTHSnox,
+                                                        limitTHSpcBed,
+                                                        limitTHStpa,
+                                                        limitTHSios,
+                                                        limitTHSssh,
+                                                        limitCRDnox,
+                                                        limitCRDpcBed,
+                                                        limitCRDtpa,
+                                                        limitCRDios,
+                                                        limitCRDssh,
+                                                        alsoBlocked,
+                                                        autoDisableUser,
+                                                        autoDisableUserTimeDays)
+                    ' userID is parsed first, and its value decides below which event is
                     ' raised.
                     Case 56
-                        Dim errDataNo As Integer
-                        Dim pid As Byte
+                        Dim userID As Integer
+                        Dim getInfo As Byte
+                        Dim userCode As String = ""
+                        Dim autoCode As String = ""
+                        Dim userProfile As Short
+                        Dim language As Byte
+                        Dim validityStart As Integer
+                        Dim validityEnd As Integer
                         Dim userName As String = ""
-                        Dim groupName As String = ""
-                        Dim state As Short
-                        Dim locked As Byte
-                        Dim validUntil As Integer
-                        Dim failedAttempts As Integer
-                        Dim name As String = ""
-                        Dim comment As String = ""
-                        Dim userFlag1 As Byte
-                        Dim userFlag2 As Byte
-                        Dim lastLogin As String = ""
-                        Dim userFlag3 As Byte
-                        Dim telphone As String = ""
-                        Dim email As String = ""
-                        Dim code As String = ""
-                        Dim userinfo As String = ""
-                        Dim area As String = ""
+                        Dim userProfileName As String = ""
+                        Dim useDuress As Byte
+                        Dim scrambledCode As Byte
+                        Dim plusAreasWithGroups As String = ""
+                        Dim codeOnce As Byte
+                        Dim info As String = ""
+                        Dim rawCode As String = ""
+                        Dim userProfileAreaOps As String = ""
+                        Dim userProfileAreaGroups As String = ""
+                        Dim plusAreas As String = ""
+                        Dim autoCodeRaw As String = ""
+                        Dim loginName As String = ""
                         Dim password As String = ""
-                        Dim lastFailedAttempt As String = ""
-                        Dim exp3 As String = ""
-                        Dim exp As Byte
+                        Dim configuration As Byte
                         ReturnCode = myLORVITOR.PCIF_xUsers(messageString,
-                                                 errDataNo,
-                                                 pid,
+                                                 userID,
+                                                 getInfo,
+                                                 userCode,
+                                                 autoCode,
+                                                 userProfile,
+                                                 language,
+                                                 validityStart,
+                                                 validityEnd,
                                                  userName,
-                                                 groupName,
-                                                 state,
-                                                 locked,
-                                                 validUntil,
-                                                 failedAttempts,
-                                                 name,
-                                                 comment,
-                                                 userFlag1,
-                                                 userFlag2,
-                                                 lastLogin,
-                                                 userFlag3,
-                                                 telphone,
-                                                 email,
-                                                 code,
-                                                 userinfo,
-                                                 area,
-                                                 password,
-                                                 lastFailedAttempt,
-                                                 exp3, exp)
-                        ' The errDataNo values 31000 and 31001 raise PCIfUsersCompleteEvent with
-                        ' only pid and name. Every other value raises the full per-user event.
-                        Select Case errDataNo
+                                                 userProfileName,
+                                                 useDuress,
+                                                 scrambledCode,
+                                                 plusAreasWithGroups,
+                                                 codeOnce,
+                                                 info,
+                                                 rawCode,
+                                                 userProfileAreaOps,
+                                                 userProfileAreaGroups,
+                                                 plusAreas,
+                                                 autoCodeRaw,
+                                                 loginName,
+                                                 password, configuration)
+                        ' The userID values 31000 and 31001 raise PCIfUsersCompleteEvent with
+                        ' only getInfo and userName. Every other value raises the full per-user
+                        ' event.
+                        Select Case userID
                             Case 31000
-                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, pid, name)
-                            ' This code passes a fixed 100 in the pid position, where 31000 passes
-                            ' the parsed pid.
+                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, getInfo, userName)
+                            ' This code passes a fixed 100 in the getInfo position, where 31000
+                            ' passes the parsed getInfo.
                             Case 31001
-                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, 100, name)
+                                RaiseEvent PCIfUsersComplete(whichConnection, ReturnCode, 100, userName)
                             Case Else
                                 ' Only this event also carries the raw messageString, placed
-                                ' between exp3 and exp.
-                                RaiseEvent PCIfUsers(whichConnection, ReturnCode, errDataNo, pid, userName, groupName, state, locked, validUntil, failedAttempts, name, comment, userFlag1, userFlag2, lastLogin, userFlag3, telphone, email, code, userinfo, area, password, lastFailedAttempt, exp3, messageString, exp)
+                                ' between password and configuration.
+                                RaiseEvent PCIfUsers(whichConnection, ReturnCode, userID, getInfo, userCode, autoCode, userProfile, language, validityStart, validityEnd, userName, userProfileName, useDuress, scrambledCode, plusAreasWithGroups, codeOnce, info, rawCode, userProfileAreaOps, userProfileAreaGroups, plusAreas, autoCodeRaw, loginName, password, messageString, configuration)
 
                         End Select
 
                     Case 94
-                        Dim commentTime As Short
-                        Dim commentType As Integer
-                        Dim unitID As Byte
-                        Dim points As Short
-                        Dim number As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xWarning(messageString, commentTime, commentType, unitID, points, number)
-                        RaiseEvent PCIfWarning(whichConnection, ReturnCode, commentTime, commentType, unitID, points, number)
+                        Dim warningID As Short
+                        Dim dateTime As Integer
+                        Dim warningType As Byte
+                        Dim id As Short
+                        Dim userName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xWarning(messageString, warningID, dateTime, warningType, id, userName)
+                        RaiseEvent PCIfWarning(whichConnection, ReturnCode, warningID, dateTime, warningType, id, userName)
 
                     Case 143
-                        Dim name As String = ""
-                        Dim length As Byte
-                        Dim errDataNo As Integer
+                        Dim fileName As String = ""
+                        Dim options As Byte
+                        Dim writtenBytes As Integer
 
-                        ReturnCode = myLORVITOR.PCIF_xWriteFile_Response(messageString, name, length, errDataNo)
+                        ReturnCode = myLORVITOR.PCIF_xWriteFile_Response(messageString, fileName, options, writtenBytes)
 
-                        RaiseEvent PCIfWriteFileResponse(whichConnection, ReturnCode, name, length, errDataNo)
+                        RaiseEvent PCIfWriteFileResponse(whichConnection, ReturnCode, fileName, options, writtenBytes)
 
                     Case 180
                         ReturnCode = myLORVITOR.PCIF_xUpdateAreaGroups_Response(messageString)
@@ -1170,64 +1173,64 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfUpdateVariablesResponse(whichConnection, ReturnCode)
 
                     Case 231
-                        Dim errorDataNo As Integer
-                        Dim version As Byte
-                        Dim value As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xLSNResponse(messageString, errorDataNo, version, value)
-                        RaiseEvent PCIFLSNResponse(whichConnection, ReturnCode, errorDataNo, version, value)
+                        Dim gatewayAddress As Integer
+                        Dim cmd As Byte
+                        Dim para As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xLSNResponse(messageString, gatewayAddress, cmd, para)
+                        RaiseEvent PCIFLSNResponse(whichConnection, ReturnCode, gatewayAddress, cmd, para)
 
                     Case 234
-                        Dim typ As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xXMLfileChanged(messageString, typ)
-                        RaiseEvent PCifXMLfileChanged(whichConnection, ReturnCode, typ)
+                        Dim XMLfileName As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xXMLfileChanged(messageString, XMLfileName)
+                        RaiseEvent PCifXMLfileChanged(whichConnection, ReturnCode, XMLfileName)
 
                     Case 233
-                        Dim errorCode As Byte = 0
+                        Dim accessPointID As Byte = 0
                         ' cmd starts at the zero value of PMX_CMD and keeps it if the parser does
                         ' not set it.
                         Dim cmd As PMX_CMD
-                        Dim Vaule As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xPMXResponse(messageString, errorCode, cmd, Vaule)
-                        RaiseEvent PCIFPMXResponse(whichConnection, ReturnCode, errorCode, cmd, Vaule)
+                        Dim para As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xPMXResponse(messageString, accessPointID, cmd, para)
+                        RaiseEvent PCIFPMXResponse(whichConnection, ReturnCode, accessPointID, cmd, para)
 
                     Case 255
-                        Dim coData As String = ""
-                        ReturnCode = myLORVITOR.PCIF_xCustomCommandResponse(messageString, coData)
-                        RaiseEvent PCIFCustomCommandResponse(whichConnection, ReturnCode, coData)
+                        Dim payloadData As String = ""
+                        ReturnCode = myLORVITOR.PCIF_xCustomCommandResponse(messageString, payloadData)
+                        RaiseEvent PCIFCustomCommandResponse(whichConnection, ReturnCode, payloadData)
 
                     Case 235
-                        Dim rangeCount As Short
+                        Dim unitNumber As Short
                         ' In a Dim list the trailing As applies to every name, so all six of these
                         ' are Byte. The same holds on the next line.
-                        Dim clientCount, runningClients, serverState, clientType, version, cmoState1 As Byte
-                        Dim uPgrade, cmoState2, cmoState3, cmoState4, cmoState5, cmoState6 As Byte
-                        ' rangeCount is the only Short output here; all the others are Byte.
+                        Dim inputStateHousing, inputStateP2, inputStateP6, inputStateP7, stateReader1, stateReader2 As Byte
+                        Dim stateReader1Sabo, stateReader2Sabo, outputStateOC, outputStateRelays, pairingStateReader1, pairingStateReader2 As Byte
+                        ' unitNumber is the only Short output here; all the others are Byte.
                         ReturnCode = myLORVITOR.PCIF_xGetCMOstatusResponse(messageString,
-                                                                 rangeCount, clientCount,
-                                                                 runningClients,
-                                                                 serverState,
-                                                                 clientType,
-                                                                 version,
-                                                                 cmoState1,
-                                                                 uPgrade,
-                                                                 cmoState2,
-                                                                 cmoState3,
-                                                                 cmoState4,
-                                                                 cmoState5,
-                                                                 cmoState6)
-                        RaiseEvent PCifGetCMOstatusResponse(whichConnection, ReturnCode, rangeCount,
-                                                                 clientCount,
-                                                                 runningClients,
-                                                                 serverState,
-                                                                 clientType,
-                                                                 version,
-                                                                 cmoState1,
-                                                                 uPgrade,
-                                                                 cmoState2,
-                                                                 cmoState3,
-                                                                 cmoState4,
-                                                                 cmoState5,
-                                                                 cmoState6)
+                                                                 unitNumber, inputStateHousing,
+                                                                 inputStateP2,
+                                                                 inputStateP6,
+                                                                 inputStateP7,
+                                                                 stateReader1,
+                                                                 stateReader2,
+                                                                 stateReader1Sabo,
+                                                                 stateReader2Sabo,
+                                                                 outputStateOC,
+                                                                 outputStateRelays,
+                                                                 pairingStateReader1,
+                                                                 pairingStateReader2)
+                        RaiseEvent PCifGetCMOstatusResponse(whichConnection, ReturnCode, unitNumber,
+                                                                 inputStateHousing,
+                                                                 inputStateP2,
+                                                                 inputStateP6,
+                                                                 inputStateP7,
+                                                                 stateReader1,
+                                                                 stateReader2,
+                                                                 stateReader1Sabo,
+                                                                 stateReader2Sabo,
+                                                                 outputStateOC,
+                                                                 outputStateRelays,
+                                                                 pairingStateReader1,
+                                                                 pairingStateReader2)
 
 
                     Case Else
