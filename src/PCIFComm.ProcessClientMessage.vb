@@ -39,7 +39,7 @@ Partial Public Class PCIFComm
                 ' together.
                 Select Case typeOfMessage
 
-                    Case 163
+                    Case PCIF_CMD.GET_ACCESS_CONTROL_RING_RESPONSE
 
                         ' Locals are declared per case. Strings start as "" so a field the parser
                         ' leaves alone reaches the handler as an empty string, not Nothing.
@@ -52,7 +52,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xAccessControlRing(messageString, ringID, ringName, numberUsersInRing, userList)
                         RaiseEvent PCIfAccessControlRing(whichConnection, ReturnCode, ringID, ringName, numberUsersInRing, userList)
 
-                    Case 123
+                    Case PCIF_CMD.ADD_SPECIAL_DAY_TO_TIME_PROFILE_RESPONSE
                         Dim specialdayID As Short
                         Dim timeprofileID As Short
 
@@ -60,13 +60,13 @@ Partial Public Class PCIFComm
                         'Ereignis vorbereiten
                         RaiseEvent PCIFAddSpecialdayToTimeprofileResponse(whichConnection, ReturnCode, specialdayID, timeprofileID)
 
-                    Case 147
+                    Case PCIF_CMD.ADD_TO_IRIS_QUEUE_RESPONSE
                         Dim IRISunitNo As Short
                         Dim queueCount As Short
 
                         ReturnCode = myLORVITOR.PCIF_xAddToIRISqueue_Response(messageString, IRISunitNo, queueCount)
                         RaiseEvent PCIfAddToIRISqueueResponse(whichConnection, ReturnCode, IRISunitNo, queueCount)
-                    Case 27
+                    Case PCIF_CMD.GET_ALARM_RESPONSE
                         Dim alarmID As String = ""
                         Dim additionalInfo As String = ""
                         Dim specificInputTextForAlarm As String = ""
@@ -82,7 +82,7 @@ Partial Public Class PCIFComm
                         ' and specificInputTextForAlarm. The event repeats the call's order.
                         ReturnCode = myLORVITOR.PCIF_xAlarm(messageString, areaID, dateTime, inputID, alarmtype, isDuress, alarmID, alarmSeen, additionalInfo, updateExistingAlarm, specificInputTextForAlarm)
                         RaiseEvent PCIfAlarm(whichConnection, ReturnCode, areaID, dateTime, inputID, alarmtype, isDuress, alarmID, alarmSeen, additionalInfo, updateExistingAlarm, specificInputTextForAlarm)
-                    Case 30
+                    Case PCIF_CMD.ACK_ALARM_RESPONSE
                         Dim inputID As Short
                         Dim alarmID As String = ""
                         Dim alarmDateTime As Integer
@@ -91,14 +91,14 @@ Partial Public Class PCIFComm
                         Dim byUsername As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAlarmAcknowledged(messageString, inputID, alarmDateTime, ackAlarmResponse, alarmID, byUserID, byUsername)
                         RaiseEvent PCIfAlarmAcknowledged(whichConnection, ReturnCode, inputID, alarmDateTime, ackAlarmResponse, alarmID, byUserID, byUsername)
-                    Case 69
+                    Case PCIF_CMD.GET_ALARM_TYPE_NAME_RESPONSE
                         Dim alarmTypeID As Short
                         Dim name As String = ""
                         Dim fullName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAlarmTypeNames_Response(messageString, alarmTypeID, name, fullName)
                         RaiseEvent PCifAlarmTypeNamesResponse(whichConnection, ReturnCode, alarmTypeID, name, fullName)
 
-                    Case 71
+                    Case PCIF_CMD.GET_ALLOWED_AREA_STATE_RESPONSE
                         Dim areaID As Short
                         Dim areaStateList As String = ""
                         Dim hasDetectorReset As Byte
@@ -120,7 +120,7 @@ Partial Public Class PCIFComm
                             ReturnCode = myLORVITOR.PCIF_xAllowedAreaStates(messageString, areaID, areaStateList, hasDetectorReset)
                         End If
                         RaiseEvent PCIfAllowedAreaStates(whichConnection, ReturnCode, areaID, areaStateList, hasDetectorReset, numberOfInputsInArea, numberOfActiveInputsInArea, numberOfDeactivatedInputsInArea)
-                    Case 65
+                    Case PCIF_CMD.GET_AREA_RESPONSE
                         Dim areaID As Short
                         Dim areaState As Byte
                         Dim areaName As String = ""
@@ -137,7 +137,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xAreas_Response(messageString, areaID, areaState, areaName, fullAreaName, allowedAreaStates, inputsInArea, slaveAreas, timeProfile, detResetTime, areaType, timeOfLastAreaStateChange, inAccessTime, sortingID)
                         RaiseEvent PCIfAreas(whichConnection, ReturnCode, areaID, areaState, areaName, fullAreaName, allowedAreaStates, inputsInArea, slaveAreas, timeProfile, detResetTime, areaType, timeOfLastAreaStateChange, inAccessTime, sortingID)
 
-                    Case 18
+                    Case PCIF_CMD.GET_AREA_STATE_RESPONSE
                         Dim areaID As Short
                         Dim newState As Byte
                         Dim tempTime As Short
@@ -152,7 +152,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xAreaState_Response(messageString, areaID, newState, tempTime, byUserID, byUserName, allowedTargetAreaStates, timeOfLastAreaStateChange, inAccessTime, isDisarmedState)
                         RaiseEvent PCIfAreaState(whichConnection, ReturnCode, areaID, newState, tempTime, byUserID, byUserName, allowedTargetAreaStates, timeOfLastAreaStateChange, inAccessTime, isDisarmedState)
 
-                    Case 67
+                    Case PCIF_CMD.GET_AREA_STATE_NAME_RESPONSE
                         Dim areaStateID As Short
                         Dim areaStateName As String = ""
                         Dim allowedAreaStatesList As String = ""
@@ -160,7 +160,7 @@ Partial Public Class PCIFComm
                         Dim fullName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xAreaStateName_Response(messageString, areaStateID, areaStateName, allowedAreaStatesList, areaStateColor, fullName)
                         RaiseEvent PCIfAreaStateNameResponse(whichConnection, ReturnCode, areaStateID, areaStateName, allowedAreaStatesList, areaStateColor, fullName)
-                    Case 195
+                    Case PCIF_CMD.GET_AUTO_CRD_CODE_RESPONSE
                         Dim cardCode As String = ""
                         Dim rawCode As String = ""
                         Dim unitNo As Short
@@ -168,7 +168,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xAutoCRDcode(messageString, unitNo, cardCode, rawCode, siteCode)
                         RaiseEvent PCIfAutoCRDCode(whichConnection, ReturnCode, unitNo, cardCode, rawCode, siteCode)
 
-                    Case 199
+                    Case PCIF_CMD.GET_BUS_INFO_RESPONSE
                         Dim unitAddress As String = ""
                         Dim unitType As String = ""
                         Dim busNo As Byte
@@ -178,34 +178,34 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xBusInfo(messageString, busNo, unitAddress, unitType, unitVersion, configOk, unitNumber)
                         RaiseEvent PCIfBusInfo(whichConnection, ReturnCode, busNo, unitAddress, unitType, unitVersion, configOk, unitNumber)
 
-                    Case 165
+                    Case PCIF_CMD.CHANGE_ACCESS_CONTROL_RING_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xChangeAccessControlRing_Response(messageString)
                         RaiseEvent PCIfChangeAccessControlRingResponse(whichConnection, ReturnCode)
-                    Case 119
+                    Case PCIF_CMD.CHANGE_ACCESS_TIME_IN_TIME_PROFILE_RESPONSE
                         Dim timeProfileID As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeAccessTimeInTimeprofile_Response(messageString, timeProfileID)
                         RaiseEvent PCIfChangeAccessTimeInTimeprofileResponse(whichConnection, ReturnCode, timeProfileID)
 
-                    Case 46
+                    Case PCIF_CMD.CHANGE_UNIT_ADDRESS_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xChangeAddress_Response(messageString)
                         RaiseEvent PCIfChangeAddressResponse(whichConnection, ReturnCode)
 
-                    Case 203
+                    Case PCIF_CMD.CHANGE_CONFIG_RESPONSE
                         Dim configType As Byte
                         ReturnCode = myLORVITOR.PCIF_xChangeConfig_Response(messageString, configType)
                         RaiseEvent PCIfChangeConfigResponse(whichConnection, ReturnCode, configType)
 
-                    Case 209
+                    Case PCIF_CMD.CHANGE_CONFIG_RECORD_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xChangeConfigRecord_Response(messageString)
                         RaiseEvent PCIfChangeConfigRecordResponse(whichConnection, ReturnCode)
 
-                    Case 96
+                    Case PCIF_CMD.CHANGE_INPUT_IN_AREA_RESPONSE
                         Dim inputID As Short
                         Dim areaID As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeInputInAreaResponse(messageString, inputID, areaID)
                         RaiseEvent PCIfChangeInputInAreaResponse(whichConnection, ReturnCode, inputID, areaID)
 
-                    Case 84
+                    Case PCIF_CMD.CHANGE_NAME_RESPONSE
                         Dim whichName As Byte
                         Dim whichID As Short
                         Dim language As Byte
@@ -214,17 +214,17 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xChangeName_Response(messageString, whichName, whichID, language, newText, fullText)
                         RaiseEvent PCIfChangeNameResponse(whichConnection, ReturnCode, whichName, whichID, language, newText, fullText)
 
-                    Case 174
+                    Case PCIF_CMD.CHECK_IF_AREA_GROUP_IN_USE_RESPONSE
                         Dim areaGroupNumber As Integer
                         Dim stillInUse As Boolean
                         ReturnCode = myLORVITOR.PCIF_xCheckIfAreaGroupInUse_Response(messageString, areaGroupNumber, stillInUse)
                         RaiseEvent PCIfCheckIfAreaGroupInUseResponse(whichConnection, ReturnCode, areaGroupNumber, stillInUse)
-                    Case 121
+                    Case PCIF_CMD.CHANGE_SPECIAL_DAY_RESPONSE
                         Dim specialDayID As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeSpecialday_Response(messageString, specialDayID)
                         RaiseEvent PCIFChangeSpecialdayResponse(whichConnection, ReturnCode, specialDayID)
 
-                    Case 133
+                    Case PCIF_CMD.CHANGE_TIME_PROFILE_RESPONSE
                         Dim details As Short
                         Dim timeProfileID As Short
                         ' The parser fills timeProfileID first and details second. The event keeps
@@ -232,7 +232,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xChange_TimeProfile_Response(messageString, timeProfileID, details)
                         RaiseEvent PCIfChangeTimeProfileResponse(whichConnection, ReturnCode, timeProfileID, details)
 
-                    Case 23
+                    Case PCIF_CMD.CHANGE_USER_RESPONSE
                         Dim details As Integer
                         Dim userID As Integer
                         ' Type 23 is parsed by PCIF_xUserResponse but reported as
@@ -240,18 +240,18 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xUserResponse(messageString, userID, details)
                         RaiseEvent PCIfChangeUserResponse(whichConnection, ReturnCode, userID, details)
 
-                    Case 86
+                    Case PCIF_CMD.CHANGE_USER_PROFILE_RESPONSE
                         Dim details As Integer
                         Dim userProfileID As Short
                         ReturnCode = myLORVITOR.PCIF_xChangeUserProfile_Response(messageString, userProfileID, details)
                         RaiseEvent PCIfChangeUserProfileResponse(whichConnection, ReturnCode, userProfileID, details)
 
-                    Case 111
+                    Case PCIF_CMD.GET_CRD_UNIT_LIST_RESPONSE
                         Dim unitList As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetCRDunitList_Response(messageString, unitList)
                         RaiseEvent PCIFGetCRDunitListResponse(whichConnection, ReturnCode, unitList)
 
-                    Case 137
+                    Case PCIF_CMD.GET_COUNTER_RESPONSE
                         Dim counterID As Short
                         Dim counterName As String = ""
                         Dim currentValue As Integer
@@ -259,7 +259,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xCounterStatus(messageString, counterID, counterName, currentValue, loginUserList)
                         RaiseEvent PCIfCounterStatus(whichConnection, ReturnCode, counterID, counterName, currentValue, loginUserList)
 
-                    Case 221
+                    Case PCIF_CMD.COUNTER_OR_RING_VALUE_CHANGED
                         'inform about counter or ring value
                         Dim ringChanged As Boolean
                         Dim ringID As Short
@@ -274,69 +274,69 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xCounterOrRingValueChanged(messageString, ringChanged, ringID, usersInRing, ringUserList, counterChanged, counterID, counterNewValue, counterUserList, userNameAdded, userNameRemoved)
                         RaiseEvent PCIfCounterOrRingValueChanged(whichConnection, ReturnCode, ringChanged, ringID, usersInRing, ringUserList, counterChanged, counterID, counterNewValue, counterUserList, userNameAdded, userNameRemoved)
 
-                    Case 149
+                    Case PCIF_CMD.GET_IF_DEACTIVATION_ALLOWED_RESPONSE
                         Dim inputID As Short
                         Dim testForDeactivation As Short
                         Dim allowed As Boolean
                         ReturnCode = myLORVITOR.PCIF_xDeactivationAllowed_Response(messageString, inputID, testForDeactivation, allowed)
                         RaiseEvent PCIFDeactivationAllowedResponse(whichConnection, ReturnCode, inputID, testForDeactivation, allowed)
 
-                    Case 125
+                    Case PCIF_CMD.DELETE_SPECIAL_DAY_FROM_TIME_PROFILE_RESPONSE
                         Dim specialDayId As Short
                         Dim timeProfileID As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteSpecialdayFromTimeprofile_Response(messageString, specialDayId, timeProfileID)
                         RaiseEvent PCIFDeleteSpecialdayFromTimeprofileResponse(whichConnection, ReturnCode, specialDayId, timeProfileID)
 
-                    Case 135
+                    Case PCIF_CMD.DELETE_TIME_PROFILE_RESPONSE
                         Dim timeProfileID As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteTimeProfile_Response(messageString, timeProfileID)
                         RaiseEvent PCIFDeleteTimeProfileResponse(whichConnection, ReturnCode, timeProfileID)
 
-                    Case 25
+                    Case PCIF_CMD.DELETE_USER_RESPONSE
                         Dim userID As Integer
                         ReturnCode = myLORVITOR.PCIF_xDeleteUser_Response(messageString, userID)
                         RaiseEvent PCIfDeleteUserResponse(whichConnection, ReturnCode, userID)
 
-                    Case 88
+                    Case PCIF_CMD.DELETE_USER_PROFILE_RESPONSE
                         Dim userProfileID As Short
                         ReturnCode = myLORVITOR.PCIF_xDeleteUserProfile_Response(messageString, userProfileID)
                         RaiseEvent PCIfDeleteUserProfileResponse(whichConnection, ReturnCode, userProfileID)
 
-                    Case 44
+                    Case PCIF_CMD.DISABLE_INPUT_RESPONSE
                         Dim inputID As Short
                         Dim detailedInfo As Byte
                         ReturnCode = myLORVITOR.PCIF_xDisableInput_Response(messageString, inputID, detailedInfo)
                         RaiseEvent PCIfDisableInputResponse(whichConnection, ReturnCode, inputID, detailedInfo)
 
-                    Case 176
+                    Case PCIF_CMD.DISABLE_OUTPUT_RESPONSE
                         Dim outputID As Short
                         ReturnCode = myLORVITOR.PCIF_xDisableOutput_Response(messageString, outputID)
                         RaiseEvent PCIfDisableOutputResponse(whichConnection, ReturnCode, outputID)
 
-                    Case 100
+                    Case PCIF_CMD.GET_FILE_RESPONSE
                         Dim fileName As String = ""
                         Dim file As String = ""
                         ReturnCode = myLORVITOR.PCIF_xFile(messageString, fileName, file)
                         RaiseEvent PCIfFile(whichConnection, ReturnCode, fileName, file)
 
-                    Case 172
+                    Case PCIF_CMD.GET_AREA_USER_HAS_ACCESS_TO_RESPONSE
                         Dim userName As String = ""
                         Dim areaList As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetAreasUserHasAccessTo_Response(messageString, userName, areaList)
                         RaiseEvent PCIfGetAreasUserHasAccessToResponse(whichConnection, ReturnCode, userName, areaList)
 
-                    Case 201
+                    Case PCIF_CMD.GET_FORMULA_OPERATOR_STATE_RESPONSE
                         Dim totalResult As Byte
                         Dim formulaResultString As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetFormulaOperatorStates_Response(messageString, totalResult, formulaResultString)
                         RaiseEvent PCIfGetFormulaOperatorStatesResponse(whichConnection, ReturnCode, totalResult, formulaResultString)
 
-                    Case 2
+                    Case PCIF_CMD.GET_LIFE_SIGN_RESPONSE
                         ' Nothing in this message is parsed. The event carries only the
                         ' connection, and ReturnCode is not passed.
                         RaiseEvent PCIfGetLifeSignResponse(whichConnection)
 
-                    Case 151
+                    Case PCIF_CMD.GET_LOG_ALL_RESPONSE
                         Dim whichLog As Byte
 
                         Dim logs As String = ""
@@ -345,18 +345,18 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xLogMessagesAll(messageString, whichLog, logs)
                         RaiseEvent PCIFGetLogAllResponse(whichConnection, ReturnCode, whichLog, logs)
 
-                    Case 145
+                    Case PCIF_CMD.GET_LOG_COUNT_RESPONSE
                         Dim whichLog As Byte
                         Dim logEntryCount As Integer
                         ReturnCode = myLORVITOR.PCIF_xGetLogCount_Response(messageString, whichLog, logEntryCount)
                         RaiseEvent PCIFGetLogCountResponse(whichConnection, ReturnCode, whichLog, logEntryCount)
 
-                    Case 227
+                    Case PCIF_CMD.GET_DEBUG_OPTION_RESPONSE
                         Dim options As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetDebugOptionsResponse(messageString, options)
                         RaiseEvent PCIFGetDebugOptionsResponse(whichConnection, ReturnCode, options)
 
-                    Case 127
+                    Case PCIF_CMD.GET_SPECIAL_DAY_RESPONSE
                         Dim specialdayID As Short
                         Dim year As Short
                         Dim dayStart As Short
@@ -366,12 +366,12 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetSpecialday_Response(messageString, specialdayID, year, dayStart, dayEnd, accessTimes, name)
                         RaiseEvent PCIFGetSpecialDayResponse(whichConnection, ReturnCode, specialdayID, year, dayStart, dayEnd, accessTimes, name)
 
-                    Case 113
+                    Case PCIF_CMD.GET_SPECIAL_DAY_LIST_RESPONSE
                         Dim specialDayList As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetSpecialDayList_Response(messageString, specialDayList)
                         RaiseEvent PCIFGetSpecialDayListResponse(whichConnection, ReturnCode, specialDayList)
 
-                    Case 8
+                    Case PCIF_CMD.GET_STRUCTURE_RESPONSE
                         Dim whichStructure As Byte
                         Dim onlyChanged As Byte
                         Dim isCompressed As Byte
@@ -379,7 +379,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetStructure_Response(messageString, whichStructure, onlyChanged, isCompressed, structureData)
                         RaiseEvent PCIfGetStructureResponse(whichConnection, ReturnCode, whichStructure, onlyChanged, isCompressed, structureData)
 
-                    Case 129
+                    Case PCIF_CMD.GET_STRUCT_VAR_RESPONSE
                         Dim whichStructure As String = ""
                         Dim whichVar As String = ""
                         Dim number As Integer
@@ -387,18 +387,18 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetStructVar_Response(messageString, whichStructure, whichVar, number, varValue)
                         RaiseEvent PCIfGetStructVarResponse(whichConnection, ReturnCode, whichStructure, whichVar, number, varValue)
 
-                    Case 117
+                    Case PCIF_CMD.GET_TIME_PROFILE_ACCESS_TIME_LIST_RESPONSE
                         Dim accessTimeList As String = ""
                         Dim specialDayList As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetTimeprofileAccessTimeList_Response(messageString, accessTimeList, specialDayList)
                         RaiseEvent PCIfGetTimeprofileAccessTimeListResponse(whichConnection, ReturnCode, accessTimeList, specialDayList)
 
-                    Case 115
+                    Case PCIF_CMD.GET_TIME_PROFILE_LIST_RESPONSE
                         Dim timeProfileList As String = ""
                         ReturnCode = myLORVITOR.PCIF_xGetTimeprofileList_Response(messageString, timeProfileList)
                         RaiseEvent PCIfGetTimeprofileListResponse(whichConnection, ReturnCode, timeProfileList)
 
-                    Case 168
+                    Case PCIF_CMD.GET_TIME_PROFILE_USAGE_RESPONSE
                         Dim areaList As String = ""
                         Dim userProfileList As String = ""
                         Dim userProfileAreas As String = ""
@@ -406,20 +406,20 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetTimeProfileUsage_Response(messageString, areaList, userProfileList, userProfileAreas)
                         RaiseEvent PCIFGetTimeProfileUsageResponse(whichConnection, ReturnCode, areaList, userProfileList, userProfileAreas)
 
-                    Case 161
+                    Case PCIF_CMD.GET_USER_INFO_RESPONSE
                         Dim userList As String = ""
                         Dim accessToArea As Short
                         ReturnCode = myLORVITOR.PCIF_xGetUserInfo_Response(messageString, accessToArea, userList)
                         RaiseEvent PCIFGetUserInfoResponse(whichConnection, ReturnCode, accessToArea, userList)
 
-                    Case 170
+                    Case PCIF_CMD.GET_USER_LIST_WITH_ACCESS_TO_AREA_RESPONSE
                         Dim areaID As Short
                         Dim userNameList As String = ""
                         Dim timeStamp As Integer
                         ReturnCode = myLORVITOR.PCIF_xGetUserListWithAccessToArea_Response(messageString, areaID, userNameList, timeStamp)
                         RaiseEvent PCIfGetUserListWithAccessToAreaResponse(whichConnection, ReturnCode, areaID, userNameList, timeStamp)
 
-                    Case 157
+                    Case PCIF_CMD.GET_XML_FIELD_RESPONSE
                         Dim XMLfileName As String = ""
                         Dim fieldName As String = ""
                         Dim recordValue As String = ""
@@ -429,7 +429,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xGetXMLfield_Response(messageString, XMLfileName, recordNumber, fieldName, recordValue)
                         RaiseEvent PCIfGetXMLfieldResponse(whichConnection, ReturnCode, XMLfileName, recordNumber, fieldName, recordValue)
 
-                    Case 61
+                    Case PCIF_CMD.GET_INPUT_IN_AREA_RESPONSE
                         Dim areaID As Short
                         Dim inputID As Short
                         Dim state As Byte
@@ -437,7 +437,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xInputsInArea(messageString, areaID, inputID, state, inputStateName)
                         RaiseEvent PCIfInputsInArea(whichConnection, ReturnCode, areaID, inputID, state, inputStateName)
 
-                    Case 63
+                    Case PCIF_CMD.GET_INPUT_NAME_RESPONSE
                         Dim inputID As Short
                         Dim inputProfile As Short
                         Dim inArea As Short
@@ -452,7 +452,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xResultInputNames(messageString, inputID, inputProfile, dno, inArea, name, fullName, inputUnitType, inUnit, inputProfileName)
                         RaiseEvent PCIfInputName(whichConnection, ReturnCode, inputID, inputProfile, dno, inArea, name, fullName, inputUnitType, inUnit, inputProfileName)
 
-                    Case 32
+                    Case PCIF_CMD.GET_INPUT_STATE_RESPONSE
                         Dim inputID As Short
                         Dim state As Byte
                         Dim txMpower As Byte
@@ -468,7 +468,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xInputStates_Response(messageString, inputID, state, txMpower, areaList, dno, loggedUserName, loggedUserTime, timeOfLastInputStateChange, inputValue, inputStateName)
                         RaiseEvent PCIfInputState(whichConnection, ReturnCode, inputID, state, txMpower, areaList, dno, loggedUserName, loggedUserTime, timeOfLastInputStateChange, inputValue, inputStateName)
 
-                    Case 107
+                    Case PCIF_CMD.GET_INPUT_PROFILE_NAME_RESPONSE
                         Dim inputProfileID As Short
                         Dim name As String = ""
                         Dim inputStateNameClosed As String = ""
@@ -479,7 +479,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xInputProfileNames_Response(messageString, inputProfileID, name, inputStateNameClosed, inputStateNameOpen, inputStateNameOpen2, inputStateNameSabClosed, inputStateNameSabOpen)
                         RaiseEvent PCIFInputProfileNamesResponse(whichConnection, ReturnCode, inputProfileID, name, inputStateNameClosed, inputStateNameOpen, inputStateNameOpen2, inputStateNameSabClosed, inputStateNameSabOpen)
 
-                    Case 4
+                    Case PCIF_CMD.LOGIN_RESPONSE
                         ' Logged before parsing, so this entry appears even when the parse below
                         ' throws.
                         RaiseEvent IPLogMessage(whichConnection, " Received Login Response ")
@@ -516,7 +516,7 @@ Partial Public Class PCIFComm
                         ' setting.
                         RaiseEvent PCIfLoginResponse(whichConnection, ReturnCode, userProfileID, configDate, autoLogoutTime, whichChannel, loginUserName, slaveID, language, youAreInDuress, loginUserID, protocolVersion, supportsRandomData)
 
-                    Case 16
+                    Case PCIF_CMD.GET_LOG_RESPONSE
                         Dim logEntryNumber As Integer
                         Dim whichLog As Byte
                         Dim dateTime As Integer
@@ -526,17 +526,17 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xLogMessage(messageString, whichLog, logEntryNumber, dateTime, logText, rawLogText, byUserName)
                         RaiseEvent PCIfLogMessage(whichConnection, ReturnCode, whichLog, logEntryNumber, dateTime, logText, rawLogText, byUserName)
 
-                    Case 6
+                    Case PCIF_CMD.LOGOUT_RESPONE
                         ReturnCode = myLORVITOR.PCIF_xLogout_Response(messageString)
                         RaiseEvent PCIfLogoutResponse(whichConnection, ReturnCode)
 
-                    Case 153
+                    Case PCIF_CMD.GET_MD5_RESPONSE
                         Dim fileName As String = ""
                         Dim md5 As String = ""
                         ReturnCode = myLORVITOR.PCIF_xMD5(messageString, fileName, md5)
                         RaiseEvent PCIfMD5(whichConnection, ReturnCode, fileName, md5)
 
-                    Case 82
+                    Case PCIF_CMD.GET_OUTPUT_NAME_RESPONSE
                         Dim outputNumber As Short
                         Dim outputName As String = ""
                         Dim outputID As String = ""
@@ -544,7 +544,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xResultOutputNames(messageString, outputNumber, outputName, outputID)
                         RaiseEvent PCIfOutputName(whichConnection, ReturnCode, outputNumber, outputName, outputID)
 
-                    Case 36
+                    Case PCIF_CMD.GET_OUTPUT_STATE_RESPONSE
                         Dim outputID As Short
                         Dim outputState As Byte
                         Dim timeOfLastStateChange As Integer
@@ -552,7 +552,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xOutputState(messageString, outputID, outputState, timeOfLastStateChange, timeOfStateChange)
                         RaiseEvent PCIfOutputState(whichConnection, ReturnCode, outputID, outputState, timeOfLastStateChange, timeOfStateChange)
 
-                    Case 218
+                    Case PCIF_CMD.GET_PS5B_STATUS_RESPONSE
 
                         Dim akkuSpannung As String = ""
                         Dim akkuEndLadeSpannung As String = ""
@@ -623,7 +623,7 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfPS5Bstatus2(whichConnection, ReturnCode, errNoInU, errWrongInU, errOut1F, errOut2F, errOut3F, errHighOutI, errHighPcbTemp, errFaultyChargeU, errFaultyS1, errNoAccu, errFaultyAccuF, errFaultyAccu, errFaultyAccuOl, errEmptyAccu, errExtTempSensor, errNoCommAl1, errNoCommAl2, errOutU, al1State, al2State, errOut1Fet, errOut2Fet, errOut3Fet, errNoCommElSi, errExtTemp, belastungstestAktiv)
                         RaiseEvent PCIfPS5Bstatus3(led1, led2, led3, led4, errOut, inputOpenState, batteryType, akkuLaufzeit, gesamtStromMa24H)
 
-                    Case 215
+                    Case PCIF_CMD.PSU_DATABASE
                         Dim unitNo As Short
                         Dim whichDb As Byte
                         Dim dbData As String = ""
@@ -634,7 +634,7 @@ Partial Public Class PCIFComm
 
                         ReturnCode = myLORVITOR.PCIF_xPSUDatabase(messageString, unitNo, whichDb, dbData, an10Vvalue, an110Vvalue, einheit, einheitenFormat)
                         RaiseEvent PCIfPSUDatabase(whichConnection, ReturnCode, unitNo, whichDb, dbData, an10Vvalue, an110Vvalue, einheit, einheitenFormat)
-                    Case 214
+                    Case PCIF_CMD.GET_PSU_STATUS_RESPONSE
 
                         Dim unitNo As Short
                         Dim akkuSpannung As String = ""
@@ -646,7 +646,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xPSUstatus(messageString, unitNo, akkuSpannung, PSUstrom, PSUtemp, PSUac, PSUstrom2, PSUstrom3)
                         RaiseEvent PCIfPSUstatus(whichConnection, ReturnCode, unitNo, akkuSpannung, PSUstrom, PSUtemp, PSUac, PSUstrom2, PSUstrom3)
 
-                    Case 224
+                    Case PCIF_CMD.GET_NX1_STATUS_RESPONSE
 
                         Dim akkuVoltage As String = ""
                         Dim akkuCurrentI As String = ""
@@ -678,35 +678,35 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfNX1status(whichConnection, ReturnCode, unitNo, akkuVoltage, akkuCurrentI, totalCurrentI, busVoltage, sensorValue, saboState, extSaboState, failAC, akkuExists, akkuOverload, state5V, currentHigh, busUstate, led1State, led2State, led3State, inputStates, outputStates, PCBtemp, firmwareVersion, akkuLaufzeit, gesamtStromMa24H)
 
 
-                    Case 211
+                    Case PCIF_CMD.RE_INIT_UNIT_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xReInitUnit_Response(messageString)
                         RaiseEvent PCIfReInitUnitResponse(whichConnection, ReturnCode)
 
-                    Case 42
+                    Case PCIF_CMD.RESET_DETECTOR_RESPONSE
                         Dim areaID As Short
                         ReturnCode = myLORVITOR.PCIF_xResetDetector_Response(messageString, areaID)
                         RaiseEvent PCIfResetDetectorResponse(whichConnection, ReturnCode, areaID)
 
-                    Case 76
+                    Case PCIF_CMD.SAVE_LOG_TO_FILE_RESPONSE
                         Dim endCMUpos As Integer
                         ReturnCode = myLORVITOR.PCIF_xPCIF_SaveLogs2File_done(messageString, endCMUpos)
                         RaiseEvent PCIfSaveLogs2FileResponse(whichConnection, ReturnCode, endCMUpos)
 
-                    Case 74
+                    Case PCIF_CMD.SAVE_PSU_TO_FILE_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xPCIF_SavePSU2File_done(messageString)
                         RaiseEvent PCIfSavePSUs2FileResponse(whichConnection, ReturnCode)
 
-                    Case 155
+                    Case PCIF_CMD.SEARCH_USER_RESPONSE
                         Dim userID As Integer
                         Dim userName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xSearchUser_Reponse(messageString, userID, userName)
                         RaiseEvent PCIFSearchUserReponse(whichConnection, ReturnCode, userID, userName)
 
-                    Case 205
+                    Case PCIF_CMD.SEND_CONFIG_FILE_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xSendConfigFile_Response(messageString)
                         RaiseEvent PCIfSendConfigFileResponse(whichConnection, ReturnCode)
 
-                    Case 220
+                    Case PCIF_CMD.GET_SENSOR_VALUE_RESPONSE
                         Dim unitNo As Short
                         Dim sensorValue1 As Byte
                         Dim sensorValue2 As Byte
@@ -715,7 +715,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xSensorValue(messageString, unitNo, sensorValue1, sensorValue2, sensorStrom)
                         RaiseEvent PCIfSensorValue(whichConnection, ReturnCode, unitNo, sensorValue1, sensorValue2, sensorStrom)
 
-                    Case 98
+                    Case PCIF_CMD.GET_THS_VALUE_RESPONSE
                         Dim unitID As Short
                         Dim temperature As Short
                         Dim humidity As Byte
@@ -774,21 +774,21 @@ Partial Public Class PCIFComm
                                                          einheitenname,
                                                          anzeigeFormat)
 
-                    Case 48
+                    Case PCIF_CMD.SET_SERVICE_LEVEL_RESPONSE
                         Dim newServiceLevel As Byte
                         ReturnCode = myLORVITOR.PCIF_xSetServiceLevel_Response(messageString, newServiceLevel)
                         RaiseEvent PCIfSetServiceLevelResponse(whichConnection, ReturnCode, newServiceLevel)
 
-                    Case 52
+                    Case PCIF_CMD.SET_OUTPUT_TEST_OFF_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xSetOutputTestsOff_Response(messageString)
                         RaiseEvent PCIFSetOutputTestsOffResponse(whichConnection, ReturnCode)
 
-                    Case 80
+                    Case PCIF_CMD.GET_SERVICE_LEVEL_RESPONSE
                         Dim serviceLevel As Byte
                         ReturnCode = myLORVITOR.PCIF_xServiceLevel(messageString, serviceLevel)
                         RaiseEvent PCIFServiceLevel(whichConnection, ReturnCode, serviceLevel)
 
-                    Case 20
+                    Case PCIF_CMD.SET_AREA_STATE_RESPONSE
                         Dim areaID As Short
                         Dim setAreaResponse As Integer
                         Dim openInputList As String = ""
@@ -796,12 +796,12 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xSetArea_Response(messageString, areaID, setAreaResponse, openInputList, areaList)
                         RaiseEvent PCIfSetAreaResponse(whichConnection, ReturnCode, areaID, setAreaResponse, openInputList, areaList)
 
-                    Case 54
+                    Case PCIF_CMD.SET_OUTPUT_RESPONSE
                         Dim outputID As Short
                         ReturnCode = myLORVITOR.PCIF_xSetOutput_Response(messageString, outputID)
                         RaiseEvent PCIfSetOutputResponse(whichConnection, ReturnCode, outputID)
 
-                    Case 159
+                    Case PCIF_CMD.SET_XML_FIELD_RESPONSE
                         Dim XMLfileName As String = ""
                         Dim fieldName As String = ""
                         Dim newValue As String = ""
@@ -809,13 +809,13 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xSetXMLfield_Response(messageString, XMLfileName, recordNumber, fieldName, newValue)
 
                         RaiseEvent PCIfSetXMLfieldResponse(whichConnection, ReturnCode, XMLfileName, recordNumber, fieldName, newValue)
-                    Case 109
+                    Case PCIF_CMD.SIMULATE_INPUT_STATE_CHANGE_RESPONSE
                         Dim moreResult As Byte
                         Dim inputID As Short
                         ReturnCode = myLORVITOR.PCIF_xSimulateInputStateChange_Response(messageString, moreResult, inputID)
                         RaiseEvent PCIfSimulateInputStateChangeResponse(whichConnection, ReturnCode, moreResult, inputID)
 
-                    Case 38
+                    Case PCIF_CMD.GET_SYSTEM_STATUS_RESPONSE
 
                         Dim freeMemKBytes As Integer
                         Dim noOfAlarmTypes As Short
@@ -924,12 +924,12 @@ Partial Public Class PCIFComm
                         RaiseEvent PCIfSystemStatusResponse3(whichConnection, ReturnCode, PCcontrolPanelLightMode, PCcontrolPanelHideDuressTime, defaultDuress, randomCodeLength, logAlarmFromDate, logAlarmToDate, logUserFromDate, logUserToDate, logInternalFromDate, logInternalToDate, amountEntriesAlarmLog, amountEntriesUserLog, amountEntriesInternalLog, noUserlogInclArchive, hasSsh, hasIphone, connectedToSlave, runningMainBackup, numberOfTHSs, PCcontrolPanelAreaSorting, currentCPUload, slaveRunningMode, serviceLevelConfirm, configInformation, temperatureCPUcore, temperatureCPUmodule, termSendBufferCount)
                         RaiseEvent PCIfSystemStatusResponse4(whichConnection, ReturnCode, systemMacAddress2, hasUserCheck, TBSserverIP, hasPMX, variables, areaTypes)
 
-                    Case 166
+                    Case PCIF_CMD.TERMINAL_MESSAGE
                         Dim printString As String = ""
                         ReturnCode = myLORVITOR.PCIF_xTerminalMessage(messageString, printString)
                         RaiseEvent PCIfTerminalMessage(whichConnection, ReturnCode, printString)
 
-                    Case 40
+                    Case PCIF_CMD.TEST_AREA_RESPONSE
                         Dim areaID As Short
                         Dim setAreaResponse As Integer
                         Dim openInputList As String = ""
@@ -937,13 +937,13 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xTestArea_Response(messageString, areaID, setAreaResponse, openInputList, areaList)
                         RaiseEvent PCIfTestAreaResponse(whichConnection, ReturnCode, areaID, setAreaResponse, openInputList, areaList)
 
-                    Case 34
+                    Case PCIF_CMD.GET_SET_TIME_RESPONSE
                         Dim setGet As Byte
                         Dim systemTime As Integer
                         ReturnCode = myLORVITOR.PCIF_xTime_Response(messageString, setGet, systemTime)
                         RaiseEvent PCIfTimeResponse(whichConnection, ReturnCode, setGet, systemTime)
 
-                    Case 92
+                    Case PCIF_CMD.GET_UNIT_INFO_RESPONSE
                         Dim unitAddress As String = ""
                         Dim FUEalarmTime As Integer
                         Dim unitPower As Byte
@@ -956,7 +956,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xUnitInfoResponse(messageString, unitAddress, unitType, unitPower, unitOnline, unitID, unitName, lastPower, errorRate, FUEalarmTime)
                         RaiseEvent PCIfUnitInfoResponse(whichConnection, ReturnCode, unitAddress, unitType, unitPower, unitOnline, unitID, unitName, lastPower, errorRate, FUEalarmTime)
 
-                    Case 90
+                    Case PCIF_CMD.GET_USER_PROFILE_RESPONSE
                         Dim userProfileID As Short
                         Dim name As String = ""
                         Dim alwaysAccess As Byte
@@ -1082,7 +1082,7 @@ Partial Public Class PCIFComm
                                                         autoDisableUserTimeDays)
                     ' userID is parsed first, and its value decides below which event is
                     ' raised.
-                    Case 56
+                    Case PCIF_CMD.GET_USER_RESPONSE
                         Dim userID As Integer
                         Dim getInfo As Byte
                         Dim userCode As String = ""
@@ -1146,7 +1146,7 @@ Partial Public Class PCIFComm
 
                         End Select
 
-                    Case 94
+                    Case PCIF_CMD.GET_WARNING_RESPONSE
                         Dim warningID As Short
                         Dim dateTime As Integer
                         Dim warningType As Byte
@@ -1155,7 +1155,7 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xWarning(messageString, warningID, dateTime, warningType, id, userName)
                         RaiseEvent PCIfWarning(whichConnection, ReturnCode, warningID, dateTime, warningType, id, userName)
 
-                    Case 143
+                    Case PCIF_CMD.WRITE_FILE_RESPONSE
                         Dim fileName As String = ""
                         Dim options As Byte
                         Dim writtenBytes As Integer
@@ -1164,27 +1164,27 @@ Partial Public Class PCIFComm
 
                         RaiseEvent PCIfWriteFileResponse(whichConnection, ReturnCode, fileName, options, writtenBytes)
 
-                    Case 180
+                    Case PCIF_CMD.UPDATE_AREA_GROUP_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xUpdateAreaGroups_Response(messageString)
                         RaiseEvent PCIfUpdateAreaGroupsResponse(whichConnection, ReturnCode)
 
-                    Case 182
+                    Case PCIF_CMD.UPDATE_VARIABLES_RESPONSE
                         ReturnCode = myLORVITOR.PCIF_xUpdateVariables_Response(messageString)
                         RaiseEvent PCIfUpdateVariablesResponse(whichConnection, ReturnCode)
 
-                    Case 231
+                    Case PCIF_CMD.LSN_RESPONSE
                         Dim gatewayAddress As Integer
                         Dim cmd As Byte
                         Dim para As String = ""
                         ReturnCode = myLORVITOR.PCIF_xLSNResponse(messageString, gatewayAddress, cmd, para)
                         RaiseEvent PCIFLSNResponse(whichConnection, ReturnCode, gatewayAddress, cmd, para)
 
-                    Case 234
+                    Case PCIF_CMD.XML_FILE_CHANGED
                         Dim XMLfileName As String = ""
                         ReturnCode = myLORVITOR.PCIF_xXMLfileChanged(messageString, XMLfileName)
                         RaiseEvent PCifXMLfileChanged(whichConnection, ReturnCode, XMLfileName)
 
-                    Case 233
+                    Case PCIF_CMD.PMX_RESPONSE
                         Dim accessPointID As Byte = 0
                         ' cmd starts at the zero value of PMX_CMD and keeps it if the parser does
                         ' not set it.
@@ -1193,12 +1193,12 @@ Partial Public Class PCIFComm
                         ReturnCode = myLORVITOR.PCIF_xPMXResponse(messageString, accessPointID, cmd, para)
                         RaiseEvent PCIFPMXResponse(whichConnection, ReturnCode, accessPointID, cmd, para)
 
-                    Case 255
+                    Case PCIF_CMD.CUSTOM_COMMAND_RESPONSE
                         Dim payloadData As String = ""
                         ReturnCode = myLORVITOR.PCIF_xCustomCommandResponse(messageString, payloadData)
                         RaiseEvent PCIFCustomCommandResponse(whichConnection, ReturnCode, payloadData)
 
-                    Case 235
+                    Case PCIF_CMD.GET_CMO_STATUS
                         Dim unitNumber As Short
                         ' In a Dim list the trailing As applies to every name, so all six of these
                         ' are Byte. The same holds on the next line.
