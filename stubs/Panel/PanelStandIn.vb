@@ -114,8 +114,8 @@ Public Class PanelStandIn
         Dim failed As String = myNox.PCIF_Response_Failed
 
         Select Case command
-            Case 1, 3, 5, 17, 19, 33, 55
-                If user Is Nothing AndAlso command <> 1 AndAlso command <> 3 Then
+            Case PCIF_CMD.GET_LIFE_SIGN, PCIF_CMD.LOGIN, PCIF_CMD.LOGOUT, PCIF_CMD.GET_AREA_STATE, PCIF_CMD.SET_AREA_STATE, PCIF_CMD.GET_SET_TIME, PCIF_CMD.GET_USER
+                If user Is Nothing AndAlso command <> PCIF_CMD.GET_LIFE_SIGN AndAlso command <> PCIF_CMD.LOGIN Then
                     ' Not logged in: refused (the reply parsers read no body after a failed result).
                     replies.Add(NOXclass.lorvitorChr(command + 1) & failed)
                     Return replies
@@ -126,10 +126,10 @@ Public Class PanelStandIn
         End Select
 
         Select Case command
-            Case 1 ' lifesign
-                replies.Add(NOXclass.lorvitorChr(2) & ok)
+            Case PCIF_CMD.GET_LIFE_SIGN
+                replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_LIFE_SIGN_RESPONSE) & ok)
 
-            Case 3 ' login: the 24-character encrypted user code picks the user
+            Case PCIF_CMD.LOGIN ' login: the 24-character encrypted user code picks the user
                 Dim code As Integer, autoGetChanges, slaveID, clientID, protocolVersion As Byte, fromTPA, clientVersion As Short
                 Dim loginName As String = "", password As String = "", randomData As Byte
                 Dim found As User = Nothing
@@ -139,67 +139,67 @@ Public Class PanelStandIn
                 Catch ex As Exception
                 End Try
                 If found Is Nothing Then
-                    replies.Add(NOXclass.lorvitorChr(4) & failed & myNox.Make2(0))
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.LOGIN_RESPONSE) & failed & myNox.Make2(0))
                 Else
                     myLoggedIn(connectionID) = found
                     newLogin = True
                     If myServer.GetConnectionType(connectionID) = CONNECTION_TYPE.BLOWFISH AndAlso protocolVersion <= PROTOCOL_TYPE.V2 Then agreed = protocolVersion
                     ' Filler data is filtered only inside TLS frames, so it is offered there alone.
                     Dim offerRandom As Integer = If(myServer.GetConnectionType(connectionID) = CONNECTION_TYPE.TLS, randomData, 0)
-                    replies.Add(NOXclass.lorvitorChr(4) & ok & myNox.Make2(found.Profile) & myNox.Make4(myConfigDate) & myNox.Make2(600) &
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.LOGIN_RESPONSE) & ok & myNox.Make2(found.Profile) & myNox.Make4(myConfigDate) & myNox.Make2(600) &
                                 NOXclass.lorvitorChr(CByte(connectionID Mod 256)) & NOXclass.lorvitorChr(slaveID) & NOXclass.lorvitorChr(0) & NOXclass.lorvitorChr(0) &
                                 myNox.Make2(found.ID) & found.Name & NOXclass.CHR3 & CInt(agreed) & NOXclass.CHR3 & found.ID & NOXclass.CHR3 & offerRandom)
                 End If
 
-            Case 5 ' logout
+            Case PCIF_CMD.LOGOUT
                 myLoggedIn.Remove(connectionID)
-                replies.Add(NOXclass.lorvitorChr(6) & ok)
+                replies.Add(NOXclass.lorvitorChr(PCIF_CMD.LOGOUT_RESPONE) & ok)
 
-            Case 17 ' area states from..to, one reply per area
+            Case PCIF_CMD.GET_AREA_STATE ' area states from..to, one reply per area
                 Dim first As Integer = myNox.Dec2(Mid(request, 2, 2)), last As Integer = myNox.Dec2(Mid(request, 4, 2))
                 For area As Integer = Math.Max(first, 1) To Math.Min(last, myAreaNames.Length - 1)
                     replies.Add(AreaState(area))
                 Next
-                If replies.Count = 0 Then replies.Add(NOXclass.lorvitorChr(18) & failed)
+                If replies.Count = 0 Then replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_AREA_STATE_RESPONSE) & failed)
 
-            Case 19 ' set area: area, new state, temporary time
+            Case PCIF_CMD.SET_AREA_STATE ' set area: area, new state, temporary time
                 Dim area As Short = myNox.Dec2(Mid(request, 2, 2))
                 Dim newState As Byte = NOXclass.lorvitorAsc(Mid(request, 4, 1))
                 If area < 1 OrElse area >= myAreaNames.Length Then
-                    replies.Add(NOXclass.lorvitorChr(20) & failed)
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.SET_AREA_STATE_RESPONSE) & failed)
                 ElseIf newState > 1 Then
-                    replies.Add(NOXclass.lorvitorChr(20) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_AreaStateNotAllowed))
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.SET_AREA_STATE_RESPONSE) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_AreaStateNotAllowed))
                 ElseIf area = OPEN_INPUT_AREA AndAlso newState = 1 AndAlso myAreaState(area) = 0 Then
-                    replies.Add(NOXclass.lorvitorChr(20) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_OpenInputs) & OPEN_INPUT & "%" & area)
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.SET_AREA_STATE_RESPONSE) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_OpenInputs) & OPEN_INPUT & "%" & area)
                 Else
                     myAreaState(area) = newState
                     myAreaChangedBy(area) = user.Name
                     myAreaChangedAt(area) = Now32() + myClockOffset
-                    replies.Add(NOXclass.lorvitorChr(20) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_Ok))
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.SET_AREA_STATE_RESPONSE) & ok & myNox.Make2(area) & myNox.Make2(myNox.Set_Area_Response_Ok))
                     replies.Add(AreaState(area))
                 End If
 
-            Case 33 ' time: 0 reads the clock, 1 sets it
+            Case PCIF_CMD.GET_SET_TIME ' time: 0 reads the clock, 1 sets it
                 Dim setGet As Byte = NOXclass.lorvitorAsc(Mid(request, 2, 1))
                 If setGet = 1 Then myClockOffset = myNox.Dec4(Mid(request, 3, 4)) - Now32()
-                replies.Add(NOXclass.lorvitorChr(34) & ok & NOXclass.lorvitorChr(setGet) & myNox.Make4(Now32() + myClockOffset))
+                replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_SET_TIME_RESPONSE) & ok & NOXclass.lorvitorChr(setGet) & myNox.Make4(Now32() + myClockOffset))
 
-            Case 55 ' users: getInfo, then "start" ETX "end" as decimal text; name details only
+            Case PCIF_CMD.GET_USER ' users: getInfo, then "start" ETX "end" as decimal text; name details only
                 Dim getInfo As Byte = NOXclass.lorvitorAsc(Mid(request, 6, 1))
                 Dim range As String = Mid(request, 7)
                 Dim first As Integer = CInt(Val(myNox.GetLocation(1, range, NOXclass.CHR3)))
                 Dim last As Integer = CInt(Val(myNox.GetLocation(2, range, NOXclass.CHR3)))
                 If getInfo <> 0 Then
-                    replies.Add(NOXclass.lorvitorChr(56) & failed)
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_USER_RESPONSE) & failed)
                 Else
                     For Each u As User In myUsers
                         If u.ID >= first AndAlso u.ID <= last Then
-                            replies.Add(NOXclass.lorvitorChr(56) & ok & myNox.Make2(u.ID) & NOXclass.lorvitorChr(0) & myNox.Make2(u.Profile) &
+                            replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_USER_RESPONSE) & ok & myNox.Make2(u.ID) & NOXclass.lorvitorChr(0) & myNox.Make2(u.Profile) &
                                         u.Name & NOXclass.CHR3 & u.ProfileName & NOXclass.CHR3 & u.Areas & NOXclass.CHR3 & u.ID)
                         End If
                     Next
                     ' 31000 in the ID position ends the list; the tail is the number of users sent.
-                    replies.Add(NOXclass.lorvitorChr(56) & ok & myNox.Make2(31000) & NOXclass.lorvitorChr(getInfo) & replies.Count)
+                    replies.Add(NOXclass.lorvitorChr(PCIF_CMD.GET_USER_RESPONSE) & ok & myNox.Make2(31000) & NOXclass.lorvitorChr(getInfo) & replies.Count)
                 End If
         End Select
         Return replies
@@ -207,7 +207,7 @@ Public Class PanelStandIn
 
     Private Function AreaState(ByVal area As Integer) As String
         Dim state As Byte = myAreaState(area)
-        Return NOXclass.lorvitorChr(18) & myNox.PCIF_Response_OK & myNox.Make2(area) & NOXclass.lorvitorChr(state) & myNox.Make2(0) &
+        Return NOXclass.lorvitorChr(PCIF_CMD.GET_AREA_STATE_RESPONSE) & myNox.PCIF_Response_OK & myNox.Make2(area) & NOXclass.lorvitorChr(state) & myNox.Make2(0) &
             "0" & NOXclass.CHR3 & myAreaChangedBy(area) & NOXclass.CHR3 & (1 - state) & NOXclass.CHR3 & myAreaChangedAt(area) & NOXclass.CHR3 &
             "0" & NOXclass.CHR3 & If(state = 0, "1", "0")
     End Function
@@ -217,7 +217,7 @@ Public Class PanelStandIn
     ''' </summary>
     Private Function AlarmReport() As String
         Dim time As Integer = Now32() + myClockOffset
-        Return NOXclass.lorvitorChr(27) & myNox.PCIF_Response_OK & myNox.Make2(2) & myNox.Make4(time) & myNox.Make2(7) & myNox.Make2(1) & NOXclass.lorvitorChr(0) &
+        Return NOXclass.lorvitorChr(PCIF_CMD.GET_ALARM_RESPONSE) & myNox.PCIF_Response_OK & myNox.Make2(2) & myNox.Make4(time) & myNox.Make2(7) & myNox.Make2(1) & NOXclass.lorvitorChr(0) &
             NOXclass.CHR3 & "A" & time & NOXclass.CHR3 & "0" & NOXclass.CHR3 & myAreaNames(2) & NOXclass.CHR3 & "0" & NOXclass.CHR3 & "Back door"
     End Function
 
