@@ -180,8 +180,7 @@ Partial Public Class PCIFComm
         ' exception, ends at Return Nothing, which a Boolean function turns into False.
         Try
             If myIPClient.IsConnected(connectionID) Then
-                Dim result As Integer = myIPClient.Send(connectionID, stringToSend, PROTOCOL_TYPE.UNDEFINED, 0, False)
-                If result > 0 Then Return True
+                If myIPClient.Send(connectionID, stringToSend, PROTOCOL_TYPE.UNDEFINED, 0, False) > 0 Then Return True
                 Return False
             End If
         Catch ex As Exception
