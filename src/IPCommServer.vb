@@ -343,10 +343,9 @@ Public Class IPCommServer
             Do Until DoCloseAll = True
                 Dim acceptedTCPclient As TcpClient
                 Try
-                    Dim arr As System.Net.IPEndPoint
-                    Dim ipstring As String
+                    Dim remoteEndPoint As System.Net.IPEndPoint
                     Dim foundSpot As Boolean = False
-                    Dim useIP As Int32
+                    Dim freeSlot As Int32
 
                     acceptedTCPclient = PCifListner.AcceptTcpClient()
                     'look for an open place to put our new connection
@@ -354,7 +353,7 @@ Public Class IPCommServer
                         ' A slot counts as free only when mySocket is Nothing. isConnected is not
                         ' checked here.
                         If IsNothing(myConnections(i).mySocket) Then
-                            useIP = i
+                            freeSlot = i
                             foundSpot = True
                             Exit For
                         End If
@@ -362,24 +361,23 @@ Public Class IPCommServer
                     If foundSpot = True Then
                         ' The ticks are set before the socket, so the idle timer never judges the
                         ' new client by the previous client's ticks.
-                        myConnections(useIP).LastMessageTicks = CurrentTicks()
-                        myConnections(useIP).mySocket = acceptedTCPclient
-                        arr = myConnections(useIP).mySocket.Client.RemoteEndPoint
-                        ipstring = arr.Address.ToString
-                        myConnections(useIP).ClientAddress = ipstring
-                        myConnections(useIP).isConnected = True
+                        myConnections(freeSlot).LastMessageTicks = CurrentTicks()
+                        myConnections(freeSlot).mySocket = acceptedTCPclient
+                        remoteEndPoint = myConnections(freeSlot).mySocket.Client.RemoteEndPoint
+                        myConnections(freeSlot).ClientAddress = remoteEndPoint.Address.ToString
+                        myConnections(freeSlot).isConnected = True
 
                         '   called when a connection is accepted
-                        RaiseEvent Connection(useIP, myConnections(useIP).ClientAddress)
+                        RaiseEvent Connection(freeSlot, myConnections(freeSlot).ClientAddress)
                         ' This runs only after the Connection handlers return. Until then, no
                         ' other client is accepted and this client's receive thread has not
                         ' started.
-                        myConnections(useIP).LastMessageTicks = CurrentTicks()
-                        myConnections(useIP).ClientThread = New System.Threading.Thread(AddressOf CreateClientThread)
+                        myConnections(freeSlot).LastMessageTicks = CurrentTicks()
+                        myConnections(freeSlot).ClientThread = New System.Threading.Thread(AddressOf CreateClientThread)
                         ' The hash code is stored before Start, because CreateClientThread finds
                         ' its own slot by matching its thread's hash code against this field.
-                        myConnections(useIP).ThreadHashCode = myConnections(useIP).ClientThread.GetHashCode()
-                        myConnections(useIP).ClientThread.Start()
+                        myConnections(freeSlot).ThreadHashCode = myConnections(freeSlot).ClientThread.GetHashCode()
+                        myConnections(freeSlot).ClientThread.Start()
                     Else
                         acceptedTCPclient.Close()
                         RaiseEvent ConnectionFailed("No more connections available")
