@@ -217,7 +217,7 @@ Public Class IPcomm
         End Get
     End Property
 
-    ' """"" Phase 2 :::: Publics """"   
+    ' """"" Publics """"
     Sub InitIPcomm(ByVal maxConnections As Integer, ByVal receiveAsByteArray As Boolean)
         'Initialisiert die Klasse [Muss vor allen anderen Aufrufen passieren]        
         IsInitialized = True
