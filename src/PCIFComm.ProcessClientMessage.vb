@@ -671,7 +671,6 @@ Partial Public Class PCIFComm
                         Dim akkuLaufzeit As String = ""
                         Dim firmwareVersion As Byte
                         Dim unitNo As Short
-                        '
                         ReturnCode = myLORVITOR.PCIF_xNX1status(messageString, unitNo, akkuVoltage, akkuCurrentI, totalCurrentI, busVoltage, sensorValue, saboState, extSaboState, failAC, akkuExists, akkuOverload, state5V, currentHigh, busUstate, led1State, led2State, led3State, inputStates, outputStates, PCBtemp, firmwareVersion, akkuLaufzeit, gesamtStromMa24H)
                         ' The event repeats the parser's output order, with unitNo first and
                         ' gesamtStromMa24H last.
