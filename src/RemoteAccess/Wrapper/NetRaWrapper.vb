@@ -31,7 +31,7 @@ Namespace RemoteAccess.Wrapper
         End Sub
 
         Public Event ProxySessionStateChanged(ByVal state As ProxyState)
-        Private Sub OnProxySesseionStateChanged(ByVal sender As Object, ByVal e As ProxyArg)
+        Private Sub OnProxySessionStateChanged(ByVal sender As Object, ByVal e As ProxyArg)
             Console.WriteLine(String.Format("Proxy session changed: {0}", e.State))
             RaiseEvent ProxySessionStateChanged(e.State)
         End Sub
@@ -172,10 +172,10 @@ Namespace RemoteAccess.Wrapper
         End Sub
 
         Public Sub GetUserCpuAccessList(ByVal appKey As String, ByVal userKey As String)
-            Dim cmd As New QueryGetUserCpuAccessList(appKey, userKey)
-            cmd.Origin = OriginTarget.RemoteAccessProxyLorvitorConfig
-            cmd.Target = OriginTarget.RemoteAccessServer
-            Me.m_proxy.SendToServer(cmd)
+            Dim qry As New QueryGetUserCpuAccessList(appKey, userKey)
+            qry.Origin = OriginTarget.RemoteAccessProxyLorvitorConfig
+            qry.Target = OriginTarget.RemoteAccessServer
+            Me.m_proxy.SendToServer(qry)
         End Sub
 
         Public Sub ConnectWithCpu(ByVal appKey As String, ByVal userClientId As String, ByVal cpuClientId As String, ByVal cpuSerial As String)
@@ -195,14 +195,14 @@ Namespace RemoteAccess.Wrapper
             AddHandler Me.m_proxy.ProxyReceivedRpc, AddressOf Me.OnProxyReceivedRpc
             AddHandler Me.m_proxy.ProxyReceivedRpcError, AddressOf Me.OnProxyReceivedRpcError
             AddHandler Me.m_proxy.ProxyReceivedBytes, AddressOf Me.OnProxyReceivedBytes
-            AddHandler Me.m_proxy.ProxySessionStateChanged, AddressOf Me.OnProxySesseionStateChanged
+            AddHandler Me.m_proxy.ProxySessionStateChanged, AddressOf Me.OnProxySessionStateChanged
             AddHandler Me.m_proxy.ProxyStateChanged, AddressOf Me.OnProxyStateChanged
         End Sub
 
         Private Sub UnRegisterHandler()
             RemoveHandler Me.m_proxy.ProxyReceivedRpc, AddressOf Me.OnProxyReceivedRpc
             RemoveHandler Me.m_proxy.ProxyReceivedBytes, AddressOf Me.OnProxyReceivedBytes
-            RemoveHandler Me.m_proxy.ProxySessionStateChanged, AddressOf Me.OnProxySesseionStateChanged
+            RemoveHandler Me.m_proxy.ProxySessionStateChanged, AddressOf Me.OnProxySessionStateChanged
             RemoveHandler Me.m_proxy.ProxyStateChanged, AddressOf Me.OnProxyStateChanged
             RemoveHandler Me.m_proxy.ProxyReceivedRpcError, AddressOf Me.OnProxyReceivedRpcError
             RemoveHandler Me.m_proxy.ProxyDebugMessage, AddressOf Me.OnProxyDebugMessage
