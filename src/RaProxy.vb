@@ -318,16 +318,16 @@ Partial Public Class RaProxy
                 m_memoryQueue.Remove(item.Item.Id)
             End If
         End SyncLock
-        ' Codes -32503 and -32501 raise a state change and an error event with new args. Every
-        ' other code raises only the error event, passing on the original args.
+        ' ConnectionFailed and Unauthorized raise a state change and an error event with new args.
+        ' Every other code raises only the error event, passing on the original args.
         Select Case rpc.[Error].Code
 
-            Case -32503
+            Case RpcErrorCode.ApplicationError_ConnectionFailed
                 eventArgs = New ProxyRpcMessageArg(ProxyState.StoppedQueryCpuData, e.Message, rpc)
                 OnProxyStateChanged(eventArgs)
                 OnProxyReceivedRpcError(eventArgs)
 
-            Case -32501
+            Case RpcErrorCode.ApplicationError_Unauthorized
                 eventArgs = New ProxyRpcMessageArg(ProxyState.RaCpuLimitReached, e.Message, rpc)
                 OnProxyStateChanged(eventArgs)
                 OnProxyReceivedRpcError(eventArgs)
@@ -338,8 +338,7 @@ Partial Public Class RaProxy
     End Sub
 
     Private Sub ExtRaClient_OnDebugMessage(ByVal sender As Object, ByVal e As DebugMessage)
-        Dim args As ProxyDebugMessageArg = New ProxyDebugMessageArg(e.Message)
-        OnProxyDebugMessage(args)
+        OnProxyDebugMessage(New ProxyDebugMessageArg(e.Message))
     End Sub
 
     ''' <summary>
