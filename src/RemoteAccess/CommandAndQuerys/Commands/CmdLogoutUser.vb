@@ -12,13 +12,12 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             MyBase.RpcMessage = Me.CreateMessage(New String() {clientId, appKey})
         End Sub
 
-        Private Function CreateMessage(obj As Object) As JsonRpcMessage
-            Dim msg As New JsonRpcMessage With {
+        Private Function CreateMessage(parameters As Object) As JsonRpcMessage
+            Return New JsonRpcMessage With {
                 .Method = "TryLogoutSqlUser",
-                .Params = obj,
+                .Params = parameters,
                 .Id = Me.Id.ToString().ToUpper()
             }
-            Return msg
         End Function
 
     End Class

@@ -15,13 +15,12 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, clientId, securityStamp, refreshToken, userKey})
         End Sub
 
-        Private Function CreateMessage(obj As Object) As JsonRpcMessage
-            Dim msg As New JsonRpcMessage With {
+        Private Function CreateMessage(parameters As Object) As JsonRpcMessage
+            Return New JsonRpcMessage With {
                 .Method = "RefreshSecurityToken",
-                .Params = obj,
+                .Params = parameters,
                 .Id = Me.Id.ToString().ToUpper()
             }
-            Return msg
         End Function
 
     End Class

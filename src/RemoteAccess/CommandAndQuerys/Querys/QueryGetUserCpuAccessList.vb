@@ -11,13 +11,12 @@ Namespace RemoteAccess.CommandAndQuerys.Querys
             Me.RpcMessage = Me.CreateMessage(New String() {userKey})
         End Sub
 
-        Private Function CreateMessage(obj As Object) As JsonRpcMessage
-            Dim msg As New JsonRpcMessage With {
+        Private Function CreateMessage(parameters As Object) As JsonRpcMessage
+            Return New JsonRpcMessage With {
                 .Method = "GetUserCpuAccessList",
-                .Params = obj,
+                .Params = parameters,
                 .Id = Me.Id.ToString().ToUpper()
             }
-            Return msg
         End Function
 
     End Class
