@@ -13,7 +13,7 @@ Public Class JsonConverter
     ''' </summary>
     ''' <param name="output">Output stream to write the Serialized object</param>
     ''' <param name="instance">Object to serialize</param>
-    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As [Object])
+    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As Object)
         ' Overloads without a prefix pass String.Empty, so every field name is used as it is.
         Serialize(output, instance, String.Empty)
     End Sub
@@ -24,7 +24,7 @@ Public Class JsonConverter
     ''' <param name="output">Output stream to write the Serialized object</param>
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for seriaization</param>
-    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As [Object], ByVal fieldPrefix As String)
+    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As Object, ByVal fieldPrefix As String)
         Using writer As New JsonWriter(output)
             JsonSerializer.Serialize(writer, instance, fieldPrefix)
             ' Flush pushes buffered text to the caller's stream before the writer is disposed.
@@ -37,7 +37,7 @@ Public Class JsonConverter
     ''' </summary>
     ''' <param name="file">File to write the serialized object</param>
     ''' <param name="instance">Object to serialize</param>
-    Public Shared Sub Serialize(ByVal file As [String], ByVal instance As [Object])
+    Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object)
         Serialize(file, instance, String.Empty)
     End Sub
 
@@ -48,7 +48,7 @@ Public Class JsonConverter
     ''' <param name="file">File to write the serialized object</param>
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
-    Public Shared Sub Serialize(ByVal file As [String], ByVal instance As [Object], ByVal fieldPrefix As String)
+    Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object, ByVal fieldPrefix As String)
         ' Unlike the stream overloads, no explicit Flush is called here; the Using block disposes
         ' the writer when the write ends.
         Using stream As New JsonWriter(file)
@@ -61,7 +61,7 @@ Public Class JsonConverter
     ''' </summary>
     ''' <param name="instance">Object to serialize</param>
     ''' <returns></returns>
-    Public Shared Function Serialize(ByVal instance As [Object]) As String
+    Public Shared Function Serialize(ByVal instance As Object) As String
         Return Serialize(instance, String.Empty)
     End Function
 
@@ -71,7 +71,7 @@ Public Class JsonConverter
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
     ''' <returns></returns>
-    Public Shared Function Serialize(ByVal instance As [Object], ByVal fieldPrefix As String) As String
+    Public Shared Function Serialize(ByVal instance As Object, ByVal fieldPrefix As String) As String
         ' InvariantCulture makes the StringWriter format numbers written through its Write
         ' overloads with the same separators whatever the current culture is.
         Using output As New StringWriter(CultureInfo.InvariantCulture)
@@ -91,7 +91,7 @@ Public Class JsonConverter
     ''' <param name="output">Output stream to write the Serialized object</param>
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
-    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As [Object], ByVal callback As PreFieldSerializingDelegate)
+    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As Object, ByVal callback As PreFieldSerializingDelegate)
         ' The callback overloads work like the plain ones and pass the callback on to
         ' JsonSerializer, which calls it before each field is written.
         Serialize(output, instance, String.Empty, callback)
@@ -104,7 +104,7 @@ Public Class JsonConverter
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
-    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As [Object], ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate)
+    Public Shared Sub Serialize(ByVal output As Stream, ByVal instance As Object, ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate)
         Using writer As New JsonWriter(output)
             JsonSerializer.Serialize(writer, instance, fieldPrefix, callback)
             ' Flush pushes buffered text to the caller's stream before disposal, as in the
@@ -119,7 +119,7 @@ Public Class JsonConverter
     ''' <param name="file">File to write the serialized object</param>
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
-    Public Shared Sub Serialize(ByVal file As [String], ByVal instance As [Object], ByVal callback As PreFieldSerializingDelegate)
+    Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object, ByVal callback As PreFieldSerializingDelegate)
         Serialize(file, instance, String.Empty, callback)
     End Sub
 
@@ -130,7 +130,7 @@ Public Class JsonConverter
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
-    Public Shared Sub Serialize(ByVal file As [String], ByVal instance As [Object], ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate)
+    Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object, ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate)
         Using stream As New JsonWriter(file)
             ' As in the file overload without a callback, only disposal ends the write.
             JsonSerializer.Serialize(stream, instance, fieldPrefix, callback)
@@ -143,7 +143,7 @@ Public Class JsonConverter
     ''' <param name="instance">Object to serialize</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
     ''' <returns></returns>
-    Public Shared Function Serialize(ByVal instance As [Object], ByVal callback As PreFieldSerializingDelegate) As String
+    Public Shared Function Serialize(ByVal instance As Object, ByVal callback As PreFieldSerializingDelegate) As String
         Return Serialize(instance, String.Empty, callback)
     End Function
 
@@ -154,7 +154,7 @@ Public Class JsonConverter
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
     ''' <returns></returns>
-    Public Shared Function Serialize(ByVal instance As [Object], ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate) As String
+    Public Shared Function Serialize(ByVal instance As Object, ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate) As String
         ' InvariantCulture keeps number formatting the same whatever the current culture is.
         Using output As New StringWriter(CultureInfo.InvariantCulture)
             Using writer As New JsonWriter(output)
@@ -199,7 +199,7 @@ Public Class JsonConverter
     ''' <typeparam name="T">Type of object to deserialize into</typeparam>
     ''' <param name="file">File to read data from</param>
     ''' <returns></returns>
-    Public Shared Function DeserializeFromFile(Of T)(ByVal file As [String]) As T
+    Public Shared Function DeserializeFromFile(Of T)(ByVal file As String) As T
         Return DeserializeFromFile(Of T)(file, String.Empty)
     End Function
 
@@ -210,7 +210,7 @@ Public Class JsonConverter
     ''' <param name="file">File to read data from</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for deserialization</param>
     ''' <returns></returns>
-    Public Shared Function DeserializeFromFile(Of T)(ByVal file As [String], ByVal fieldPrefix As String) As T
+    Public Shared Function DeserializeFromFile(Of T)(ByVal file As String, ByVal fieldPrefix As String) As T
         ' FileMode.Open with read access means a missing file throws before any parsing starts,
         ' and the file is never created or changed.
         Using reader As New JsonReader(New FileStream(file, FileMode.Open, FileAccess.Read))
@@ -224,7 +224,7 @@ Public Class JsonConverter
     ''' <typeparam name="T">Type of object to deserialize into</typeparam>
     ''' <param name="json">Json data to deserialize from</param>
     ''' <returns></returns>
-    Public Shared Function Deserialize(Of T)(ByVal json As [String]) As T
+    Public Shared Function Deserialize(Of T)(ByVal json As String) As T
         Return Deserialize(Of T)(json, String.Empty)
     End Function
 
@@ -235,7 +235,7 @@ Public Class JsonConverter
     ''' <param name="json">Json data to deserialize from</param>
     ''' <param name="fieldPrefix">Field prefix that is needed for deserialization</param>
     ''' <returns></returns>
-    Public Shared Function Deserialize(Of T)(ByVal json As [String], ByVal fieldPrefix As String) As T
+    Public Shared Function Deserialize(Of T)(ByVal json As String, ByVal fieldPrefix As String) As T
         ' StringReader throws ArgumentNullException when json is Nothing.
         Using input As New StringReader(json)
             Using reader As New JsonReader(input)

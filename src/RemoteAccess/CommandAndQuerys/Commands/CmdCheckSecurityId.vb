@@ -13,7 +13,7 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
             If String.IsNullOrEmpty(accessToken) Then Throw New ArgumentNullException("accessToken")
             If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
-            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, clientId, securityStamp, accessToken, userKey})
+            Me.RpcMessage = Me.CreateMessage(New String() {appKey, clientId, securityStamp, accessToken, userKey})
         End Sub
 
         Private Function CreateMessage(parameters As Object) As JsonRpcMessage

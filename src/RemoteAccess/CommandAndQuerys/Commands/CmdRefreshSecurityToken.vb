@@ -12,7 +12,7 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
             If String.IsNullOrEmpty(refreshToken) Then Throw New ArgumentNullException("refreshToken")
             If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
-            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, clientId, securityStamp, refreshToken, userKey})
+            Me.RpcMessage = Me.CreateMessage(New String() {appKey, clientId, securityStamp, refreshToken, userKey})
         End Sub
 
         Private Function CreateMessage(parameters As Object) As JsonRpcMessage

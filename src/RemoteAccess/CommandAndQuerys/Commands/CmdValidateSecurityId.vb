@@ -11,7 +11,7 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
 
             If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
             If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
-            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, userKey, securityStamp})
+            Me.RpcMessage = Me.CreateMessage(New String() {appKey, userKey, securityStamp})
         End Sub
 
         Private Function CreateMessage(parameters As Object) As JsonRpcMessage
