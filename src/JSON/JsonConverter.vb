@@ -51,8 +51,8 @@ Public Class JsonConverter
     Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object, ByVal fieldPrefix As String)
         ' Unlike the stream overloads, no explicit Flush is called here; the Using block disposes
         ' the writer when the write ends.
-        Using stream As New JsonWriter(file)
-            JsonSerializer.Serialize(stream, instance, fieldPrefix)
+        Using writer As New JsonWriter(file)
+            JsonSerializer.Serialize(writer, instance, fieldPrefix)
         End Using
     End Sub
 
@@ -131,9 +131,9 @@ Public Class JsonConverter
     ''' <param name="fieldPrefix">Field prefix that is needed for serialization</param>
     ''' <param name="callback">Callback that is fired before a field is serialized</param>
     Public Shared Sub Serialize(ByVal file As String, ByVal instance As Object, ByVal fieldPrefix As String, ByVal callback As PreFieldSerializingDelegate)
-        Using stream As New JsonWriter(file)
+        Using writer As New JsonWriter(file)
             ' As in the file overload without a callback, only disposal ends the write.
-            JsonSerializer.Serialize(stream, instance, fieldPrefix, callback)
+            JsonSerializer.Serialize(writer, instance, fieldPrefix, callback)
         End Using
     End Sub
 
