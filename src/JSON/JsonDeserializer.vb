@@ -67,14 +67,14 @@ Public Class JsonDeserializer
     ''' <summary>
     ''' Checks to see if the type is an implementation of IDictionary
     ''' </summary>
-    ''' <param name="o">Type to check</param>
+    ''' <param name="type">Type to check</param>
     ''' <returns></returns>
-    Private Function IsDictionary(ByVal o As Type) As Boolean
+    Private Function IsDictionary(ByVal type As Type) As Boolean
         ' Only the closed forms of Dictionary(Of ,) and IDictionary(Of ,) count here; other
         ' dictionary types fall through to the IEnumerable branch and are read as lists.
-        If o Is Nothing Then Return False
-        If o.IsGenericType Then Return ((o.GetGenericTypeDefinition() Is GetType(Dictionary(Of ,))) _
-        OrElse (o.GetGenericTypeDefinition() Is GetType(IDictionary(Of ,))))
+        If type Is Nothing Then Return False
+        If type.IsGenericType Then Return ((type.GetGenericTypeDefinition() Is GetType(Dictionary(Of ,))) _
+        OrElse (type.GetGenericTypeDefinition() Is GetType(IDictionary(Of ,))))
         Return False
     End Function
 
@@ -180,8 +180,7 @@ Public Class JsonDeserializer
         If listType.IsArray Then
             ' An array cannot grow while parsing, so the items are collected first and then copied
             ' into an array of the element type.
-            Dim ret As Array = ListMethods.ToArray(container, itemType)
-            Return ret
+            Return ListMethods.ToArray(container, itemType)
         ElseIf isSpecial Then
             ' Needs a public instance constructor that takes exactly the container's runtime type;
             ' the filled container is handed to it.
@@ -281,7 +280,7 @@ Public Class JsonDeserializer
             fieldName = m_reader.ReadString()
             ' just fix the field and field name here
             If Not fieldName.StartsWith(m_fieldPrefix) Then
-                fieldName = m_fieldPrefix & fieldname
+                fieldName = m_fieldPrefix & fieldName
             End If
             field = TypeMethods.FindField(type, fieldName)
             ' assert the name value delimiter and consume it
