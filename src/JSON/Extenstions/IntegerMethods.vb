@@ -1,6 +1,6 @@
 Namespace JSON.Extenstions
 Module IntegerMethods
-    Private ReadOnly m_epoc As New DateTime(1970, 1, 1)
+    Private ReadOnly m_epoch As New DateTime(1970, 1, 1)
 
     ''' <summary>
     ''' Converts the integer into a DateTime object.
@@ -10,7 +10,7 @@ Module IntegerMethods
     Public Function FromUnixTime(ByVal seconds As Integer) As DateTime
         ' Treats the integer as seconds from the start of 1970. For example, 86400 gives one day
         ' later, and negative values give times before it.
-        Return m_epoc.AddSeconds(seconds)
+        Return m_epoch.AddSeconds(seconds)
     End Function
 End Module
 End Namespace
