@@ -22,8 +22,7 @@ Namespace RemoteAccess.CommandAndQuerys.Storage
             SyncLock m_lockObject
                 Dim result As Boolean = False
                 If Me.FindKey(cmdQry.Id) OrElse cmdQry.Id = Guid.Empty Then Return result
-                Dim queueItem = New QueueItem(cmdQry)
-                m_qryCmdQueue.Add(cmdQry.Id, queueItem)
+                m_qryCmdQueue.Add(cmdQry.Id, New QueueItem(cmdQry))
                 result = True
                 Return result
             End SyncLock
@@ -66,8 +65,8 @@ Namespace RemoteAccess.CommandAndQuerys.Storage
                 If state IsNot Nothing Then
                     Dim inMemoryQueue As InMemoryQueue = CType(state, InMemoryQueue)
                     Console.WriteLine(String.Format("Check InMemoryQueue ({0})", inMemoryQueue.m_qryCmdQueue.Count))
-                    Dim keyValuePairList As List(Of QueueItem) = New List(Of QueueItem)(inMemoryQueue.m_qryCmdQueue.Values)
-                    For Each qi As QueueItem In keyValuePairList
+                    Dim queueItems As List(Of QueueItem) = New List(Of QueueItem)(inMemoryQueue.m_qryCmdQueue.Values)
+                    For Each qi As QueueItem In queueItems
                         Dim dtNow As TimeSpan = DateTime.UtcNow.TimeOfDay
                         Dim elapsedTicks As Long = dtNow.Ticks - qi.TimeStamp.Ticks
                         If elapsedTicks < 0 Then elapsedTicks += TimeSpan.TicksPerDay
