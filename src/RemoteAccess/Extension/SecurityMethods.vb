@@ -9,14 +9,14 @@ Namespace RemoteAccess.Extension
 
             Dim strEncrypt As String = String.Empty
             Try
-                Dim cpuSerialBytes As Byte()
+                Dim encryptedBytes As Byte()
 
                 Dim guid As Guid = New Guid(key)
                 Dim keyBytes As Byte() = guid.ToByteArray()
                 Dim ivBytes As Byte() = ConcatAndReverse(keyBytes)
                 Dim encClass As NOXclass = New NOXclass()
-                cpuSerialBytes = encClass.Crypt_EncrypToBytes(plainText, ivBytes, keyBytes)
-                strEncrypt = Convert.ToBase64String(cpuSerialBytes)
+                encryptedBytes = encClass.Crypt_EncrypToBytes(plainText, ivBytes, keyBytes)
+                strEncrypt = Convert.ToBase64String(encryptedBytes)
             Catch ex As Exception
                 Throw ex
             End Try
@@ -33,10 +33,10 @@ Namespace RemoteAccess.Extension
                 Dim guid As Guid = New Guid(key)
                 Dim keyBytes As Byte() = guid.ToByteArray()
                 Dim ivBytes As Byte() = ConcatAndReverse(keyBytes)
-                Dim cpuSerialBytes() As Byte
+                Dim encryptedBytes() As Byte
                 Dim dec As NOXclass = New NOXclass()
-                cpuSerialBytes = Convert.FromBase64String(pwd)
-                strDecrypt = dec.Crypt_DecryptFromBytes(cpuSerialBytes, ivBytes, keyBytes)
+                encryptedBytes = Convert.FromBase64String(pwd)
+                strDecrypt = dec.Crypt_DecryptFromBytes(encryptedBytes, ivBytes, keyBytes)
             Catch ex As Exception
                 Throw ex
             End Try
