@@ -13,16 +13,15 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
             If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
             If String.IsNullOrEmpty(accessToken) Then Throw New ArgumentNullException("accessToken")
             If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
-            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, clientId, securityStamp, accessToken, userKey})
+            Me.RpcMessage = Me.CreateMessage(New String() {appKey, clientId, securityStamp, accessToken, userKey})
         End Sub
 
-        Private Function CreateMessage(obj As Object) As JsonRpcMessage
-            Dim msg As New JsonRpcMessage With {
+        Private Function CreateMessage(parameters As Object) As JsonRpcMessage
+            Return New JsonRpcMessage With {
                 .Method = "CheckSecurityId",
-                .Params = obj,
+                .Params = parameters,
                 .Id = Me.Id.ToString().ToUpper()
             }
-            Return msg
         End Function
 
     End Class

@@ -11,16 +11,15 @@ Namespace RemoteAccess.CommandAndQuerys.Commands
 
             If String.IsNullOrEmpty(securityStamp) Then Throw New ArgumentNullException("securityStamp")
             If String.IsNullOrEmpty(userKey) Then Throw New ArgumentNullException("userKey")
-            Me.RpcMessage = Me.CreateMessage(New [String]() {appKey, userKey, securityStamp})
+            Me.RpcMessage = Me.CreateMessage(New String() {appKey, userKey, securityStamp})
         End Sub
 
-        Private Function CreateMessage(obj As Object) As JsonRpcMessage
-            Dim msg As New JsonRpcMessage With {
+        Private Function CreateMessage(parameters As Object) As JsonRpcMessage
+            Return New JsonRpcMessage With {
                 .Method = "ValidateSecurityId",
-                .Params = obj,
+                .Params = parameters,
                 .Id = Me.Id.ToString().ToUpper()
             }
-            Return msg
         End Function
 
     End Class
