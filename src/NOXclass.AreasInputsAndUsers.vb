@@ -1,7 +1,5 @@
 Imports System.Data.SqlClient
 Imports System.Runtime.InteropServices
-Imports EACompression.BZip2
-Imports EACompression.Zip
 
 
 Partial Public Class NOXclass

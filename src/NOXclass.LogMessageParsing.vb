@@ -2,17 +2,9 @@ Option Strict Off
 Option Explicit On
 
 Imports System
-Imports EvreFen.LanguageTools
 Imports System.Data.SqlClient
 Imports Microsoft.Win32
-Imports LORVITORBase.Basic
 Imports EvreFen.ServerLicense
-Imports EvreFen.TimeOperationsGeneral
-Imports EvreFen.DatabaseTools
-Imports EvreFen.SharedViews
-Imports NOXFIOClasses
-Imports LORVITORTools
-Imports NOXbase.Generic
 
 Partial Public Class NOXclass
     Inherits System.Object

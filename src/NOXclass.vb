@@ -2,10 +2,7 @@ Imports System.Net.Sockets
 Imports System.Runtime.InteropServices
 Imports System.Timers
 Imports System.Text
-Imports EvreFen.cCipherD ' security components
-Imports EvreFen.clsPITG ' timeProgramUnits
 Imports System.Collections.Concurrent
-Imports EvreFen.MMIvariableClass
 
 #Region "Delegates etc..."
 #End Region
