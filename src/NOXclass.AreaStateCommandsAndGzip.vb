@@ -72,8 +72,6 @@ Partial Public Class NOXclass
 
     Public Function GZIPcompressToBytes(ByVal stringToCompress As String) As Byte()
 
-        Dim arr() As Byte
-
         Using writeStream As New MemoryStream()
 
             Using compressionStream As New GZipStream(writeStream, CompressionMode.Compress, True)
@@ -82,8 +80,7 @@ Partial Public Class NOXclass
                 compressionStream.Close()
             End Using
 
-            arr = writeStream.ToArray
-            Return arr
+            Return writeStream.ToArray
         End Using
 
     End Function
@@ -100,8 +97,7 @@ Partial Public Class NOXclass
         ' bytes grows the size from 1 to 6, with the data at 0 to 4.
         Dim buffer() As Byte = New Byte() {0}
         Dim len As Int32
-        Dim decompressEd() As Byte
-        Dim xx() As Byte
+        Dim chunk() As Byte
 
         ' decompress 
         Dim compressedBytes() As Byte = StringToBytes(compressedString)
@@ -112,19 +108,18 @@ Partial Public Class NOXclass
                 Do
                     ' ReadBytes returns up to 10,000,000 bytes per call and returns an empty array
                     ' only at end of stream, which ends the loop.
-                    xx = reader.ReadBytes(10000000)
-                    If UBound(xx) > -1 Then
+                    chunk = reader.ReadBytes(10000000)
+                    If UBound(chunk) > -1 Then
                         len = UBound(buffer)
-                        ReDim Preserve buffer(UBound(buffer) + UBound(xx) + 1)
-                        Array.Copy(xx, 0, buffer, len, xx.Length)
+                        ReDim Preserve buffer(UBound(buffer) + UBound(chunk) + 1)
+                        Array.Copy(chunk, 0, buffer, len, chunk.Length)
                     End If
-                Loop Until UBound(xx) = -1
+                Loop Until UBound(chunk) = -1
             End Using
             ' This drops the trailing spare slot, so 5 bytes read give a 5-byte result, and no
             ' data gives an empty array.
             ReDim Preserve buffer(UBound(buffer) - 1)
-            decompressEd = buffer
-            Return BytesToString(decompressEd, 0, UBound(decompressEd) + 1)
+            Return BytesToString(buffer, 0, UBound(buffer) + 1)
         End Using
     End Function
 

@@ -548,47 +548,47 @@ Partial Public Class NOXclass
     End Function
 
     Public Sub ReplaceSpacesInXMLfile(ByVal whichXmLfile As String, ByVal removeLinesWith0AsParameter As Boolean)
-        Dim myTEMPComingX As String
+        Dim xmlLine As String
         ' CreateNew below throws if tmp.xml already exists, so a leftover file is removed first.
         ' The path is relative to the current directory.
         If FAFLStatic.EvreFenFileIO().FileExists("tmp.xml") Then System.IO.File.Delete("tmp.xml")
         Dim fs As FileStream
         fs = New FileStream(whichXmLfile, FileMode.Open, FileAccess.Read, FileShare.Read)
         Dim sr As StreamReader = New StreamReader(fs, System.Text.Encoding.UTF8)
-        Dim fs1 As New FileStream("tmp.xml", FileMode.CreateNew, FileAccess.Write, FileShare.Write, 2)
-        Dim sw1 As New StreamWriter(fs1, System.Text.Encoding.UTF8)
+        Dim tmpFileStream As New FileStream("tmp.xml", FileMode.CreateNew, FileAccess.Write, FileShare.Write, 2)
+        Dim tmpWriter As New StreamWriter(tmpFileStream, System.Text.Encoding.UTF8)
 
         Do While sr.Peek > -1
             ' Lines are trimmed, so indentation is lost and empty lines are dropped.
-            myTEMPComingX = Trim(sr.ReadLine)
-            If Len(myTEMPComingX) > 0 Then
+            xmlLine = Trim(sr.ReadLine)
+            If Len(xmlLine) > 0 Then
                 ' An exception for one line only leaves that line out; the loop goes on.
                 Try
-                    If InStr(myTEMPComingX, ">false<") > 0 Then myTEMPComingX = Replace(myTEMPComingX, ">false<", ">0<")
-                    If InStr(myTEMPComingX, ">true<") > 0 Then myTEMPComingX = Replace(myTEMPComingX, ">true<", ">1<")
+                    If InStr(xmlLine, ">false<") > 0 Then xmlLine = Replace(xmlLine, ">false<", ">0<")
+                    If InStr(xmlLine, ">true<") > 0 Then xmlLine = Replace(xmlLine, ">true<", ">1<")
                     ' Lines holding self-closing elements are never written.
-                    If InStr(myTEMPComingX, " />") = 0 Then
+                    If InStr(xmlLine, " />") = 0 Then
                         ' This runs after the false-to-0 replacement, so with
                         ' removeLinesWith0AsParameter set, lines that held false are dropped too.
-                        If (removeLinesWith0AsParameter = True AndAlso InStr(myTEMPComingX, ">0<") = 0) OrElse removeLinesWith0AsParameter = False Then
+                        If (removeLinesWith0AsParameter = True AndAlso InStr(xmlLine, ">0<") = 0) OrElse removeLinesWith0AsParameter = False Then
                             ' <ID> lines are always left out.
-                            If Not myTEMPComingX.StartsWith("<ID>") Then
-                                If myTEMPComingX.StartsWith("<Name>") Then
+                            If Not xmlLine.StartsWith("<ID>") Then
+                                If xmlLine.StartsWith("<Name>") Then
                                     ' Takes the text between the 6-character <Name> and the
                                     ' 7-character </Name>. For example, "<Name>Pump 1</Name>" has
                                     ' 19 characters, so Mid starts at 7 and takes 6, giving "Pump
                                     ' 1". A line shorter than 13 characters gives a negative
                                     ' length, which throws, and the line is skipped.
-                                    Dim tmpName2 As String = Mid(myTEMPComingX, 7, Len(myTEMPComingX) - 13)
-                                    If HasSpecialChars(tmpName2) Then
+                                    Dim nameValue As String = Mid(xmlLine, 7, Len(xmlLine) - 13)
+                                    If HasSpecialChars(nameValue) Then
                                         ' The encoded form carries the -ENC: prefix that
                                         ' GetEncodedName looks for.
-                                        sw1.WriteLine("<Name>-ENC:" & FAFLStatic.EvreFenEncoding().EncodeToBase64String2String(tmpName2) & "</Name>")
+                                        tmpWriter.WriteLine("<Name>-ENC:" & FAFLStatic.EvreFenEncoding().EncodeToBase64String2String(nameValue) & "</Name>")
                                     Else
-                                        sw1.WriteLine(myTEMPComingX)
+                                        tmpWriter.WriteLine(xmlLine)
                                     End If
                                 Else
-                                    sw1.WriteLine(myTEMPComingX)
+                                    tmpWriter.WriteLine(xmlLine)
                                 End If
                             End If
                         End If
@@ -599,11 +599,11 @@ Partial Public Class NOXclass
         Loop
         ' Writer and readers are closed before the original is deleted, so the copy gets the full
         ' output and neither file is still held open.
-        sw1.Flush()
-        sw1.Close()
+        tmpWriter.Flush()
+        tmpWriter.Close()
         sr.Close()
         fs.Close()
-        fs1.Close()
+        tmpFileStream.Close()
         System.IO.File.Delete(whichXmLfile)
         System.IO.File.Copy("tmp.xml", whichXmLfile)
         System.IO.File.Delete("tmp.xml")

@@ -123,14 +123,14 @@ Partial Public Class NOXclass
 
 
     Public Function GetAdrFromText(was As String, enabled As Boolean) As String
-        Dim was1 As String
+        Dim firstPart As String
         Dim rt As String
-        was1 = Left(was, 3)
-        Dim was2 As String
-        was2 = Right(was, 3)
-        If was1 = "   " Then was1 = "000"
-        If was2 = "   " Then was2 = "000"
-        rt = CInt(was1) * HASH_INTERATIONS + CInt(was2)
+        firstPart = Left(was, 3)
+        Dim lastPart As String
+        lastPart = Right(was, 3)
+        If firstPart = "   " Then firstPart = "000"
+        If lastPart = "   " Then lastPart = "000"
+        rt = CInt(firstPart) * 1000 + CInt(lastPart)
 
         If Not enabled Then rt = "*" & rt
         Return rt
@@ -253,8 +253,8 @@ Partial Public Class NOXclass
     End Function
 
     Public Function MakeMultiLineText2OneLine(multiLineText As String) As String
-        Dim text1 As String
-        Dim text2 As String
+        Dim firstLine As String
+        Dim secondLine As String
         Dim intPoint As Integer
         Dim i As Integer
         If multiLineText Is Nothing Then Return ""
@@ -268,18 +268,18 @@ Partial Public Class NOXclass
         End If
 
         If intPoint > 0 Then
-            text1 = Trim(Left(multiLineText, intPoint - 1))
-            text2 = Right(multiLineText, Len(multiLineText) - intPoint - i)
-            If Right(text1, 1) = "-" Then
-                text1 = Left(text1, Len(text1) - 1)
-            ElseIf text1.Length = 21 Then
-                If Left(text2, 1) = UCase(Left(text2, 1)) Then
-                    text1 = text1 & " "
+            firstLine = Trim(Left(multiLineText, intPoint - 1))
+            secondLine = Right(multiLineText, Len(multiLineText) - intPoint - i)
+            If Right(firstLine, 1) = "-" Then
+                firstLine = Left(firstLine, Len(firstLine) - 1)
+            ElseIf firstLine.Length = 21 Then
+                If Left(secondLine, 1) = UCase(Left(secondLine, 1)) Then
+                    firstLine = firstLine & " "
                 End If
             Else
-                text1 = text1 & " "
+                firstLine = firstLine & " "
             End If
-            Return Trim(text1 & text2)
+            Return Trim(firstLine & secondLine)
         Else
             Return multiLineText
         End If
@@ -540,8 +540,8 @@ Partial Public Class NOXclass
 
 
     Public Function ReadStringUTF8(fileName As String, Optional fromIndex As Integer = 0) As String
-        Dim sb() As Byte = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding(1252), FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName))
-        Return BytesToString(sb, fromIndex, UBound(sb) + 1 - fromIndex)
+        Dim ansiBytes() As Byte = System.Text.Encoding.Convert(System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding(1252), FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName))
+        Return BytesToString(ansiBytes, fromIndex, UBound(ansiBytes) + 1 - fromIndex)
     End Function
 
 

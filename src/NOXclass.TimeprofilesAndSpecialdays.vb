@@ -151,17 +151,17 @@ Partial Public Class NOXclass
             dayStart = Dec2(Mid(resultString, 7, 2))
             dayEnd = Dec2(Mid(resultString, 9, 2))
             'Extract accessTimes and name
-            Dim dummy As String
+            Dim replyData As String
             ' Skips 10 characters: the two header characters, then the two-character ID, year,
             ' start day and end day.
-            dummy = Right(resultString, Len(resultString) - 10)
+            replyData = Right(resultString, Len(resultString) - 10)
             Dim n As Integer
             ' The tab splits access times from the name. Without a tab, neither field is set from
             ' the reply.
-            n = InStr(dummy, lorvitorChr(9))
+            n = InStr(replyData, lorvitorChr(9))
             If n > 0 Then
-                accessTimes = Left(dummy, n - 1)
-                name = Right(dummy, Len(dummy) - n)
+                accessTimes = Left(replyData, n - 1)
+                name = Right(replyData, Len(replyData) - n)
             End If
         End If
         PCIF_xGetSpecialday_Response = resultByte
@@ -175,7 +175,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetStructVar_Response(ByVal resultString As String, ByRef whichStructure As String, ByRef whichVar As String, ByRef number As Integer, ByRef varValue As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         whichStructure = ""
         whichVar = ""
         varValue = ""
@@ -184,14 +184,14 @@ Partial Public Class NOXclass
         If resultByte <> Asc(PCIF_Response_Failed) Then
             ' Drops the two header characters. GetLocation then counts Chr(3)-separated fields
             ' from 1.
-            dummy = Right(resultString, Len(resultString) - 2)
-            whichStructure = GetLocation(1, dummy, Chr(3))
-            whichVar = GetLocation(2, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            whichStructure = GetLocation(1, replyData, Chr(3))
+            whichVar = GetLocation(2, replyData, Chr(3))
             ' In this reply the value is the third field and the number the fourth. The
             ' set-variable reply puts them the other way round.
-            varValue = GetLocation(3, dummy, Chr(3))
+            varValue = GetLocation(3, replyData, Chr(3))
             ' Val returns 0 for text that does not start with a number.
-            number = Val(GetLocation(4, dummy, Chr(3)))
+            number = Val(GetLocation(4, replyData, Chr(3)))
         End If
         PCIF_xGetStructVar_Response = resultByte
     End Function
@@ -203,19 +203,19 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSetStructVar_Response(ByVal resultString As String, ByRef whichStructure As String, ByRef whichVar As String, ByRef number As Integer, ByRef varValue As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String = ""
+        Dim replyData As String = ""
         whichStructure = ""
         whichVar = ""
         number = 0
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            whichStructure = GetLocation(1, dummy, Chr(3))
-            whichVar = GetLocation(2, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            whichStructure = GetLocation(1, replyData, Chr(3))
+            whichVar = GetLocation(2, replyData, Chr(3))
             ' Number is the third field and value the fourth here, the reverse of the get-variable
             ' reply.
-            number = Val(GetLocation(3, dummy, Chr(3)))
-            varValue = GetLocation(4, dummy, Chr(3))
+            number = Val(GetLocation(3, replyData, Chr(3)))
+            varValue = GetLocation(4, replyData, Chr(3))
         End If
         PCIF_xSetStructVar_Response = resultByte
     End Function
@@ -257,17 +257,17 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xCounterStatus(ByVal resultString As String, ByRef counterID As Short, ByRef counterName As String, ByRef currentValue As Integer, ByRef loginUserList As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         counterID = 0
         currentValue = 0
         loginUserList = ""
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            counterID = myCShort(GetLocation(1, dummy, Chr(3)))
-            counterName = GetLocation(2, dummy, Chr(3))
-            currentValue = myCInt(GetLocation(3, dummy, Chr(3)))
-            loginUserList = GetLocation(4, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            counterID = myCShort(GetLocation(1, replyData, Chr(3)))
+            counterName = GetLocation(2, replyData, Chr(3))
+            currentValue = myCInt(GetLocation(3, replyData, Chr(3)))
+            loginUserList = GetLocation(4, replyData, Chr(3))
         End If
         PCIF_xCounterStatus = resultByte
     End Function
@@ -349,14 +349,14 @@ Partial Public Class NOXclass
         Dim resultByte As Byte
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         inputID = Dec2(Mid(resultString, 3, 2))
-        Dim dummy As String
+        Dim replyData As String
         ' Skips the two header characters, the two-character input ID and one more character
         ' before the delimited fields start.
-        dummy = Right(resultString, Len(resultString) - 5)
+        replyData = Right(resultString, Len(resultString) - 5)
         ' String-to-Boolean conversion accepts numeric text such as "0" or "1" as well as "True"
         ' or "False". Other text throws InvalidCastException.
-        testForDeactivation = GetLocation(1, dummy, Chr(3))
-        allowed = GetLocation(2, dummy, Chr(3))
+        testForDeactivation = GetLocation(1, replyData, Chr(3))
+        allowed = GetLocation(2, replyData, Chr(3))
         PCIF_xDeactivationAllowed_Response = resultByte
     End Function
 
@@ -391,14 +391,14 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSearchUser_Reponse(ByVal resultString As String, ByRef userID As Integer, ByRef username As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         userID = 0
         username = ""
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            userID = myCInt(GetLocation(1, dummy, Chr(3)))
-            username = GetLocation(2, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            userID = myCInt(GetLocation(1, replyData, Chr(3)))
+            username = GetLocation(2, replyData, Chr(3))
         End If
         PCIF_xSearchUser_Reponse = resultByte
     End Function
@@ -409,18 +409,18 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetXMLfield_Response(ByVal resultString As String, ByRef xmLfileName As String, ByRef recordNumber As Integer, ByRef fieldName As String, ByRef recordValue As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         xmLfileName = ""
         recordNumber = 0
         fieldName = ""
         recordValue = ""
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> lorvitorAsc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            xmLfileName = GetLocation(1, dummy, Chr(3))
-            recordNumber = myCInt(GetLocation(2, dummy, Chr(3)))
-            fieldName = GetLocation(3, dummy, Chr(3))
-            recordValue = GetLocation(4, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            xmLfileName = GetLocation(1, replyData, Chr(3))
+            recordNumber = myCInt(GetLocation(2, replyData, Chr(3)))
+            fieldName = GetLocation(3, replyData, Chr(3))
+            recordValue = GetLocation(4, replyData, Chr(3))
         End If
         PCIF_xGetXMLfield_Response = resultByte
     End Function
@@ -431,18 +431,18 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSetXMLfield_Response(ByVal resultString As String, ByRef xmLfileName As String, ByRef recordNumber As Integer, ByRef fieldName As String, ByRef newValue As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         xmLfileName = ""
         recordNumber = 0
         fieldName = ""
         newValue = ""
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> lorvitorAsc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            xmLfileName = GetLocation(1, dummy, Chr(3))
-            recordNumber = myCInt(GetLocation(2, dummy, Chr(3)))
-            fieldName = GetLocation(3, dummy, Chr(3))
-            newValue = GetLocation(4, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            xmLfileName = GetLocation(1, replyData, Chr(3))
+            recordNumber = myCInt(GetLocation(2, replyData, Chr(3)))
+            fieldName = GetLocation(3, replyData, Chr(3))
+            newValue = GetLocation(4, replyData, Chr(3))
         End If
         PCIF_xSetXMLfield_Response = resultByte
     End Function
@@ -470,18 +470,18 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xAccessControlRing(ByVal resultString As String, ByRef ringID As Short, ByRef ringName As String, ByRef numberUsersInRing As Integer, ByRef userList As String) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         ringID = 0
         ringName = ""
         numberUsersInRing = 0
         userList = ""
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
         If resultByte <> Asc(PCIF_Response_Failed) Then
-            dummy = Right(resultString, Len(resultString) - 2)
-            ringID = myCShort(GetLocation(1, dummy, Chr(3)))
-            ringName = GetLocation(2, dummy, Chr(3))
-            numberUsersInRing = myCInt(GetLocation(3, dummy, Chr(3)))
-            userList = GetLocation(4, dummy, Chr(3))
+            replyData = Right(resultString, Len(resultString) - 2)
+            ringID = myCShort(GetLocation(1, replyData, Chr(3)))
+            ringName = GetLocation(2, replyData, Chr(3))
+            numberUsersInRing = myCInt(GetLocation(3, replyData, Chr(3)))
+            userList = GetLocation(4, replyData, Chr(3))
         End If
         PCIF_xAccessControlRing = resultByte
     End Function
@@ -559,13 +559,13 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xCheckIfAreaGroupInUse_Response(ByVal resultString As String, ByRef areaGroupNumber As Integer, ByRef stillInUse As Boolean) As Byte
         Dim resultByte As Byte
-        Dim dummy As String
+        Dim replyData As String
         resultByte = lorvitorAsc(Mid(resultString, 2, 1))
-        dummy = Right(resultString, Len(resultString) - 2)
-        areaGroupNumber = Val(GetLocation(1, dummy, Chr(3)))
+        replyData = Right(resultString, Len(resultString) - 2)
+        areaGroupNumber = Val(GetLocation(1, replyData, Chr(3)))
         ' Same implicit String-to-Boolean conversion: numeric or "True"/"False" text only,
         ' otherwise InvalidCastException.
-        stillInUse = GetLocation(2, dummy, Chr(3))
+        stillInUse = GetLocation(2, replyData, Chr(3))
         PCIF_xCheckIfAreaGroupInUse_Response = resultByte
     End Function
 

@@ -130,10 +130,10 @@ Partial Public Class NOXclass
             ' Asc throws on an empty string, so a successful reply shorter than 10 characters
             ' raises here.
             If Asc(Mid(resultString, 10, 1)) = 3 Then
-                Dim tmp As String = Microsoft.VisualBasic.Right(resultString, Len(resultString) - 10)
-                alarmID = GetLocation(1, tmp, Chr(3))
-                byUserID = CInt(Val(GetLocation(2, tmp, Chr(3))))
-                byUsername = GetLocation(3, tmp, Chr(3))
+                Dim replyData As String = Microsoft.VisualBasic.Right(resultString, Len(resultString) - 10)
+                alarmID = GetLocation(1, replyData, Chr(3))
+                byUserID = CInt(Val(GetLocation(2, replyData, Chr(3))))
+                byUsername = GetLocation(3, replyData, Chr(3))
             End If
         End If
         Return response
@@ -164,14 +164,14 @@ Partial Public Class NOXclass
             txMpower = lorvitorAsc(Mid(resultString, 6, 1))
             ' The tail starts directly at position 7 with no Chr(3) marker, unlike the alarm
             ' replies.
-            Dim GetLastInfo As String = Right(resultString, Len(resultString) - 6)
-            areaList = GetLocation(1, GetLastInfo, Chr(3))
-            dno = GetLocation(2, GetLastInfo, Chr(3))
-            loggedUserName = GetLocation(3, GetLastInfo, Chr(3))
-            loggedUserTime = myCInt(GetLocation(4, GetLastInfo, Chr(3)))
-            timeOfStateChange = GetLocation(5, GetLastInfo, Chr(3))
-            inputValue = GetLocation(6, GetLastInfo, Chr(3))
-            inputStateName = GetLocation(7, GetLastInfo, Chr(3))
+            Dim replyData As String = Right(resultString, Len(resultString) - 6)
+            areaList = GetLocation(1, replyData, Chr(3))
+            dno = GetLocation(2, replyData, Chr(3))
+            loggedUserName = GetLocation(3, replyData, Chr(3))
+            loggedUserTime = myCInt(GetLocation(4, replyData, Chr(3)))
+            timeOfStateChange = GetLocation(5, replyData, Chr(3))
+            inputValue = GetLocation(6, replyData, Chr(3))
+            inputStateName = GetLocation(7, replyData, Chr(3))
         End If
         Return response
     End Function
