@@ -13,8 +13,7 @@ Public Class Encryption
    Private Shared ReadOnly myCryptor As New LORVITORCryptor()
 
    Public Function AES_EncryptBytes(ByRef bytes As Byte(), ByVal password As String) As Byte()
-      Dim returnBytes() As Byte = myCryptor.EncryptBytes(bytes, password)
-      Return returnBytes
+      Return myCryptor.EncryptBytes(bytes, password)
    End Function
 
    Public Function AES_Encrypt_toBase64bytes(ByVal stringToEncrypt As String, ByVal password As String) As Byte()
@@ -28,19 +27,16 @@ Public Class Encryption
       Return FAFLStatic.EvreFenEncoding().EncodeToBase64Bytes2String(encryptedBytes)
    End Function
    Public Function AES_Encrypt_fromBytesToBytes(ByRef bytesToEncrypt As Byte(), ByVal password As String) As Byte()
-      Dim encryptedBytes As Byte() = myCryptor.EncryptBytes(bytesToEncrypt, password)
-      Return encryptedBytes
+      Return myCryptor.EncryptBytes(bytesToEncrypt, password)
    End Function
    Public Function AES_DecryptBytes(ByRef bytes As Byte(), ByVal password As String) As Byte()
-      Dim returnBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
-      Return returnBytes
+      Return myCryptor.DecryptBytes(bytes, password)
    End Function
    Public Function AES_Decrypt_fromBase64(ByVal stringToDecrypt As String, ByVal password As String) As String
       Try
          Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64Bytes(stringToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
-         Dim returnString As String = NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
-         Return returnString
+         Return NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
       Catch ex As Exception
          Return ""
       End Try
@@ -49,15 +45,13 @@ Public Class Encryption
       Try
          Dim bytes() As Byte = FAFLStatic.EvreFenEncoding().DecodeFromBase64BytesToBytes(bytesToDecrypt)
          Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytes, password)
-         Dim returnString As String = NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
-         Return returnString
+         Return NOXclass.BytesToString(decryptedBytes, 0, decryptedBytes.Length)
       Catch ex As Exception
          Return ""
       End Try
    End Function
    Public Function AES_Decrypt_fromBytesToBytes(ByRef bytesToDecrypt As Byte(), ByVal password As String) As Byte()
-      Dim decryptedBytes() As Byte = myCryptor.DecryptBytes(bytesToDecrypt, password)
-      Return decryptedBytes
+      Return myCryptor.DecryptBytes(bytesToDecrypt, password)
    End Function
 
 #End Region
@@ -83,7 +77,6 @@ Public Class Encryption
       Dim bytes() As Byte = New Byte() {}
       Dim md5 As New MD5CryptoServiceProvider
       Dim hash As Byte() = New Byte(15) {}
-      Dim md5String As String = ""
       Try
          For Each file As String In fileList
             If Not IsNothing(file) AndAlso Not exceptFiles.Contains(file) Then
@@ -92,13 +85,12 @@ Public Class Encryption
 
                Dim tempHash As Byte() = md5.ComputeHash(bytes)
                For i As Integer = 0 To UBound(tempHash)
-                  hash(i) = CByte(hash(i) Xor tempHash(i))
+                  hash(i) = hash(i) Xor tempHash(i)
                Next
             End If
          Next
 
-         md5String = FAFLStatic.EvreFenEncryption().BuildHashString(hash)
-         Return md5String
+         Return FAFLStatic.EvreFenEncryption().BuildHashString(hash)
       Catch ex As Exception
          Return ""
       End Try
@@ -162,8 +154,8 @@ Public Class Encryption
    Public Class LORVITORCryptor
       Private myPassword As String
       Private myAES As RijndaelManaged
-      Private myDESEncryptor As ICryptoTransform
-      Private myDESDecryptor As ICryptoTransform
+      Private myAESEncryptor As ICryptoTransform
+      Private myAESDecryptor As ICryptoTransform
       Private myHashAES As MD5CryptoServiceProvider
 
       Private ReadOnly Property HashAES() As MD5CryptoServiceProvider
@@ -186,19 +178,19 @@ Public Class Encryption
 
       Private ReadOnly Property Encryptor() As ICryptoTransform
          Get
-            If IsNothing(myDESEncryptor) Then
-               myDESEncryptor = AES.CreateEncryptor
+            If IsNothing(myAESEncryptor) Then
+               myAESEncryptor = AES.CreateEncryptor
             End If
-            Return myDESEncryptor
+            Return myAESEncryptor
          End Get
       End Property
 
       Private ReadOnly Property Decryptor() As ICryptoTransform
          Get
-            If IsNothing(myDESDecryptor) Then
-               myDESDecryptor = AES.CreateDecryptor
+            If IsNothing(myAESDecryptor) Then
+               myAESDecryptor = AES.CreateDecryptor
             End If
-            Return myDESDecryptor
+            Return myAESDecryptor
          End Get
       End Property
 
@@ -211,12 +203,11 @@ Public Class Encryption
                myAES.Mode = CipherMode.ECB
                Dim aesKey() As Byte = Me.HashAES.ComputeHash(System.Text.Encoding.ASCII.GetBytes(password))
                myAES.Key = aesKey
-               myDESEncryptor = myAES.CreateEncryptor
-               myDESDecryptor = myAES.CreateDecryptor
+               myAESEncryptor = myAES.CreateEncryptor
+               myAESDecryptor = myAES.CreateDecryptor
             End If
 
-            Dim byteArray() As Byte = Encryptor.TransformFinalBlock(bytes, 0, bytes.Length)
-            Return byteArray
+            Return Encryptor.TransformFinalBlock(bytes, 0, bytes.Length)
          Catch ex As Exception
             Return returnBytes
          End Try
@@ -231,8 +222,8 @@ Public Class Encryption
                myAES.Mode = CipherMode.ECB
                Dim aesKey() As Byte = Me.HashAES.ComputeHash(System.Text.Encoding.ASCII.GetBytes(password))
                myAES.Key = aesKey
-               myDESDecryptor = myAES.CreateDecryptor
-               myDESEncryptor = myAES.CreateEncryptor
+               myAESDecryptor = myAES.CreateDecryptor
+               myAESEncryptor = myAES.CreateEncryptor
             End If
 
             returnBytes = Decryptor.TransformFinalBlock(bytes, 0, bytes.Length)
