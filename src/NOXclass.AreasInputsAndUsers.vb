@@ -5,7 +5,6 @@ Imports System.Runtime.InteropServices
 Partial Public Class NOXclass
 
 
-#Region "TBS3"
 
     ''' <summary>
     ''' Parses the extended system status reply into the ByRef outputs. Only defaultDuress is
@@ -587,6 +586,5 @@ Partial Public Class NOXclass
         Return resultByte
     End Function
 
-#End Region
 
 End Class

@@ -16,10 +16,10 @@ Module NOXnt
 
 
         Dim dst As System.Data.DataSet = New System.Data.DataSet
-        Dim ObDBConnection2 As OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & databaseName)
-        Dim dsAdapter2 As System.Data.OleDb.OleDbDataAdapter
-        dsAdapter2 = New System.Data.OleDb.OleDbDataAdapter(recordSource, ObDBConnection2)
-        dsAdapter2.Fill(dst, "NOX")
+        Dim ObDBConnection As OleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & databaseName)
+        Dim dsAdapter As System.Data.OleDb.OleDbDataAdapter
+        dsAdapter = New System.Data.OleDb.OleDbDataAdapter(recordSource, ObDBConnection)
+        dsAdapter.Fill(dst, "NOX")
         dst.WriteXml("tmp.xml")
 
         fs = New FileStream("tmp.xml", FileMode.Open, FileAccess.Read, FileShare.Read)
