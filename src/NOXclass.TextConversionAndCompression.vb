@@ -239,12 +239,12 @@ Partial Public Class NOXclass
 
 
     Public Function ReplaceLanguageText(whichLanguageText As Byte, completeOldLanguageText As String, newLanguageText As String) As String
-        Dim i As Integer, langText(0 To 20) As String, rs As String = ""
-        For i = 0 To 20
+        Dim i As Integer, langText(0 To MAX_LANG) As String, rs As String = ""
+        For i = 0 To MAX_LANG
             langText(i) = GetLanguageText(completeOldLanguageText, i, False)
         Next
         langText(whichLanguageText) = newLanguageText
-        For i = 0 To 20
+        For i = 0 To MAX_LANG
             If Len(langText(i)) > 0 Then
                 rs = rs & "{" & Format(i, "00") & langText(i) & "}"
             End If
@@ -286,9 +286,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function Compress2Bytes12(string2Compress As String) As Byte()
-        Dim Bytes() As Byte
-        Bytes = Global.lorvitor.Compression.Text.Compress(string2Compress)
-        Return Bytes
+        Return Global.lorvitor.Compression.Text.Compress(string2Compress)
     End Function
 
     Public Function Compress2Bytes(string2Compress As String) As Byte()
@@ -423,11 +421,9 @@ Partial Public Class NOXclass
 
     Public Function DeCompressBytes2Bytes(ByRef string2Decompress() As Byte) As Byte()
         Dim compr As Wrapper = New Wrapper
-        Dim Bytes() As Byte
         Dim zipBytes(0 To UBound(string2Decompress) - 5) As Byte
         Array.Copy(string2Decompress, 5, zipBytes, 0, UBound(string2Decompress) - 4)
-        Bytes = compr.DeCompress(zipBytes)
-        Return Bytes
+        Return compr.DeCompress(zipBytes)
     End Function
 
     Public Function DeCompressLoaderAndSave(string2Decompress As String, fileName As String) As String
@@ -452,7 +448,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function ResortInps(inps As String) As String
-        Dim searchText As String, lastInp As Integer, temp As String
+        Dim searchText As String, lastInp As Integer
         Dim i As Integer, myIndex As Integer
         Dim one(0 To MAX_INPS) As Boolean, hasA(0 To MAX_INPS) As Boolean
         searchText = inps & " "
@@ -478,8 +474,7 @@ Partial Public Class NOXclass
                 End If
             End If
         Next
-        temp = Trim(inps)
-        Return temp
+        Return Trim(inps)
     End Function
 
     Public Function LastTime() As Integer
