@@ -15,7 +15,6 @@ Partial Public Class NOXclass
 
    Public Function Combine2TextArraysInto1(ByVal t1 As String, ByVal t2 As String) As String
       Dim tempArray() As String
-      Dim retval As String
       Dim i As Integer
       Dim workString As String
 
@@ -25,8 +24,7 @@ Partial Public Class NOXclass
       t2 = Replace(t2, lorvitorChr(13), "")
       ' t1 should end with a line break, otherwise its last line and t2's first line merge into
       ' one.
-      Dim ts As String = t1 + t2
-      tempArray = ts.Split(Microsoft.VisualBasic.ChrW(10))
+      tempArray = (t1 + t2).Split(Microsoft.VisualBasic.ChrW(10))
 
       ' Sorting puts duplicates next to each other, so the loop below only compares neighbours.
       System.Array.Sort(tempArray)
@@ -48,9 +46,7 @@ Partial Public Class NOXclass
          End If
       Next
 
-      retval = sb.ToString()
-
-      Return (retval)
+      Return sb.ToString()
    End Function
 
 
@@ -135,16 +131,16 @@ Partial Public Class NOXclass
       ' "a.bmp" becomes "a.gif"; this assumes a three-letter extension.
       tempFilename = Left$(outputFilename, Len(outputFilename) - 3) + "gif"
       Dim myImage As New Bitmap(inputFilename)
-      Dim myImage2 As Bitmap = Nothing
+      Dim myGifImage As Bitmap = Nothing
       Try
          ' The round trip through GIF reduces the image to a 256-colour palette, so the bitmap saved
          ' below comes out 8 bits per pixel.
          myImage.Save(tempFilename, Imaging.ImageFormat.Gif)
-         myImage2 = New Bitmap(tempFilename)
-         myImage2.Save(outputFilename, ImageFormat.Bmp)
+         myGifImage = New Bitmap(tempFilename)
+         myGifImage.Save(outputFilename, ImageFormat.Bmp)
       Finally
          myImage.Dispose()
-         If myImage2 IsNot Nothing Then myImage2.Dispose()
+         If myGifImage IsNot Nothing Then myGifImage.Dispose()
       End Try
 
       ' Deleted only after both bitmaps are disposed, because a Bitmap loaded from a file keeps
@@ -241,8 +237,7 @@ Partial Public Class NOXclass
       ' unchanged.
       If IsIPaddress(pnulls) Then
          Dim regex As New Regex("0*([0-9]+)")
-         Dim newString As String = regex.Replace(pnulls, "${1}")
-         Return newString
+         Return regex.Replace(pnulls, "${1}")
       Else
          Return pnulls
       End If
@@ -283,10 +278,8 @@ Partial Public Class NOXclass
    End Function
 
    Public Function GetLocalIPv4Address() As String()
-      Dim ips As String() = Nothing
       Dim hostName As String = Dns.GetHostName()
-      ips = GetIPv4Address(hostName)
-      Return ips
+      Return GetIPv4Address(hostName)
    End Function
 
 
@@ -413,9 +406,7 @@ Partial Public Class NOXclass
    End Function
 
    Public Function IsProcessRunning(ByVal processName As String) As Boolean
-      Dim cnt As Integer
-      cnt = System.Diagnostics.Process.GetProcessesByName(processName).Length
-      Return cnt > 0
+      Return System.Diagnostics.Process.GetProcessesByName(processName).Length > 0
    End Function
 
    Public Function myClng(ByVal stringValue As String) As Long
@@ -424,7 +415,7 @@ Partial Public Class NOXclass
       For counter = 0 To 9
          ' Control characters 0 to 9, tab included, are stripped before conversion so padded
          ' values still parse.
-         If InStr(stringValue, CStr(Chr(counter))) > 0 Then
+         If InStr(stringValue, Chr(counter)) > 0 Then
             stringValue = Replace(stringValue, Chr(counter), "")
          End If
       Next
