@@ -9,12 +9,11 @@ Partial Public Class NOXclass
     Public Function GetStringFromStruct(ByVal whichStruct As Array, ByVal startOfStruct As Integer, ByVal endOfStruct As Integer, ByVal fieldList As String) As String
         Dim allFields() As FieldInfo
         Dim aField As FieldInfo
-        Dim retvar As String
         Dim addStr As New StringBuilder
         Dim loopA As Integer
         Dim loopF As Integer
-        Dim tmpObj As Object
-        Dim tmp As String
+        Dim fieldValue As Object
+        Dim valueText As String
         ' Upper-casing once here lets the bracket search below match field names regardless of how
         ' the caller spelled the list.
         fieldList = UCase(fieldList)
@@ -43,23 +42,22 @@ Partial Public Class NOXclass
                 ' upper-cased name appears in brackets, so matching ignores case and needs the
                 ' whole name: a field "Nam" looks for "[NAM]", which is not found in "[NAME]".
                 If Len(fieldList) = 0 OrElse InStr(fieldList, "[" & UCase(aField.Name) & "]") > 0 Then
-                    tmpObj = aField.GetValue(whichStruct.GetValue(loopA))
+                    fieldValue = aField.GetValue(whichStruct.GetValue(loopA))
                     ' Fields holding Nothing produce no line at all, so the record's Number line
                     ' is still written but the field is simply absent.
-                    If (Not IsNothing(tmpObj)) Then
+                    If (Not IsNothing(fieldValue)) Then
                         ' The characters lorvitorChr gives for &HA and &HD are removed because each
                         ' field is written as one vbCrLf-terminated line; a value with embedded
                         ' line breaks would otherwise spill onto lines that carry no
                         ' "index:[field]=" prefix.
-                        tmp = Replace(tmpObj.ToString, lorvitorChr(&HA), "")
-                        tmp = Replace(tmp, lorvitorChr(&HD), "")
-                        addStr.Append(CStr(loopA) & ":[" & aField.Name & "]=" & tmp & vbCrLf)
+                        valueText = Replace(fieldValue.ToString, lorvitorChr(&HA), "")
+                        valueText = Replace(valueText, lorvitorChr(&HD), "")
+                        addStr.Append(CStr(loopA) & ":[" & aField.Name & "]=" & valueText & vbCrLf)
                     End If
                 End If
             Next
         Next
-        retvar = addStr.ToString
-        Return retvar
+        Return addStr.ToString
     End Function
     ''' <summary>
     ''' Turns a three-character unit code into its type number, the reverse of
