@@ -88,7 +88,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xTestArea(ByVal areaID As Short, ByVal newState As Byte) As String
         ' testing an area means -> re-activation of all inputs in an area and the status  is moved to 0 (not activated)
-        Return lorvitorChr(39) & Make2(areaID) & lorvitorChr(newState)
+        Return lorvitorChr(PCIF_CMD.TEST_AREA) & Make2(areaID) & lorvitorChr(newState)
     End Function
     Public Function PCIF_xTestArea_Response(ByVal resultString As String, ByRef areaID As Short, ByRef setAreaResponse As Integer, ByRef openInputList As String, ByRef areaList As String) As Byte
         areaID = 0
@@ -113,7 +113,7 @@ Partial Public Class NOXclass
 
 
     Public Function PCIF_xResetDetector(ByVal startAreaID As Short, ByVal endAreaID As Short) As String
-        Return lorvitorChr(41) & Make2(startAreaID) & Make2(endAreaID)
+        Return lorvitorChr(PCIF_CMD.RESET_DETECTOR) & Make2(startAreaID) & Make2(endAreaID)
     End Function
     Public Function PCIF_xResetDetector_Response(ByVal resultString As String, ByRef areaID As Short) As Byte
         areaID = 0
@@ -135,9 +135,9 @@ Partial Public Class NOXclass
         If Not disabled Then
             ' The two branches differ only in the third character (0 for enable, 1 for disable).
             ' The unit string is appended unencoded at the end.
-            Return lorvitorChr(43) & Make2(inputID) & "0" & forceByte & disableAllInputsFromWhichUnitIDnumber
+            Return lorvitorChr(PCIF_CMD.DISABLE_INPUT) & Make2(inputID) & "0" & forceByte & disableAllInputsFromWhichUnitIDnumber
         Else
-            Return lorvitorChr(43) & Make2(inputID) & "1" & forceByte & disableAllInputsFromWhichUnitIDnumber
+            Return lorvitorChr(PCIF_CMD.DISABLE_INPUT) & Make2(inputID) & "1" & forceByte & disableAllInputsFromWhichUnitIDnumber
         End If
     End Function
     Public Function PCIF_xDisableInput_Response(ByVal resultString As String, ByRef inputID As Short, ByRef detailedInfo As Byte) As Byte
@@ -154,7 +154,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xChangeAddress(ByVal unitNo As Short, ByVal newAddress As Integer) As String
-        Return lorvitorChr(45) & Make2(unitNo) & Make3(newAddress)
+        Return lorvitorChr(PCIF_CMD.CHANGE_UNIT_ADDRESS) & Make2(unitNo) & Make3(newAddress)
     End Function
     Public Function PCIF_xChangeAddress_Response(ByVal resultString As String) As Byte
         Dim resultByte As Byte = lorvitorAsc(Mid(resultString, 2, 1))
@@ -162,7 +162,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xSetServiceLevel(ByVal whichServiceLevel As Byte) As String
-        Return lorvitorChr(47) & lorvitorChr(whichServiceLevel)
+        Return lorvitorChr(PCIF_CMD.SET_SERVICE_LEVEL) & lorvitorChr(whichServiceLevel)
     End Function
     Public Function PCIF_xSetServiceLevel_Response(ByVal resultString As String, ByRef newServiceLevel As Byte) As Byte
         newServiceLevel = 0
@@ -174,7 +174,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSetOutputTestsOff() As String
 
-        Return lorvitorChr(51)
+        Return lorvitorChr(PCIF_CMD.SET_OUTPUT_TEST_OFF)
 
     End Function
     Public Function PCIF_xSetOutputTestsOff_Response(ByVal resultString As String) As Byte
@@ -186,7 +186,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xSetOutput(ByVal outputID As Short, ByVal newState As Byte, ByVal doNotTurnOffOutputTest As Byte) As String
-        Return lorvitorChr(53) & Make2(outputID) & lorvitorChr(newState) & lorvitorChr(doNotTurnOffOutputTest)
+        Return lorvitorChr(PCIF_CMD.SET_OUTPUT) & Make2(outputID) & lorvitorChr(newState) & lorvitorChr(doNotTurnOffOutputTest)
     End Function
     Public Function PCIF_xSetOutput_Response(ByVal resultString As String, ByRef outputID As Short) As Byte
         Dim resultByte As Byte = lorvitorAsc(Mid(resultString, 2, 1))
@@ -197,7 +197,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xGetUsers(ByVal startUserID As Integer, ByVal endUserID As Integer, ByVal getInfo As Byte) As String
         ' The two Make2 fields are always zero. The real range goes as decimal text after getInfo,
         ' with start and end joined by ETX.
-        Return lorvitorChr(55) & Make2(0) & Make2(0) & lorvitorChr(getInfo) & startUserID & CHR3 & endUserID
+        Return lorvitorChr(PCIF_CMD.GET_USER) & Make2(0) & Make2(0) & lorvitorChr(getInfo) & startUserID & CHR3 & endUserID
     End Function
 
     Public Function PCIF_xUsers(ByVal resultString As String, ByRef userID As Integer, ByRef getInfo As Byte, ByRef userCode As String, ByRef autoCode As String, ByRef userProfile As Short _
@@ -330,7 +330,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetInputsFromArea(ByVal startAreaID As Short, ByVal endAreaID As Short, ByVal inputType As Byte) As String
-        Return lorvitorChr(60) & Make2(startAreaID) & Make2(endAreaID) & lorvitorChr(inputType)
+        Return lorvitorChr(PCIF_CMD.GET_INPUT_IN_AREA) & Make2(startAreaID) & Make2(endAreaID) & lorvitorChr(inputType)
 
     End Function
     Public Function PCIF_xInputsInArea(ByVal resultString As String, ByRef areaID As Short, ByRef inputID As Short, ByRef state As Byte _
@@ -352,7 +352,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetInputNames(ByVal startInput As Short, ByVal endInput As Short) As String
-        Return lorvitorChr(62) & Make2(startInput) & Make2(endInput)
+        Return lorvitorChr(PCIF_CMD.GET_INPUT_NAME) & Make2(startInput) & Make2(endInput)
     End Function
     Public Function PCIF_xResultInputNames(ByVal resultString As String, ByRef inputID As Short, ByRef inputProfile As Short, ByRef dno As String, ByRef inArea As Short, ByRef name As String _
                                            , ByRef fullName As String, ByRef inputUnitType As String, ByRef inUnit As Short, ByRef inputProfileName As String) As Byte
@@ -408,7 +408,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetAreas(ByVal startArea As Short, ByVal endArea As Short) As String
-        Return lorvitorChr(64) & Make2(startArea) & Make2(endArea)
+        Return lorvitorChr(PCIF_CMD.GET_AREA) & Make2(startArea) & Make2(endArea)
     End Function
     Public Function PCIF_xAreas_Response(ByVal resultString As String, ByRef areaID As Short, ByRef areaState As Byte, ByRef areaName As String, ByRef fullAreaName As String, ByRef allowedAreaStates As String _
                                         , ByRef inputsInArea As String, ByRef slaveAreas As String, ByRef timeProfile As Short, ByRef detResetTime As Short, ByRef areaType As Short _
@@ -476,7 +476,7 @@ Partial Public Class NOXclass
 
 
     Public Function PCIF_xGetAreaStateNames(ByVal startAreaState As Integer, ByVal endAreaState As Integer) As String
-        Return lorvitorChr(66) & Make2(startAreaState) & Make2(endAreaState)
+        Return lorvitorChr(PCIF_CMD.GET_AREA_STATE_NAME) & Make2(startAreaState) & Make2(endAreaState)
 
     End Function
 
@@ -502,7 +502,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetAlarmTypeNames(ByVal startAlarmType As Integer, ByVal endAlarmType As Integer) As String
-        Return lorvitorChr(68) & Make2(startAlarmType) & Make2(endAlarmType)
+        Return lorvitorChr(PCIF_CMD.GET_ALARM_TYPE_NAME) & Make2(startAlarmType) & Make2(endAlarmType)
     End Function
 
     Public Function PCIF_xAlarmTypeNames_Response(ByVal resultString As String, ByRef alarmTypeID As Short, ByRef name As String, ByRef fullName As String) As Byte
@@ -523,13 +523,13 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetAllowedAreaStates(ByVal areaID As Integer) As String
-        Return lorvitorChr(70) & Make2(areaID)
+        Return lorvitorChr(PCIF_CMD.GET_ALLOWED_AREA_STATE) & Make2(areaID)
     End Function
 
     Public Function PCIF_xGetAllowedAreaStatesFull(ByVal areaID As Integer) As String
         ' The trailing Chr(1) is the only difference from the short request and asks for the reply
         ' read by PCIF_xAllowedAreaStatesFull.
-        Return lorvitorChr(70) & Make2(areaID) & Chr(1)
+        Return lorvitorChr(PCIF_CMD.GET_ALLOWED_AREA_STATE) & Make2(areaID) & Chr(1)
     End Function
 
     Public Function PCIF_xAllowedAreaStates(ByVal resultString As String, ByRef areaID As Short, ByRef areaStateList As String, ByRef hasDetectorReset As Byte) As Byte
@@ -573,11 +573,11 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetPSUDatabase(ByVal PSUunitNo As Short, ByVal whichDB As Byte, ByVal pmxDeviceID As String) As String
         ' The device ID is appended unencoded as the last part of the command.
-        Return lorvitorChr(72) & Make2(PSUunitNo) & lorvitorChr(whichDB) & pmxDeviceID
+        Return lorvitorChr(PCIF_CMD.GET_PSU_DATABASE) & Make2(PSUunitNo) & lorvitorChr(whichDB) & pmxDeviceID
     End Function
 
     Public Function PCIF_xSavePSU2File() As String
-        Return lorvitorChr(73)
+        Return lorvitorChr(PCIF_CMD.SAVE_PSU_TO_FILE)
     End Function
     Public Function PCIF_xPCIF_SavePSU2File_done(ByVal resultString As String) As Byte
         Dim resultByte As Byte = lorvitorAsc(Mid(resultString, 2, 1))

@@ -14,7 +14,7 @@ Partial Public Class NOXclass
       Return lorvitorAsc((Mid(resultString, 2, 1)))
     End Function
     Public Function PCIF_xGetAutoCRDcodes(ByVal unitNo As Short) As String
-      Return lorvitorChr(194) & Make2(unitNo)
+      Return lorvitorChr(PCIF_CMD.GET_AUTO_CRD_CODE) & Make2(unitNo)
     End Function
     Public Function PCIF_xAutoCRDcode(ByVal resultString As String, ByRef unitNo As Short, ByRef cardCode As String, ByRef rawCode As String, ByRef siteCode As Integer) As Byte
     Dim i As Integer
@@ -46,7 +46,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetBusInfo (byval busNo as Byte) As String
-    Return lorvitorChr(198) & lorvitorChr(busNo)
+    Return lorvitorChr(PCIF_CMD.GET_BUS_INFO) & lorvitorChr(busNo)
     End Function
     Public Function PCIF_xBusInfo (ByVal resultString as String, ByRef busNo as Byte, ByRef unitAddress as String, ByRef unitType as String, ByRef unitVersion as Short, ByRef configOk as Byte, ByRef unitNumber as Short) As Byte
       busNo = 0
@@ -74,7 +74,7 @@ Partial Public Class NOXclass
 
       ' Numeric arguments are appended as decimal text, each field separated by Chr(3). A formula
       ' containing Chr(3) would shift every later field.
-      PCIF_xGetFormulaOperatorStates = lorvitorChr(200) & Chr(255) & Chr(3) & unitNo & Chr(3) & outputNumberOfRe4 & Chr(3) & formula & Chr(3) & mmIno & Chr(3) & _
+      PCIF_xGetFormulaOperatorStates = lorvitorChr(PCIF_CMD.GET_FORMULA_OPERATOR_STATE) & Chr(255) & Chr(3) & unitNo & Chr(3) & outputNumberOfRe4 & Chr(3) & formula & Chr(3) & mmIno & Chr(3) & _
                                        oPno & Chr(3) & areaSlaveSet & Chr(3) & emailTriggerNumber & Chr(3) & cmOledNo
 
     End Function
@@ -94,11 +94,11 @@ Partial Public Class NOXclass
     Public Function PCIF_xChangeConfig_OutputOnFormula(ByVal unitNo As Short, ByVal outputNumberOfRe4 As Byte, ByVal newFormula As String) As String
     ' Subtype 1 selects the on formula. The unit takes two characters and the output one, and the
     ' formula runs to the end of the string with no terminator.
-    PCIF_xChangeConfig_OutputOnFormula = lorvitorChr(202) & lorvitorChr(1) & Make2(unitNo) & lorvitorChr(outputNumberOfRe4) & newFormula
+    PCIF_xChangeConfig_OutputOnFormula = lorvitorChr(PCIF_CMD.CHANGE_CONFIG) & lorvitorChr(1) & Make2(unitNo) & lorvitorChr(outputNumberOfRe4) & newFormula
     End Function
     Public Function PCIF_xChangeConfig_OutputBlinkFormula(ByVal unitNo As Short, ByVal outputNumberOfRe4 As Byte, ByVal newFormula As String) As String
     ' Subtype 2 selects the blink formula; the layout otherwise matches the on-formula command.
-    PCIF_xChangeConfig_OutputBlinkFormula = lorvitorChr(202) & lorvitorChr(2) & Make2(unitNo) & lorvitorChr(outputNumberOfRe4) & newFormula
+    PCIF_xChangeConfig_OutputBlinkFormula = lorvitorChr(PCIF_CMD.CHANGE_CONFIG) & lorvitorChr(2) & Make2(unitNo) & lorvitorChr(outputNumberOfRe4) & newFormula
     End Function
     Public Function PCIF_xChangeConfig_Response(ByVal resultString As String, ByRef type As Byte) As Byte
     type = 0
@@ -111,19 +111,19 @@ Partial Public Class NOXclass
     Public Function PCIF_xChangeConfigRecord(ByVal filename As String, ByVal recordNumber As Integer, ByVal xmlData As String) As String
     ' The record number is decimal text between Chr(3) separators, so the filename must not
     ' contain Chr(3).
-    PCIF_xChangeConfigRecord = lorvitorChr(208) & filename & Chr(3) & recordNumber & Chr(3) & xmlData
+    PCIF_xChangeConfigRecord = lorvitorChr(PCIF_CMD.CHANGE_CONFIG_RECORD) & filename & Chr(3) & recordNumber & Chr(3) & xmlData
     End Function
     Public Function PCIF_xChangeConfigRecord_Response(ByVal resultString As String) As Byte
       PCIF_xChangeConfigRecord_Response = lorvitorAsc((Mid(resultString, 2, 1)))
     End Function
     Public Function PCIF_xReInitUnit(ByVal unitNo As Short) As String
-      PCIF_xReInitUnit = lorvitorChr(210) & Make2(unitNo)
+      PCIF_xReInitUnit = lorvitorChr(PCIF_CMD.RE_INIT_UNIT) & Make2(unitNo)
     End Function
     Public Function PCIF_xReInitUnit_Response(ByVal resultString As String) As Byte
       PCIF_xReInitUnit_Response = lorvitorAsc((Mid(resultString, 2, 1)))
     End Function
     Public Function PCIF_xGetPSUstatus(ByVal unitNo As Short) As String
-      PCIF_xGetPSUstatus = lorvitorChr(213) & Make2(unitNo)
+      PCIF_xGetPSUstatus = lorvitorChr(PCIF_CMD.GET_PSU_STATUS) & Make2(unitNo)
     End Function
     Public Function PCIF_xPSUstatus(ByVal resultString As String, ByRef unitNo As Short, ByRef akkuSpannung As String, ByRef psUstrom As String, ByRef psUtemp As String, ByRef psUac As String, ByRef psUstrom2 As String, ByRef psUstrom3 As String) As Byte
     Dim workingString As String
@@ -177,11 +177,11 @@ Partial Public Class NOXclass
     Public Function PCIF_xSetTPAactive(ByVal unitNo As Short, ByVal userID As Integer) As String
       ' Make2(0) fills the two characters between unit and user. userID follows as decimal text
       ' with no separator, so it has to stay last.
-      PCIF_xSetTPAactive = lorvitorChr(216) & Make2(unitNo) & Make2(0) & userID
+      PCIF_xSetTPAactive = lorvitorChr(PCIF_CMD.SET_TPA_ACTIVE) & Make2(unitNo) & Make2(0) & userID
 
     End Function
     Public Function PCIF_xGetPS5Bstatus(ByVal unitNo As Short) As String
-      PCIF_xGetPS5Bstatus = lorvitorChr(217) & Make2(unitNo)
+      PCIF_xGetPS5Bstatus = lorvitorChr(PCIF_CMD.GET_PS5B_STATUS) & Make2(unitNo)
     End Function
     Public Function PCIF_xPS5Bstatus(ByVal resultString As String, ByRef unitNo As Short, ByRef akkuSpannung As String, ByRef akkuEndLadeSpannung As String, ByRef ps5Temp As String, _
                                     ByRef ps5Strom1mA As String, ByRef psUstrom2mA As String, ByRef psUstrom3mA As String, ByRef gesamtStromMa As String, ByRef akkuStrom As String, ByRef akkuTemperatur As String, ByRef sensor1 As String, _
@@ -257,7 +257,7 @@ Partial Public Class NOXclass
 
     End Function
     Public Function PCIF_xGetSensorValue(ByVal unitNo As Short) As String
-      PCIF_xGetSensorValue = lorvitorChr(219) & Make2(unitNo)
+      PCIF_xGetSensorValue = lorvitorChr(PCIF_CMD.GET_SENSOR_VALUE) & Make2(unitNo)
     End Function
     Public Function PCIF_xSensorValue(ByVal resultString As String, ByRef unitNo As Short, ByRef sensorValue1 As Byte, ByRef sensorValue2 As Byte, ByRef sensorStrom As Byte) As Byte
 
@@ -322,7 +322,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xIphoneDeviceID(ByVal addDelete As Byte, ByVal deviceID As String, ByVal deviceName As String, ByVal appName As String) As String
     '//Starts a new PCIF_ Command
 
-      PCIF_xIphoneDeviceID = lorvitorChr(222) & Chr(addDelete) & Chr(3) & deviceID & Chr(3) & deviceName & Chr(3) & appName
+      PCIF_xIphoneDeviceID = lorvitorChr(PCIF_CMD.IPHONE_DEVICE_ID) & Chr(addDelete) & Chr(3) & deviceID & Chr(3) & deviceName & Chr(3) & appName
     End Function
 
     '****************************************************************************
@@ -330,7 +330,7 @@ Partial Public Class NOXclass
     '****************************************************************************
 
     Public Function PCIF_xGetNX1status(ByVal unitNo As Short) As String
-      PCIF_xGetNX1status = lorvitorChr(223) & Make2(unitNo)
+      PCIF_xGetNX1status = lorvitorChr(PCIF_CMD.GET_NX1_STATUS) & Make2(unitNo)
     End Function
     Public Function PCIF_xNX1status(ByVal resultString As String, ByRef unitNo As Short, ByRef akkuVoltage As String, ByRef akkuCurrentI As String, ByRef totalCurrentI As String, ByRef busVoltage As String, ByRef sensorValue As String, _
                                     ByRef saboState As Boolean, ByRef extSaboState As Boolean, ByRef aCfail As Boolean, ByRef akkuExists As Boolean, ByRef akkuOverload As Boolean, ByRef state5V As Boolean, ByRef currentHigh As Boolean, _
@@ -371,11 +371,11 @@ Partial Public Class NOXclass
 
     End Function
     Public Function PCIF_xGetDebugOptions(ByVal configOnly As Boolean) As String
-      PCIF_xGetDebugOptions = lorvitorChr(226) & CChar(IIf(configOnly, "1"c, "0"c))
+      PCIF_xGetDebugOptions = lorvitorChr(PCIF_CMD.GET_DEBUG_OPTION) & CChar(IIf(configOnly, "1"c, "0"c))
         'Return cmd with configonly flag set if needed
     End Function
     Public Function PCIF_xSetDebugOptions(ByVal options As String) As String
-      PCIF_xSetDebugOptions = lorvitorChr(228) & options
+      PCIF_xSetDebugOptions = lorvitorChr(PCIF_CMD.SET_DEBUG_OPTION) & options
     End Function
     Public Function PCIF_xGetDebugOptionsResponse(ByVal receivedString As String, ByRef options As String) As Byte
       ' Options start at character 3, after the response code, and are taken even when the
@@ -407,7 +407,7 @@ Partial Public Class NOXclass
   Public Function PCIF_xLSNCmd(ByVal gatewayAddress As Integer, ByVal cmd As Byte, ByVal para As String) As String
     ' A three-character gateway address is followed by one command character, and para runs to the
     ' end of the string.
-    PCIF_xLSNCmd = lorvitorChr(230) & Make3(gatewayAddress) & Chr(cmd) & para
+    PCIF_xLSNCmd = lorvitorChr(PCIF_CMD.LSN_CMD) & Make3(gatewayAddress) & Chr(cmd) & para
   End Function
 
   'parse LSN response
@@ -429,7 +429,7 @@ Partial Public Class NOXclass
   Public Function PCIF_xPMXCmd(ByVal accessPointID As Byte, ByVal cmd As PMX_CMD, ByVal data As String) As String
     ' accessPointID and the enum cmd are appended as decimal text, not as single characters,
     ' because & turns the numbers into strings.
-    PCIF_xPMXCmd = lorvitorChr(232) & accessPointID & Chr(2) & cmd & Chr(2) & data
+    PCIF_xPMXCmd = lorvitorChr(PCIF_CMD.PMX_CMD) & accessPointID & Chr(2) & cmd & Chr(2) & data
   End Function
 
   Public Function PCIF_xPMXResponse(ByVal receivedString As String, ByRef accessPointID As Byte, ByRef cmd As PMX_CMD, ByRef para As String) As Byte
@@ -463,7 +463,7 @@ Partial Public Class NOXclass
 
   Public Function PCIF_xCustomCommandRequest(ByVal customCommandData As String) As String
     ' The custom data follows the command character unchanged.
-    PCIF_xCustomCommandRequest = lorvitorChr(254) & customCommandData
+    PCIF_xCustomCommandRequest = lorvitorChr(PCIF_CMD.CUSTOM_COMMAND_REQUEST) & customCommandData
   End Function
 
 

@@ -12,7 +12,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xSaveLogs2File(ByVal saveAll As Byte, ByVal endCMUandRedudantSwitchToBackup As Byte) As String
         ' The two flags are Bytes joined with &, so each goes out as decimal text ("1" rather than
         ' a single encoded character), with Chr(3) between them.
-        PCIF_xSaveLogs2File = lorvitorChr(75) & saveAll & Chr(3) & endCMUandRedudantSwitchToBackup
+        PCIF_xSaveLogs2File = lorvitorChr(PCIF_CMD.SAVE_LOG_TO_FILE) & saveAll & Chr(3) & endCMUandRedudantSwitchToBackup
     End Function
 
     Public Function PCIF_xPCIF_SaveLogs2File_done(ByVal resultString As String, ByRef endCMUpos As Integer) As Byte
@@ -38,13 +38,13 @@ Partial Public Class NOXclass
     Public Function PCIF_xReInitCPA(ByVal whichUnit As Short, ByVal doResetErrorCounters As Short) As String
         ' Both values go out as two-character fields with no separator, so their order alone fixes
         ' their meaning.
-        PCIF_xReInitCPA = lorvitorChr(77) & Make2(whichUnit) & Make2(doResetErrorCounters)
+        PCIF_xReInitCPA = lorvitorChr(PCIF_CMD.RE_INIT_CPA) & Make2(whichUnit) & Make2(doResetErrorCounters)
     End Function
 #End Region
 
 #Region "Get SVH version -> ServiceLevel"
     Public Function PCIF_xGetServiceLevel() As String
-        PCIF_xGetServiceLevel = lorvitorChr(79)
+        PCIF_xGetServiceLevel = lorvitorChr(PCIF_CMD.GET_SERVICE_LEVEL)
     End Function
 
     Public Function PCIF_xServiceLevel(ByVal resultString As String, ByRef serviceLevel As Byte) As Byte
@@ -64,7 +64,7 @@ Partial Public Class NOXclass
 
 #Region "Change and get output names"
     Public Function PCIF_xGetOutputNames(ByVal startOutput As Short, ByVal endOutput As Short) As String
-        PCIF_xGetOutputNames = lorvitorChr(81) & Make2(startOutput) & Make2(endOutput)
+        PCIF_xGetOutputNames = lorvitorChr(PCIF_CMD.GET_OUTPUT_NAME) & Make2(startOutput) & Make2(endOutput)
     End Function
 
     Public Function PCIF_xResultOutputNames(ByVal resultString As String, ByRef outputNumber As Short, ByRef name As String, ByRef outputID As String) As Byte
@@ -95,7 +95,7 @@ Partial Public Class NOXclass
                                         ByVal language As Byte, ByVal newText As String, ByVal inputIDnumbersToChange As String, ByVal fullName As String) As String
         ' whichName and language are single characters and whichID takes two. The three texts are
         ' split only by Chr(3), so none of them may contain a Chr(3).
-        PCIF_xChangeName = lorvitorChr(83) & lorvitorChr(whichName) & Make2(whichID) & lorvitorChr(language) &
+        PCIF_xChangeName = lorvitorChr(PCIF_CMD.CHANGE_NAME) & lorvitorChr(whichName) & Make2(whichID) & lorvitorChr(language) &
                                      newText & Chr(3) & inputIDnumbersToChange & Chr(3) & fullName
     End Function
 
@@ -149,7 +149,7 @@ Partial Public Class NOXclass
         ' as decimal text rather than through Make2. The reply read by PCIF_xUserProfile carries
         ' two extra fields (userPlusAreasWithGroups and userPlusAreas), so its field indexes do
         ' not follow the order used here.
-        PCIF_xChangeUserProfile = lorvitorChr(85) & Chr(3) & userProfileID & Chr(3) & name & _
+        PCIF_xChangeUserProfile = lorvitorChr(PCIF_CMD.CHANGE_USER_PROFILE) & Chr(3) & userProfileID & Chr(3) & name & _
                Chr(3) & alwaysAccess & Chr(3) & timeProfileID & Chr(3) & areaOps & Chr(3) & ackAlarms & Chr(3) & _
                disableInpProfs & Chr(3) & commands & Chr(3) & userCreate & Chr(3) & mmIlist & Chr(3) & onlyService & Chr(3) & _
                disarmAreasInBlocking & Chr(3) & areaGroups & Chr(3) & ackAlarmAreas & Chr(3) & allowedAddAreas & Chr(3) & _
@@ -183,7 +183,7 @@ Partial Public Class NOXclass
         '-> userProfileID	        the userProfile to delete
         'return:
         'PCIF_mxDeleteUserProfile = cmd
-        PCIF_mxDeleteUserProfile = lorvitorChr(87) & Make2(userProfileID)
+        PCIF_mxDeleteUserProfile = lorvitorChr(PCIF_CMD.DELETE_USER_PROFILE) & Make2(userProfileID)
     End Function
 
     Public Function PCIF_xDeleteUserProfile_Response(ByVal resultString As String, ByRef userProfileID As Short) As Byte
@@ -206,7 +206,7 @@ Partial Public Class NOXclass
         'return:
         '   1=cmd 2=startUserProfile 2=endUserProfile
 
-        PCIF_xGetUserProfiles = lorvitorChr(89) & Make2(startUserProfile) & Make2(endUserProfile)
+        PCIF_xGetUserProfiles = lorvitorChr(PCIF_CMD.GET_USER_PROFILE) & Make2(startUserProfile) & Make2(endUserProfile)
     End Function
 
 
@@ -323,7 +323,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xGetUnitInfo(ByVal unitAddress As String, ByVal fromUnitID As Integer, ByVal toUnitID As Integer) As String
         ' The address is sent unchanged and the two IDs as decimal text, with a Chr(3) before each
         ' ID.
-        PCIF_xGetUnitInfo = lorvitorChr(91) & unitAddress & Chr(3) & fromUnitID & Chr(3) & toUnitID
+        PCIF_xGetUnitInfo = lorvitorChr(PCIF_CMD.GET_UNIT_INFO) & unitAddress & Chr(3) & fromUnitID & Chr(3) & toUnitID
     End Function
 
     Public Function PCIF_xUnitInfoResponse(ByVal resultString As String, ByRef unitAddress As String, ByRef unitType As String, _
@@ -381,7 +381,7 @@ Partial Public Class NOXclass
         'return:
         '   1=cmd
 
-        PCIF_xGetWarnings = lorvitorChr(93)
+        PCIF_xGetWarnings = lorvitorChr(PCIF_CMD.GET_WARNING)
     End Function
 
     Public Function PCIF_xWarning(ByVal resultString As String, ByRef warningID As Short, _
@@ -421,7 +421,7 @@ Partial Public Class NOXclass
         'areaID         Area to change
         'return:
         '   1=cmd 2=inputID 2=areaID
-        PCIF_xChangeInputInArea = lorvitorChr(95) & Make2(inputID) & Make2(areaID) & dnumber
+        PCIF_xChangeInputInArea = lorvitorChr(PCIF_CMD.CHANGE_INPUT_IN_AREA) & Make2(inputID) & Make2(areaID) & dnumber
     End Function
 
     Public Function PCIF_xChangeInputInAreaResponse(ByVal resultString As String, ByRef inputID As Short, ByRef areaID As Short) As Byte
@@ -440,7 +440,7 @@ Partial Public Class NOXclass
 #End Region
 
     Public Function PCIF_xGetSensorValues(ByVal fromUnitID As Short, ByVal toUnitID As Short) As String
-        PCIF_xGetSensorValues = lorvitorChr(97) & Make2(fromUnitID) & Make2(toUnitID)
+        PCIF_xGetSensorValues = lorvitorChr(PCIF_CMD.GET_THS_VALUE) & Make2(fromUnitID) & Make2(toUnitID)
     End Function
 
     Public Function PCIF_xSensorValues(ByVal resultString As String,
@@ -523,7 +523,7 @@ Partial Public Class NOXclass
 
 #Region "Get and Set file on local PC"
     Public Function PCIF_xGetFile(ByVal filename As String) As String
-        PCIF_xGetFile = lorvitorChr(99) & filename
+        PCIF_xGetFile = lorvitorChr(PCIF_CMD.GET_FILE) & filename
     End Function
 
     Public Function PCIF_xFile(ByVal resultString As String, ByRef fileName As String, ByRef file As String) As Byte
@@ -547,7 +547,7 @@ Partial Public Class NOXclass
 #End Region
 
     Function PCIF_xGetTime() As String
-        PCIF_xGetTime = lorvitorChr(101)
+        PCIF_xGetTime = lorvitorChr(PCIF_CMD.GET_TIME)
     End Function
 
     Public Function PCIF_xCurrentTime(ByVal resultString As String, ByRef currentTime As Integer) As Byte
@@ -565,7 +565,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xSetVirtualTPAinput(ByVal TPAunitNo As Short, ByVal virtualTPAinputNo As Short, ByVal impulseLen As Short) As String
         ' These are three fixed two-character fields with no separators, so their order fixes
         ' their meaning.
-        PCIF_xSetVirtualTPAinput = lorvitorChr(103) & _
+        PCIF_xSetVirtualTPAinput = lorvitorChr(PCIF_CMD.SET_VIRTUAL_TPA_INPUT) & _
             Make2(TPAunitNo) & _
             Make2(virtualTPAinputNo) & _
             Make2(impulseLen)
@@ -580,7 +580,7 @@ Partial Public Class NOXclass
 
 #Region "Change input profile names"
     Public Function PCIF_xGetInputProfileNames(ByVal startInputProfile As Integer, ByVal endInputProfile As Integer) As String
-        Dim result$ = lorvitorChr(106) & Make2(startInputProfile) & Make2(endInputProfile)
+        Dim result$ = lorvitorChr(PCIF_CMD.GET_INPUT_PROFILE_NAME) & Make2(startInputProfile) & Make2(endInputProfile)
         PCIF_xGetInputProfileNames = result$
     End Function
 
@@ -615,7 +615,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xSimulateInputStateChange(ByVal inputID As Short, ByVal newState As Byte, ByVal simTemperature As Integer, ByVal simHumidity As Integer, ByVal simAn1Value As Integer) As String
         ' The fixed part is inputID in two characters and newState in one. The three simulated
         ' values follow as decimal text, each after a Chr(3).
-        PCIF_xSimulateInputStateChange = lorvitorChr(108) & Make2(inputID) & lorvitorChr(newState) & Chr(3) & simTemperature & Chr(3) & simHumidity & Chr(3) & simAn1Value
+        PCIF_xSimulateInputStateChange = lorvitorChr(PCIF_CMD.SIMULATE_INPUT_STATE_CHANGE) & Make2(inputID) & lorvitorChr(newState) & Chr(3) & simTemperature & Chr(3) & simHumidity & Chr(3) & simAn1Value
     End Function
 
     Public Function PCIF_xSimulateInputStateChange_Response(ByVal resultString As String, ByRef moreResult As Byte, ByRef inputID As Short) As Byte
@@ -635,7 +635,7 @@ Partial Public Class NOXclass
 #Region "Get CPA units"
 
     Public Function PCIF_xGetCRDunitList() As String
-        PCIF_xGetCRDunitList = lorvitorChr(110)
+        PCIF_xGetCRDunitList = lorvitorChr(PCIF_CMD.GET_CRD_UNIT_LIST)
     End Function
 
     Public Function PCIF_xGetCRDunitList_Response(ByVal resultString As String, ByRef unitList As String) As Byte
@@ -656,7 +656,7 @@ Partial Public Class NOXclass
 #Region "Get special day list"
 
     Public Function PCIF_xGetSpecialDayList() As String
-        PCIF_xGetSpecialDayList = lorvitorChr(112)
+        PCIF_xGetSpecialDayList = lorvitorChr(PCIF_CMD.GET_SPECIAL_DAY_LIST)
     End Function
 
     Public Function PCIF_xGetSpecialDayList_Response(ByVal resultString As String, ByRef specialDayList As String) As Byte
@@ -677,7 +677,7 @@ Partial Public Class NOXclass
 #Region "Get TimeProfile list"
 
     Public Function PCIF_xGetTimeprofileList() As String
-        PCIF_xGetTimeprofileList = lorvitorChr(114)
+        PCIF_xGetTimeprofileList = lorvitorChr(PCIF_CMD.GET_TIME_PROFILE_LIST)
     End Function
 
     Public Function PCIF_xGetTimeprofileList_Response(ByVal resultString As String, ByRef timeprofileList As String) As Byte
@@ -698,7 +698,7 @@ Partial Public Class NOXclass
 #Region "Get Timeprofile details list"
 
     Public Function PCIF_xGetTimeprofileAccessTimeList(ByVal timeprofileID As Short) As String
-        PCIF_xGetTimeprofileAccessTimeList = lorvitorChr(116) & Make2(timeprofileID)
+        PCIF_xGetTimeprofileAccessTimeList = lorvitorChr(PCIF_CMD.GET_TIME_PROFILE_ACCESS_TIME_LIST) & Make2(timeprofileID)
     End Function
 
     Public Function PCIF_xGetTimeprofileAccessTimeList_Response(ByVal resultString As String, ByRef accessTimeList As String, ByRef specialDayList As String) As Byte
@@ -733,7 +733,7 @@ Partial Public Class NOXclass
         add = 0
         ' The flag byte is always 0 here. After the command code come the ID in two characters,
         ' the flag, the weekday, then start and end time in two characters each.
-        PCIF_xAddAccessTimeToTimeprofile = lorvitorChr(118) & Make2(timeprofileID) & lorvitorChr(add) & lorvitorChr(weekday) & Make2(startTime) & Make2(endTime)
+        PCIF_xAddAccessTimeToTimeprofile = lorvitorChr(PCIF_CMD.CHANGE_ACCESS_TIME_IN_TIME_PROFILE) & Make2(timeprofileID) & lorvitorChr(add) & lorvitorChr(weekday) & Make2(startTime) & Make2(endTime)
     End Function
 #End Region
 

@@ -20,7 +20,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xChangeAccessTimeInTimeprofile(ByVal timeprofileID As Short, ByVal whichAccessTime As Byte, ByVal weekday As Byte, ByVal startTime As Short, ByVal endTime As Short) As String
         ' Layout: command 118, a two-character profile ID, one character each for access-time slot
         ' and weekday, then two-character start and end times.
-        Return lorvitorChr(118) & Make2(timeprofileID) & lorvitorChr(whichAccessTime) & lorvitorChr(weekday) & Make2(startTime) & Make2(endTime)
+        Return lorvitorChr(PCIF_CMD.CHANGE_ACCESS_TIME_IN_TIME_PROFILE) & Make2(timeprofileID) & lorvitorChr(whichAccessTime) & lorvitorChr(weekday) & Make2(startTime) & Make2(endTime)
     End Function
 
     Public Function PCIF_xChangeAccessTimeInTimeprofile_Response(ByVal resultString As String, ByRef timeProfileID As Short) As Byte
@@ -37,7 +37,7 @@ Partial Public Class NOXclass
         ' Deletion reuses command 118 with start and end times of zero. The wire order is still
         ' whichAccessTime then weekday, the same as the change command, even though the parameters
         ' are listed the other way round.
-        Return lorvitorChr(118) & Make2(timeprofileID) & lorvitorChr(whichAccessTime) & lorvitorChr(weekday) & Make2(0) & Make2(0)
+        Return lorvitorChr(PCIF_CMD.CHANGE_ACCESS_TIME_IN_TIME_PROFILE) & Make2(timeprofileID) & lorvitorChr(whichAccessTime) & lorvitorChr(weekday) & Make2(0) & Make2(0)
     End Function
 
     Public Function PCIF_xDeleteAccessTimeFromTimeprofile_Response(ByVal resultString As String, ByRef timeProfileID As Short) As Byte
@@ -53,7 +53,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xDeleteSpecialday(ByVal specialdayID As Short) As String
         ' Add, change and delete of a special day all use command 120. Delete sends zero year and
         ' days and no tab-separated text. Add sends ID 0.
-        Return lorvitorChr(120) & Make2(specialdayID) & Make2(0) & Make2(0) & Make2(0) & Make2(0)
+        Return lorvitorChr(PCIF_CMD.CHANGE_SPECIAL_DAY) & Make2(specialdayID) & Make2(0) & Make2(0) & Make2(0) & Make2(0)
     End Function
 
     Public Function PCIF_xDeleteSpecialday_Response(ByVal resultString As String, ByRef specialdayID As Short) As Byte
@@ -69,7 +69,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xChangeSpecialday(ByVal specialdayID As Short, ByVal year As Short, ByVal dayStart As Short, ByVal dayEnd As Short, ByVal accessTimes As String, ByVal name As String) As String
         ' Access times and name are separated by a tab. The get-special-day reply splits on the
         ' same character.
-        Return lorvitorChr(120) & Make2(specialdayID) & Make2(year) & Make2(dayStart) & Make2(dayEnd) & accessTimes & vbTab & name
+        Return lorvitorChr(PCIF_CMD.CHANGE_SPECIAL_DAY) & Make2(specialdayID) & Make2(year) & Make2(dayStart) & Make2(dayEnd) & accessTimes & vbTab & name
     End Function
 
     Public Function PCIF_xChangeSpecialday_Response(ByVal resultString As String, ByRef specialdayID As Short) As Byte
@@ -84,7 +84,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xAddSpecialday(ByVal year As Short, ByVal dayStart As Short, ByVal dayEnd As Short, ByVal accessTimes As String, ByVal name As String) As String
         ' ID 0 is what separates this add request from a change request on the same command 120.
-        Return lorvitorChr(120) & Make2(0) & Make2(year) & Make2(dayStart) & Make2(dayEnd) & accessTimes & vbTab & name
+        Return lorvitorChr(PCIF_CMD.CHANGE_SPECIAL_DAY) & Make2(0) & Make2(year) & Make2(dayStart) & Make2(dayEnd) & accessTimes & vbTab & name
     End Function
 
     Public Function PCIF_xAddSpecialday_Response(ByVal resultString As String, ByRef specialdayID As Short) As Byte
@@ -100,7 +100,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xAddSpecialdayToTimeprofile(ByVal specialDayID As Short, ByVal timeProfile As Short) As String
         ' Add and remove of a special day to a profile share this layout and differ only by
         ' command code, 122 versus 124.
-        Return lorvitorChr(122) & Make2(specialDayID) & Make2(timeProfile)
+        Return lorvitorChr(PCIF_CMD.ADD_SPECIAL_DAY_TO_TIME_PROFILE) & Make2(specialDayID) & Make2(timeProfile)
     End Function
 
     Public Function PCIF_xAddSpecialdayToTimeprofile_Response(ByVal resultString As String, ByRef specialdayID As Short, ByRef timeprofileID As Short) As Byte
@@ -118,7 +118,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xDeleteSpecialdayFromTimeprofile(ByVal specialDayID As Short, ByVal timeProfile As Short) As String
-        Return lorvitorChr(124) & Make2(specialDayID) & Make2(timeProfile)
+        Return lorvitorChr(PCIF_CMD.DELETE_SPECIAL_DAY_FROM_TIME_PROFILE) & Make2(specialDayID) & Make2(timeProfile)
     End Function
 
     Public Function PCIF_xDeleteSpecialdayFromTimeprofile_Response(ByVal resultString As String, ByRef specialdayID As Short, ByRef timeprofileID As Short) As Byte
@@ -134,7 +134,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetSpecialday(ByVal specialdayID As Short) As String
-        Return lorvitorChr(126) & Make2(specialdayID)
+        Return lorvitorChr(PCIF_CMD.GET_SPECIAL_DAY) & Make2(specialdayID)
     End Function
 
     Public Function PCIF_xGetSpecialday_Response(ByVal resultString As String, ByRef specialdayID As Short, ByRef year As Short, ByRef dayStart As Short, ByRef dayEnd As Short, ByRef accessTimes As String, ByRef name As String) As Byte
@@ -170,7 +170,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xGetStructVar(ByVal whichStructure As String, ByVal whichVar As String, ByVal number As Integer) As String
         ' No separator follows the command code here, unlike the commands that start with Chr(3).
         ' Number is appended as decimal text.
-        Return lorvitorChr(128) & whichStructure & Chr(3) & whichVar & Chr(3) & number
+        Return lorvitorChr(PCIF_CMD.GET_STRUCT_VAR) & whichStructure & Chr(3) & whichVar & Chr(3) & number
     End Function
 
     Public Function PCIF_xGetStructVar_Response(ByVal resultString As String, ByRef whichStructure As String, ByRef whichVar As String, ByRef number As Integer, ByRef varValue As String) As Byte
@@ -198,7 +198,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSetStructVar(ByVal whichStructure As String, ByVal whichVar As String, ByVal number As Integer, ByVal newValue As String, ByVal saveToXML As Byte) As String
         ' saveToXML is appended as decimal digits, not as a character code.
-        Return lorvitorChr(130) & whichStructure & Chr(3) & whichVar & Chr(3) & number & Chr(3) & newValue & Chr(3) & saveToXML
+        Return lorvitorChr(PCIF_CMD.SET_STRUCT_VAR) & whichStructure & Chr(3) & whichVar & Chr(3) & number & Chr(3) & newValue & Chr(3) & saveToXML
     End Function
 
     Public Function PCIF_xSetStructVar_Response(ByVal resultString As String, ByRef whichStructure As String, ByRef whichVar As String, ByRef number As Integer, ByRef varValue As String) As Byte
@@ -224,7 +224,7 @@ Partial Public Class NOXclass
         ' A Chr(3) follows the command code directly, so the profile ID is the first delimited
         ' field. Numeric IDs go as decimal text, unlike the two-character form used by the delete
         ' command.
-        Return lorvitorChr(132) & Chr(3) & timeProfileID & Chr(3) & name & Chr(3) & specialdaysList & Chr(3) & accessTimesSunday & Chr(3) & accessTimesMonday & Chr(3) & accessTimesTuesday & Chr(3) & accessTimesWednesday & Chr(3) & accessTimesThursday & Chr(3) & accessTimesFriday & Chr(3) & accessTimesSaturday & Chr(3) & changelistBegin & Chr(3) & changelistEnd
+        Return lorvitorChr(PCIF_CMD.CHANGE_TIME_PROFILE) & Chr(3) & timeProfileID & Chr(3) & name & Chr(3) & specialdaysList & Chr(3) & accessTimesSunday & Chr(3) & accessTimesMonday & Chr(3) & accessTimesTuesday & Chr(3) & accessTimesWednesday & Chr(3) & accessTimesThursday & Chr(3) & accessTimesFriday & Chr(3) & accessTimesSaturday & Chr(3) & changelistBegin & Chr(3) & changelistEnd
     End Function
 
     Public Function PCIF_xChange_TimeProfile_Response(ByVal resultString As String, ByRef timeProfileID As Short, ByRef details As Short) As Byte
@@ -237,7 +237,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_mxDeleteTimeProfile(ByVal timeprofileID As Short) As String
-        Return lorvitorChr(134) & Make2(timeprofileID)
+        Return lorvitorChr(PCIF_CMD.DELETE_TIME_PROFILE) & Make2(timeprofileID)
     End Function
 
     Public Function PCIF_xDeleteTimeProfile_Response(ByVal resultString As String, ByRef timeprofileID As Short) As Byte
@@ -252,7 +252,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetCounters(ByVal fromCounterID As Short, ByVal toCounterID As Short) As String
         ' Requests a range of counter IDs as two two-character values.
-        Return lorvitorChr(136) & Make2(fromCounterID) & Make2(toCounterID)
+        Return lorvitorChr(PCIF_CMD.GET_COUNTER) & Make2(fromCounterID) & Make2(toCounterID)
     End Function
 
     Public Function PCIF_xCounterStatus(ByVal resultString As String, ByRef counterID As Short, ByRef counterName As String, ByRef currentValue As Integer, ByRef loginUserList As String) As Byte
@@ -275,7 +275,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xSetCounter(ByVal counterID As Short, ByVal addUserToCounter As String, ByVal removeUserFromCounter As String) As String
         ' Leading Chr(3), then the counter ID as decimal text and the user lists to add and
         ' remove.
-        Return lorvitorChr(138) & Chr(3) & counterID & Chr(3) & addUserToCounter & Chr(3) & removeUserFromCounter
+        Return lorvitorChr(PCIF_CMD.SET_COUNTER) & Chr(3) & counterID & Chr(3) & addUserToCounter & Chr(3) & removeUserFromCounter
     End Function
 
     Public Function PCIF_xSetCounter_Response(ByVal resultString As String) As Byte
@@ -287,7 +287,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xWriteFile(ByVal fileName As String, ByVal options As Byte, ByVal fileBytes As String) As String
         ' The file name goes in a fixed 80-character field padded with spaces. Space throws on a
         ' negative count, so names longer than 80 characters fail here.
-        Return lorvitorChr(142) & fileName & Space(80 - Len(fileName)) & options & fileBytes
+        Return lorvitorChr(PCIF_CMD.WRITE_FILE) & fileName & Space(80 - Len(fileName)) & options & fileBytes
     End Function
 
     Public Function PCIF_xWriteFile_Response(ByVal resultString As String, ByRef fileName As String, ByRef options As Byte, ByRef writtenBytes As Integer) As Byte
@@ -309,7 +309,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xGetLogCount(ByVal whichLog As Byte, ByVal startDateTime As Integer, ByVal endDateTime As Integer, ByVal filterText As String) As String
         ' The log selector is one character and the start and end times are four characters each.
         ' Only the filter text follows a Chr(3).
-        Return lorvitorChr(144) & lorvitorChr(whichLog) & Make4(startDateTime) & Make4(endDateTime) & Chr(3) & filterText
+        Return lorvitorChr(PCIF_CMD.GET_LOG_COUNT) & lorvitorChr(whichLog) & Make4(startDateTime) & Make4(endDateTime) & Chr(3) & filterText
     End Function
 
     Public Function PCIF_xGetLogCount_Response(ByVal resultString As String, ByRef whichLog As Byte, ByRef logEntryCount As Integer) As Byte
@@ -327,7 +327,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xAddToIRISqueue(ByVal unitNoIRIS As Short, ByVal messageSIA As String) As String
         ' The unit number is sent as decimal text after a leading Chr(3).
-        Return lorvitorChr(146) & Chr(3) & unitNoIRIS & Chr(3) & messageSIA
+        Return lorvitorChr(PCIF_CMD.ADD_TO_IRIS_QUEUE) & Chr(3) & unitNoIRIS & Chr(3) & messageSIA
     End Function
 
     Public Function PCIF_xAddToIRISqueue_Response(ByVal resultString As String, ByRef iriSunitNo As Short, ByRef queueCount As Short) As Byte
@@ -342,7 +342,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetIfDeactivationAllowed(ByVal inputID As Short, ByVal testForDeactivation As Boolean) As String
         ' The test flag is sent in the form produced by BoolTo01.
-        Return lorvitorChr(148) & Chr(3) & inputID & Chr(3) & BoolTo01(testForDeactivation)
+        Return lorvitorChr(PCIF_CMD.GET_IF_DEACTIVATION_ALLOWED) & Chr(3) & inputID & Chr(3) & BoolTo01(testForDeactivation)
     End Function
 
     Public Function PCIF_xDeactivationAllowed_Response(ByVal resultString As String, ByRef inputID As Short, ByRef testForDeactivation As Boolean, ByRef allowed As Boolean) As Byte
@@ -361,7 +361,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetMD5(ByVal filename As String) As String
-        Return lorvitorChr(152) & filename
+        Return lorvitorChr(PCIF_CMD.GET_MD5) & filename
     End Function
 
     Public Function PCIF_xMD5(ByVal resultString As String, ByRef fileName As String, ByRef md5 As String) As Byte
@@ -386,7 +386,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xSearchUser(ByVal username As String, ByVal userCode As String, ByVal cardCode As String, ByVal info As String) As String
         ' No leading separator. The four search fields are Chr(3)-separated and may be empty.
-        Return lorvitorChr(154) & username & Chr(3) & userCode & Chr(3) & cardCode & Chr(3) & info
+        Return lorvitorChr(PCIF_CMD.SEARCH_USER) & username & Chr(3) & userCode & Chr(3) & cardCode & Chr(3) & info
     End Function
 
     Public Function PCIF_xSearchUser_Reponse(ByVal resultString As String, ByRef userID As Integer, ByRef username As String) As Byte
@@ -404,7 +404,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetXMLfield(ByVal fileNameXML As String, ByVal recordNumber As Integer, ByVal fieldName As String) As String
-        Return lorvitorChr(156) & fileNameXML & Chr(3) & recordNumber & Chr(3) & fieldName
+        Return lorvitorChr(PCIF_CMD.GET_XML_FIELD) & fileNameXML & Chr(3) & recordNumber & Chr(3) & fieldName
     End Function
 
     Public Function PCIF_xGetXMLfield_Response(ByVal resultString As String, ByRef xmLfileName As String, ByRef recordNumber As Integer, ByRef fieldName As String, ByRef recordValue As String) As Byte
@@ -426,7 +426,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xSetXMLfield(ByVal fileNameXML As String, ByVal recordNumber As Integer, ByVal fieldName As String, ByVal newValue As String) As String
-        Return lorvitorChr(158) & fileNameXML & Chr(3) & recordNumber & Chr(3) & fieldName & Chr(3) & newValue
+        Return lorvitorChr(PCIF_CMD.SET_XML_FIELD) & fileNameXML & Chr(3) & recordNumber & Chr(3) & fieldName & Chr(3) & newValue
     End Function
 
     Public Function PCIF_xSetXMLfield_Response(ByVal resultString As String, ByRef xmLfileName As String, ByRef recordNumber As Integer, ByRef fieldName As String, ByRef newValue As String) As Byte
@@ -448,7 +448,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetUserInfo(ByVal accessToArea As Short) As String
-        Return lorvitorChr(160) & Make2(accessToArea)
+        Return lorvitorChr(PCIF_CMD.GET_USER_INFO) & Make2(accessToArea)
     End Function
 
     Public Function PCIF_xGetUserInfo_Response(ByVal resultString As String, ByRef accessToArea As Short, ByRef userList As String) As Byte
@@ -465,7 +465,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetAccessControlRing(ByVal fromRingID As Short, ByVal toRingID As Short) As String
-        Return lorvitorChr(162) & Make2(fromRingID) & Make2(toRingID)
+        Return lorvitorChr(PCIF_CMD.GET_ACCESS_CONTROL_RING) & Make2(fromRingID) & Make2(toRingID)
     End Function
 
     Public Function PCIF_xAccessControlRing(ByVal resultString As String, ByRef ringID As Short, ByRef ringName As String, ByRef numberUsersInRing As Integer, ByRef userList As String) As Byte
@@ -489,7 +489,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xChangeAccessControlRing(ByVal ringID As Short, ByVal addUserToRing As String, ByVal removeUserFromRing As String) As String
         ' Same layout as the counter change: leading Chr(3), ring ID as text, then the add and
         ' remove lists.
-        Return lorvitorChr(164) & Chr(3) & ringID & Chr(3) & addUserToRing & Chr(3) & removeUserFromRing
+        Return lorvitorChr(PCIF_CMD.CHANGE_ACCESS_CONTROL_RING) & Chr(3) & ringID & Chr(3) & addUserToRing & Chr(3) & removeUserFromRing
     End Function
 
     Public Function PCIF_xChangeAccessControlRing_Response(ByVal resultString As String) As Byte
@@ -507,7 +507,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetTimeProfileUsage(ByVal timeProfile As Short) As String
-        Return lorvitorChr(167) & Chr(3) & timeProfile
+        Return lorvitorChr(PCIF_CMD.GET_TIME_PROFILE_USAGE) & Chr(3) & timeProfile
     End Function
 
     Public Function PCIF_xGetTimeProfileUsage_Response(ByVal resultString As String, ByRef areaList As String, ByRef userProfileList As String, ByRef userProfileAreas As String) As Byte
@@ -524,7 +524,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetUserListWithAccessToArea(ByVal areaID As Short, ByVal timeStamp As Integer) As String
         ' Area ID and timestamp are sent as decimal text after a leading Chr(3).
-        Return lorvitorChr(169) & Chr(3) & areaID & Chr(3) & timeStamp
+        Return lorvitorChr(PCIF_CMD.GET_USER_LIST_WITH_ACCESS_TO_AREA) & Chr(3) & areaID & Chr(3) & timeStamp
     End Function
 
     Public Function PCIF_xGetUserListWithAccessToArea_Response(ByVal resultString As String, ByRef areaID As Short, ByRef userNameList As String, ByRef timeStamp As Integer) As Byte
@@ -540,7 +540,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetAreasUserHasAccessTo(ByVal username As String) As String
-        Return lorvitorChr(171) & Chr(3) & username
+        Return lorvitorChr(PCIF_CMD.GET_AREA_USER_HAS_ACCESS_TO) & Chr(3) & username
     End Function
 
     Public Function PCIF_xGetAreasUserHasAccessTo_Response(ByVal resultString As String, ByRef username As String, ByRef areaList As String) As Byte
@@ -554,7 +554,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xCheckIfAreaGroupInUse(ByVal areaGroupNumber As Integer) As String
-        Return lorvitorChr(173) & Chr(3) & areaGroupNumber
+        Return lorvitorChr(PCIF_CMD.CHECK_IF_AREA_GROUP_IN_USE) & Chr(3) & areaGroupNumber
     End Function
 
     Public Function PCIF_xCheckIfAreaGroupInUse_Response(ByVal resultString As String, ByRef areaGroupNumber As Integer, ByRef stillInUse As Boolean) As Byte
@@ -572,9 +572,9 @@ Partial Public Class NOXclass
     Public Function PCIF_xDisableOutput(ByVal outputID As Short, ByVal disabled As Boolean) As String
         If Not disabled Then
             ' The disabled flag is sent as the ASCII digit "0" or "1", not as a character code.
-            Return lorvitorChr(175) & Make2(outputID) & "0"
+            Return lorvitorChr(PCIF_CMD.DISABLE_OUTPUT) & Make2(outputID) & "0"
         Else
-            Return lorvitorChr(175) & Make2(outputID) & "1"
+            Return lorvitorChr(PCIF_CMD.DISABLE_OUTPUT) & Make2(outputID) & "1"
         End If
     End Function
 
@@ -589,7 +589,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xPS5command(ByVal unitNo As Short, ByVal commandID As Byte) As String
         ' Plain Chr is used here. Values above 127 map through the current ANSI code page. The
         ' reply reads the byte back with lorvitorAsc.
-        Return lorvitorChr(177) & Make2(unitNo) & Chr(commandID)
+        Return lorvitorChr(PCIF_CMD.PS5_COMMAND) & Make2(unitNo) & Chr(commandID)
     End Function
 
     Public Function PCIF_xPS5command_Response(ByVal resultString As String, ByRef unitNo As Short, ByRef commandID As Byte) As Byte
@@ -602,7 +602,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xUpdateAreaGroups(ByVal areaGroupsInformation As String) As String
-        Return lorvitorChr(179) & areaGroupsInformation
+        Return lorvitorChr(PCIF_CMD.UPDATE_AREA_GROUP) & areaGroupsInformation
     End Function
 
     Public Function PCIF_xUpdateAreaGroups_Response(ByVal resultString As String) As Byte
@@ -614,7 +614,7 @@ Partial Public Class NOXclass
     Public Function PCIF_xUpdateVariables(ByVal variableInformation As String) As String
         ' Only this command encodes its payload, as base64 text through EvreFenEncoding. The
         ' others concatenate raw text.
-        Return lorvitorChr(181) & FAFLStatic.EvreFenEncoding().EncodeToBase64String2String(variableInformation)
+        Return lorvitorChr(PCIF_CMD.UPDATE_VARIABLES) & FAFLStatic.EvreFenEncoding().EncodeToBase64String2String(variableInformation)
     End Function
 
 End Class

@@ -37,14 +37,14 @@ Partial Public Class NOXclass
 #Region " PCInfoServer functions (PCIF):  (Answer)"
     Public Function PCIF_mxDeleteUserSystemR6(ByVal userID As Int16, ByVal userNameAndInfo As String) As String
         ' Only the two-byte ID is sent here, with no text ID, unlike PCIF_mxDeleteUser.
-        Return lorvitorChr(24) & Make2(userID) & userNameAndInfo
+        Return lorvitorChr(PCIF_CMD.DELETE_USER) & Make2(userID) & userNameAndInfo
     End Function
 
     Public Function PCIF_mxDeleteUser(ByVal userID As Integer, ByVal userNameAndInfo As String, ByVal userNameFilterText As String) As String
         ' The two-byte ID slot holds zero and the real ID follows as decimal text after the first
         ' Chr(3), so any Integer ID can be sent. Replies use the same rule: a zero two-byte ID
         ' means the ID is in text.
-        Return lorvitorChr(24) & Make2(0) & userNameAndInfo & Chr(3) & userID & Chr(3) & userNameFilterText
+        Return lorvitorChr(PCIF_CMD.DELETE_USER) & Make2(0) & userNameAndInfo & Chr(3) & userID & Chr(3) & userNameFilterText
     End Function
 
     Public Function PCIF_xDeleteUser_Response(ByVal resultString As String, ByRef userID As Integer) As Byte
@@ -65,7 +65,7 @@ Partial Public Class NOXclass
 
 
     Public Function PCIF_xGetAlarms(ByVal fromAreaID As Integer, ByVal toAreaID As Integer) As String
-        Return lorvitorChr(26) & Make2(fromAreaID) & Make2(toAreaID)
+        Return lorvitorChr(PCIF_CMD.GET_ALARM) & Make2(fromAreaID) & Make2(toAreaID)
     End Function
     Public Function PCIF_xAlarm(ByVal resultString As String, ByRef areaID As Short, ByRef dateTime As Integer, ByRef inputID As Short, ByRef alarmtype As Short, ByRef isDuress As Byte, ByRef alarmID As String, ByRef alarmSeen As Boolean, ByRef additionalInfo As String, ByRef updateExistingAlarm As Boolean, ByRef specificInputTextForAlarm As String) As Byte
         ' alarmID, updateExistingAlarm and specificInputTextForAlarm are not reset here.
@@ -107,11 +107,11 @@ Partial Public Class NOXclass
     Public Function PCIF_xAckAlarm(ByVal inputNo As Short, ByVal dateTime As Integer, ByVal alarmID As String) As String
         ' Chr(3) separates the fixed part from alarmID, the same layout PCIF_xAlarm reads the ID
         ' from.
-        Return lorvitorChr(28) & Make2(inputNo) & Make4(dateTime) & Chr(3) & alarmID
+        Return lorvitorChr(PCIF_CMD.ACK_ALARM) & Make2(inputNo) & Make4(dateTime) & Chr(3) & alarmID
     End Function
     Public Function PCIF_xAckAllAlarms(ByVal startAreaID As Int16, ByVal endAreaID As Int16, ByVal ackAllAlarmsFromWhichUnitIDnumber As String) As String
         ' The unit ID text follows the area range with no separator.
-        Return lorvitorChr(29) & Make2(startAreaID) & Make2(endAreaID) & ackAllAlarmsFromWhichUnitIDnumber
+        Return lorvitorChr(PCIF_CMD.ACK_ALL_ALARMS) & Make2(startAreaID) & Make2(endAreaID) & ackAllAlarmsFromWhichUnitIDnumber
     End Function
     ''' <summary>
     ''' alarmID, byUserID and byUsername are set only when byte 10 is Chr(3); otherwise they keep
@@ -141,7 +141,7 @@ Partial Public Class NOXclass
 
     Public Function PCIF_xGetInputStates(ByVal startInput As Short, ByVal endInput As Short, ByVal onlyOpenStates As Byte) As String
         ' onlyOpenStates is sent as one byte.
-        Return lorvitorChr(31) & Make2(startInput) & Make2(endInput) & lorvitorChr(onlyOpenStates)
+        Return lorvitorChr(PCIF_CMD.GET_INPUT_STATE) & Make2(startInput) & Make2(endInput) & lorvitorChr(onlyOpenStates)
     End Function
     ''' <summary>
     ''' dno and inputStateName are not reset, so a failed reply leaves the caller's values in them.
@@ -180,7 +180,7 @@ Partial Public Class NOXclass
     ''' The four-byte time is sent whatever setGet holds.
     ''' </summary>
     Public Function PCIF_xTime(ByVal setGet As Byte, ByVal dateTime As Int32) As String
-        Return lorvitorChr(33) & lorvitorChr(setGet) & Make4(dateTime)
+        Return lorvitorChr(PCIF_CMD.GET_SET_TIME) & lorvitorChr(setGet) & Make4(dateTime)
     End Function
     Public Function PCIF_xTime_Response(ByVal resultString As String, ByRef setGet As Byte, ByRef dateTime As Int32) As Byte
         setGet = 0
@@ -196,7 +196,7 @@ Partial Public Class NOXclass
     End Function
 
     Public Function PCIF_xGetOutputStates(ByVal fromOutputID As Short, ByVal toOutputID As Short) As String
-        Return lorvitorChr(35) & Make2(fromOutputID) & Make2(toOutputID)
+        Return lorvitorChr(PCIF_CMD.GET_OUTPUT_STATE) & Make2(fromOutputID) & Make2(toOutputID)
     End Function
     ''' <summary>
     ''' timeOfLastStateChange and timeOfStateChange are not reset. With no tail both keep the
@@ -230,7 +230,7 @@ Partial Public Class NOXclass
 
 
     Public Function PCIF_xGetSystemStatus() As String
-        Return lorvitorChr(37)
+        Return lorvitorChr(PCIF_CMD.GET_SYSTEM_STATUS)
     End Function
     Public Function PCIF_xGetSystemStatus_Response(ByVal resultString As String, _
                                                     ByRef freeMemKBytes As Integer, _

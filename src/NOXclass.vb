@@ -928,7 +928,7 @@ Imports System.Collections.Concurrent
 #Region " xGetLifesign() |  1 Connection / Synchronisation"
     Public Function PCIF_xGetLifesign() As String
         ' A single-character request, command 1.
-        Return lorvitorChr(1)
+        Return lorvitorChr(PCIF_CMD.GET_LIFE_SIGN)
     End Function
 
 
@@ -953,7 +953,7 @@ Imports System.Collections.Concurrent
         ' The fixed part before loginName is 33 characters: the command byte, the 24-character
         ' code, two single bytes, then 2, 1, 2 and 1 characters. loginName and loginPassword must
         ' not contain CHR9, because CHR9 separates them.
-        Return lorvitorChr(3) & encryptedUserCode &
+        Return lorvitorChr(PCIF_CMD.LOGIN) & encryptedUserCode &
             lorvitorChr(autoGetChanges) &
             lorvitorChr(slaveID) &
             Make2(loginFromTPAunit) &
@@ -1073,7 +1073,7 @@ Imports System.Collections.Concurrent
 #Region " xLogout() |  1 Connection / Synchronisation"
     Public Function PCIF_xLogout() As String
         ' A single-character request, command 5.
-        Return lorvitorChr(5)
+        Return lorvitorChr(PCIF_CMD.LOGOUT)
     End Function
 
 
@@ -1107,7 +1107,7 @@ Imports System.Collections.Concurrent
 
         ' recordNumber goes through Make2, the same two-character width used for the other 16-bit
         ' fields.
-        Return lorvitorChr(7) & lorvitorChr(size) & Make2(recordNumber) &
+        Return lorvitorChr(PCIF_CMD.GET_STRUCTURE) & lorvitorChr(size) & Make2(recordNumber) &
             lorvitorChr(structureType) & lorvitorChr(onlyChanged)
     End Function
 
@@ -1140,7 +1140,7 @@ Imports System.Collections.Concurrent
 
     Public Function PCIF_xGetInputValuesFromUnit(ByVal unitNo As Short) As String
         ' Command 9 followed by the unit number as two characters.
-        Return lorvitorChr(9) & Make2(unitNo)
+        Return lorvitorChr(PCIF_CMD.GET_INPUT_VALUE_FROM_UNIT) & Make2(unitNo)
 
     End Function
 
@@ -1150,7 +1150,7 @@ Imports System.Collections.Concurrent
                                  ByVal sorted As Boolean, ByVal getWithSeparator As Boolean) As String
         ' The fields after the two 4-character times are CHR3-separated, so filterText must not
         ' contain CHR3.
-        Return lorvitorChr(15) & lorvitorChr(whichLog) &
+        Return lorvitorChr(PCIF_CMD.GET_LOG) & lorvitorChr(whichLog) &
              Make4(startDateTime) & Make4(endDateTime) & CHR3 & filterText & CHR3 & BoolTo01(sorted) & CHR3 & BoolTo01(getWithSeparator)
     End Function
 
@@ -1189,7 +1189,7 @@ Imports System.Collections.Concurrent
         ' Command 150 is above 127, so its character comes from Encoding.Default. getFast and
         ' getFromUserArchive are Bytes joined with &, so they are sent as decimal text (12 becomes
         ' "12"), not as raw bytes the way lorvitorChr sends them.
-        Return lorvitorChr(150) & lorvitorChr(whichLog) &
+        Return lorvitorChr(PCIF_CMD.GET_LOG_ALL) & lorvitorChr(whichLog) &
              Make4(startDateTime) & Make4(endDateTime) & CHR3 & filterText & CHR3 & BoolTo01(sorted) & CHR3 & BoolTo01(getWithSeparator) & CHR3 & getFast & CHR3 & getFromUserArchive & CHR3 & getOnlyFromAreaIDs & CHR3 &
              getOnlyWithUserName
     End Function
@@ -1214,7 +1214,7 @@ Imports System.Collections.Concurrent
 #Region "15 Data transfer - Status"
     Public Function PCIF_xGetAreaStates(ByVal startArea As Short, ByVal endArea As Short) As String
         ' Command 17, then the first and last area as two characters each.
-        Return lorvitorChr(17) & Make2(startArea) &
+        Return lorvitorChr(PCIF_CMD.GET_AREA_STATE) & Make2(startArea) &
             Make2(endArea)
     End Function
 
@@ -1260,7 +1260,7 @@ Imports System.Collections.Concurrent
     Public Function PCIF_xSetArea(ByVal areaID As Short, ByVal newState As Byte, ByVal temporaryTime As Short) As String
         ' The request is six characters: command 19, two for the area, one for the state, two for
         ' the temporary time.
-        Return lorvitorChr(19) & Make2(areaID) & lorvitorChr(newState) & Make2(temporaryTime)
+        Return lorvitorChr(PCIF_CMD.SET_AREA_STATE) & Make2(areaID) & lorvitorChr(newState) & Make2(temporaryTime)
     End Function
 
     Public Function PCIF_xSetArea_Response(ByVal resultString As String, ByRef areaID As Short, ByRef setAreaResponse As Integer, ByRef openInputList As String, ByRef areaList As String) As Byte
@@ -1301,7 +1301,7 @@ Imports System.Collections.Concurrent
         ' Numbers joined with & become decimal text, e.g. userID 1234 becomes "1234". newName
         ' comes after useScrambledCode here, not in parameter order. No text field may contain
         ' CHR3, since CHR3 separates the fields.
-        Return lorvitorChr(22) & CHR3 & userID & CHR3 & newUserCode & CHR3 & newAutoCode & CHR3 & newUserProfile & CHR3 & newLanguage & CHR3 & validityStart & CHR3 & validityEnd & CHR3 & useDuress & CHR3 & useScrambledCode & CHR3 & newName & CHR3 & plusAreas & CHR3 & codeOnce & CHR3 &
+        Return lorvitorChr(PCIF_CMD.CHANGE_USER) & CHR3 & userID & CHR3 & newUserCode & CHR3 & newAutoCode & CHR3 & newUserProfile & CHR3 & newLanguage & CHR3 & validityStart & CHR3 & validityEnd & CHR3 & useDuress & CHR3 & useScrambledCode & CHR3 & newName & CHR3 & plusAreas & CHR3 & codeOnce & CHR3 &
                 info & CHR3 & rawCode & CHR3 &
                 allowUpdateOnSIMScodes & CHR3 & newAutoCodeRaw & CHR3 &
                 newLoginName & CHR3 & newPassword & CHR3 & configuration & CHR3 & userNameFilterText
