@@ -677,24 +677,24 @@ Partial Public Class NOXclass
             BuildAreaSettingsForAnalog = "AE"
         End If
 
-        myT = CStr(hiAlarmLevel)
+        myLevelText = CStr(hiAlarmLevel)
         ' A minus sign would clash with the "-" group separator, so negative levels carry ç
         ' instead, and ReBuildAreaSettingsForAnalog turns it back. Types and times are not escaped
         ' and must not be negative.
-        myT = Replace(myT, "-", "ç")
-        BuildAreaSettingsForAnalog &= myT & "/" & hiAlarmTyp & "/" & hiAlarmTime & "-"
+        myLevelText = Replace(myLevelText, "-", "ç")
+        BuildAreaSettingsForAnalog &= myLevelText & "/" & hiAlarmTyp & "/" & hiAlarmTime & "-"
 
-        myT = CStr(hiWarnLevel)
-        myT = Replace(myT, "-", "ç")
-        BuildAreaSettingsForAnalog &= myT & "/" & hiWarnTyp & "/" & hiWarnTime & "-"
+        myLevelText = CStr(hiWarnLevel)
+        myLevelText = Replace(myLevelText, "-", "ç")
+        BuildAreaSettingsForAnalog &= myLevelText & "/" & hiWarnTyp & "/" & hiWarnTime & "-"
 
-        myT = CStr(lowWarnLevel)
-        myT = Replace(myT, "-", "ç")
-        BuildAreaSettingsForAnalog &= myT & "/" & lowWarnTyp & "/" & lowWarnTime & "-"
+        myLevelText = CStr(lowWarnLevel)
+        myLevelText = Replace(myLevelText, "-", "ç")
+        BuildAreaSettingsForAnalog &= myLevelText & "/" & lowWarnTyp & "/" & lowWarnTime & "-"
 
-        myT = CStr(lowAlarmLevel)
-        myT = Replace(myT, "-", "ç")
-        BuildAreaSettingsForAnalog &= myT & "/" & lowAlarmTyp & "/" & lowAlarmTime
+        myLevelText = CStr(lowAlarmLevel)
+        myLevelText = Replace(myLevelText, "-", "ç")
+        BuildAreaSettingsForAnalog &= myLevelText & "/" & lowAlarmTyp & "/" & lowAlarmTime
     End Function
 
     ''' <summary>
@@ -703,45 +703,45 @@ Partial Public Class NOXclass
     ''' acknowledge.
     ''' </summary>
     Public Sub ReBuildAreaSettingsForAnalog(ByVal areaSettings As String, ByRef autoAckOk As Boolean, ByRef hiAlarmLevel As Integer, ByRef hiAlarmTyp As Short, ByRef hiAlarmTime As Short, ByRef hiWarnLevel As Integer, ByRef hiWarnTyp As Short, ByRef hiWarnTime As Short, ByRef lowWarnLevel As Integer, ByRef lowWarnTyp As Short, ByRef lowWarnTime As Short, ByRef lowAlarmLevel As Integer, ByRef lowAlarmTyp As Short, ByRef lowAlarmTime As Short)
-        Dim tmpA As String = GetLocation(1, areaSettings, "-")
-        If Left(tmpA, 2) = "AD" Then
+        Dim hiAlarmGroup As String = GetLocation(1, areaSettings, "-")
+        If Left(hiAlarmGroup, 2) = "AD" Then
             autoAckOk = True
         Else
             autoAckOk = False
         End If
         ' Strips the prefix. The first group must be at least two characters long, or Right
         ' throws.
-        tmpA = Right(tmpA, Len(tmpA) - 2)
+        hiAlarmGroup = Right(hiAlarmGroup, Len(hiAlarmGroup) - 2)
 
-        Dim tmpB As String = GetLocation(2, areaSettings, "-")
-        Dim tmpC As String = GetLocation(3, areaSettings, "-")
-        Dim tmpD As String = GetLocation(4, areaSettings, "-")
+        Dim hiWarnGroup As String = GetLocation(2, areaSettings, "-")
+        Dim lowWarnGroup As String = GetLocation(3, areaSettings, "-")
+        Dim lowAlarmGroup As String = GetLocation(4, areaSettings, "-")
 
-        myT = GetLocation(1, tmpA, "/")
-        myT = Replace(myT, "ç", "-")
-        hiAlarmLevel = Val(myT)
+        myLevelText = GetLocation(1, hiAlarmGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        hiAlarmLevel = Val(myLevelText)
         ' The type is written only when it is below 32000; otherwise the caller's value stays as
         ' passed in. CShort throws OverflowException for values outside the Short range.
-        If CShort(Val(GetLocation(2, tmpA, "/"))) < 32000 Then hiAlarmTyp = Val(GetLocation(2, tmpA, "/"))
-        hiAlarmTime = Val(GetLocation(3, tmpA, "/"))
+        If CShort(Val(GetLocation(2, hiAlarmGroup, "/"))) < 32000 Then hiAlarmTyp = Val(GetLocation(2, hiAlarmGroup, "/"))
+        hiAlarmTime = Val(GetLocation(3, hiAlarmGroup, "/"))
 
-        myT = GetLocation(1, tmpB, "/")
-        myT = Replace(myT, "ç", "-")
-        hiWarnLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpB, "/"))) < 32000 Then hiWarnTyp = Val(GetLocation(2, tmpB, "/"))
-        hiWarnTime = Val(GetLocation(3, tmpB, "/"))
+        myLevelText = GetLocation(1, hiWarnGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        hiWarnLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, hiWarnGroup, "/"))) < 32000 Then hiWarnTyp = Val(GetLocation(2, hiWarnGroup, "/"))
+        hiWarnTime = Val(GetLocation(3, hiWarnGroup, "/"))
 
-        myT = GetLocation(1, tmpC, "/")
-        myT = Replace(myT, "ç", "-")
-        lowWarnLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpC, "/"))) < 32000 Then lowWarnTyp = Val(GetLocation(2, tmpC, "/"))
-        lowWarnTime = Val(GetLocation(3, tmpC, "/"))
+        myLevelText = GetLocation(1, lowWarnGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        lowWarnLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, lowWarnGroup, "/"))) < 32000 Then lowWarnTyp = Val(GetLocation(2, lowWarnGroup, "/"))
+        lowWarnTime = Val(GetLocation(3, lowWarnGroup, "/"))
 
-        myT = GetLocation(1, tmpD, "/")
-        myT = Replace(myT, "ç", "-")
-        lowAlarmLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpD, "/"))) < 32000 Then lowAlarmTyp = Val(GetLocation(2, tmpD, "/"))
-        lowAlarmTime = Val(GetLocation(3, tmpD, "/"))
+        myLevelText = GetLocation(1, lowAlarmGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        lowAlarmLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, lowAlarmGroup, "/"))) < 32000 Then lowAlarmTyp = Val(GetLocation(2, lowAlarmGroup, "/"))
+        lowAlarmTime = Val(GetLocation(3, lowAlarmGroup, "/"))
 
     End Sub
 
@@ -750,41 +750,41 @@ Partial Public Class NOXclass
     ''' including any ç (negative) level, throws on assignment.
     ''' </summary>
     Public Sub ReBuildAreaSettingsForAnalog(ByVal areaSettings As String, ByRef autoAckOk As Boolean, ByRef hiAlarmLevel As Byte, ByRef hiAlarmTyp As Short, ByRef hiAlarmTime As Short, ByRef hiWarnLevel As Byte, ByRef hiWarnTyp As Short, ByRef hiWarnTime As Short, ByRef lowWarnLevel As Byte, ByRef lowWarnTyp As Short, ByRef lowWarnTime As Short, ByRef lowAlarmLevel As Byte, ByRef lowAlarmTyp As Short, ByRef lowAlarmTime As Short)
-        Dim tmpA As String = GetLocation(1, areaSettings, "-")
-        If Left(tmpA, 2) = "AD" Then
+        Dim hiAlarmGroup As String = GetLocation(1, areaSettings, "-")
+        If Left(hiAlarmGroup, 2) = "AD" Then
             autoAckOk = True
         Else
             autoAckOk = False
         End If
-        tmpA = Right(tmpA, Len(tmpA) - 2)
+        hiAlarmGroup = Right(hiAlarmGroup, Len(hiAlarmGroup) - 2)
 
-        Dim tmpB As String = GetLocation(2, areaSettings, "-")
-        Dim tmpC As String = GetLocation(3, areaSettings, "-")
-        Dim tmpD As String = GetLocation(4, areaSettings, "-")
+        Dim hiWarnGroup As String = GetLocation(2, areaSettings, "-")
+        Dim lowWarnGroup As String = GetLocation(3, areaSettings, "-")
+        Dim lowAlarmGroup As String = GetLocation(4, areaSettings, "-")
 
-        myT = GetLocation(1, tmpA, "/")
-        myT = Replace(myT, "ç", "-")
-        hiAlarmLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpA, "/"))) < 32000 Then hiAlarmTyp = Val(GetLocation(2, tmpA, "/"))
-        hiAlarmTime = Val(GetLocation(3, tmpA, "/"))
+        myLevelText = GetLocation(1, hiAlarmGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        hiAlarmLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, hiAlarmGroup, "/"))) < 32000 Then hiAlarmTyp = Val(GetLocation(2, hiAlarmGroup, "/"))
+        hiAlarmTime = Val(GetLocation(3, hiAlarmGroup, "/"))
 
-        myT = GetLocation(1, tmpB, "/")
-        myT = Replace(myT, "ç", "-")
-        hiWarnLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpB, "/"))) < 32000 Then hiWarnTyp = Val(GetLocation(2, tmpB, "/"))
-        hiWarnTime = Val(GetLocation(3, tmpB, "/"))
+        myLevelText = GetLocation(1, hiWarnGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        hiWarnLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, hiWarnGroup, "/"))) < 32000 Then hiWarnTyp = Val(GetLocation(2, hiWarnGroup, "/"))
+        hiWarnTime = Val(GetLocation(3, hiWarnGroup, "/"))
 
-        myT = GetLocation(1, tmpC, "/")
-        myT = Replace(myT, "ç", "-")
-        lowWarnLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpC, "/"))) < 32000 Then lowWarnTyp = Val(GetLocation(2, tmpC, "/"))
-        lowWarnTime = Val(GetLocation(3, tmpC, "/"))
+        myLevelText = GetLocation(1, lowWarnGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        lowWarnLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, lowWarnGroup, "/"))) < 32000 Then lowWarnTyp = Val(GetLocation(2, lowWarnGroup, "/"))
+        lowWarnTime = Val(GetLocation(3, lowWarnGroup, "/"))
 
-        myT = GetLocation(1, tmpD, "/")
-        myT = Replace(myT, "ç", "-")
-        lowAlarmLevel = Val(myT)
-        If CShort(Val(GetLocation(2, tmpD, "/"))) < 32000 Then lowAlarmTyp = Val(GetLocation(2, tmpD, "/"))
-        lowAlarmTime = Val(GetLocation(3, tmpD, "/"))
+        myLevelText = GetLocation(1, lowAlarmGroup, "/")
+        myLevelText = Replace(myLevelText, "ç", "-")
+        lowAlarmLevel = Val(myLevelText)
+        If CShort(Val(GetLocation(2, lowAlarmGroup, "/"))) < 32000 Then lowAlarmTyp = Val(GetLocation(2, lowAlarmGroup, "/"))
+        lowAlarmTime = Val(GetLocation(3, lowAlarmGroup, "/"))
 
     End Sub
 
@@ -793,9 +793,9 @@ Partial Public Class NOXclass
         ' the path used. The header pads the name back to 20 characters; for example, "cfg.bin"
         ' gets 13 spaces.
         fileName = Left(fileName, 20)
-        Dim tmpArr() As Byte = FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName)
+        Dim fileBytes() As Byte = FAFLStatic.EvreFenFileIO().ReadBytesFromFile(fileName)
         ' UBound + 1 is the byte count of the file.
-        GetFileString = fileName & Space(20 - Len(fileName)) & Make4(UBound(tmpArr) + 1) & BytesToString(tmpArr, 0, UBound(tmpArr) + 1)
+        GetFileString = fileName & Space(20 - Len(fileName)) & Make4(UBound(fileBytes) + 1) & BytesToString(fileBytes, 0, UBound(fileBytes) + 1)
     End Function
     Public Function IsNumericValue(ByVal inputValue As String) As Boolean
         Return IsNumeric(inputValue)

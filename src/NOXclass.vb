@@ -54,7 +54,7 @@ Imports System.Collections.Concurrent
 
     Private Shared myEvreFenDebug As IEvreFenDebug
     Private Shared myUseDEculture As Boolean
-    Private myT As String
+    Private myLevelText As String
 
     Private Const HASH_HASH_SIZE As Byte = 16
     Private Const HASH_SALT_SIZE As Byte = 16
