@@ -936,10 +936,7 @@ Imports System.Collections.Concurrent
     ''' The result code is at position 2; position 1 is not read.
     ''' </summary>
     Public Function PCIF_xGetLifeSign_Response(ByVal resultString As String) As Byte
-        Dim result As Byte
-        result = lorvitorAsc(Mid(resultString, 2, 1))
-
-        Return result
+        Return lorvitorAsc(Mid(resultString, 2, 1))
     End Function
 #End Region
 
@@ -1078,10 +1075,8 @@ Imports System.Collections.Concurrent
 
 
     Public Function PCIF_xLogout_Response(ByVal resultString As String) As Byte
-        Dim result As Byte
         ' The result code is at position 2; position 1 is not read.
-        result = lorvitorAsc(Mid(resultString, 2, 1))
-        Return result
+        Return lorvitorAsc(Mid(resultString, 2, 1))
     End Function
 #End Region
 #End Region
@@ -1091,10 +1086,8 @@ Imports System.Collections.Concurrent
 #Region " 5 Configuration"
 #Region " xSendConfigFile() |  5 Configuration"
     Public Function PCIF_xSendConfigFile_Response(ByVal resultString As String) As Byte
-        Dim result As Byte
         ' The result code is at position 2; position 1 is not read.
-        result = lorvitorAsc(Mid(resultString, 2, 1))
-        Return result
+        Return lorvitorAsc(Mid(resultString, 2, 1))
     End Function
 #End Region
 #End Region
