@@ -219,12 +219,12 @@ Public Class IPReceiveThread
     End Sub
     'we have to buffer the bytes as we do not know if wee have a complete message or only a part
     Private Sub ProcessData(bytes() As Byte, bytesReceived As Integer)
-        Dim processRawBytes As Boolean = True 'bytes are left to process (the loop runs while true)
+        Dim myProcessRawBytes As Boolean = True 'bytes are left to process (the loop runs while true)
         Dim decrBytes() As Byte
         Dim crc16 As Integer, expectedCounter As Byte
         Dim frameEnd As Integer = -1, msgLen As Integer = 0
         Dim rawByteLen As Integer = 0, wait As Boolean, payload() As Byte = Nothing, useAltKey As Boolean
-        Dim message As IPMessage
+        Dim myIPMessage As IPMessage
         Dim ipMessageParams As IPMessageParams
         Try
             Dim oldBufferLen As Integer = myReceiveBuffer.Length
@@ -240,19 +240,19 @@ Public Class IPReceiveThread
 
             'check if buffer starts with valid start char
             If Not (myReceiveBuffer(0) = mySession.ProtocolFrameStartChr) And Not (mySession.ProtocolType = PROTOCOL_TYPE.RAW) And Not (mySession.ProtocolType = PROTOCOL_TYPE.CUSTOM) Then
-                processRawBytes = RemoveBytesUntilNewPackage(-1)
+                myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
             End If
 
 
-            If processRawBytes And (mySession.ProtocolType = PROTOCOL_TYPE.V1 Or mySession.ProtocolType = PROTOCOL_TYPE.V2) Then
+            If myProcessRawBytes And (mySession.ProtocolType = PROTOCOL_TYPE.V1 Or mySession.ProtocolType = PROTOCOL_TYPE.V2) Then
                 useAltKey = myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.BOTH Or myIPConnectionDelegate.AltKeyDirection = IPBlowfish.BLOWFISH_ALTKEY_DIRECTION.DECRYPTING
             End If
             ipMessageParams = New IPMessageParams(mySession.ProtocolType, mySession.ReceiveByteArray, mySession.RandomDataTicks)
             ipMessageParams.MessageDelegate = Me
             ipMessageParams.Session = mySession
-            Do While processRawBytes And Not mySession.IsClosing
+            Do While myProcessRawBytes And Not mySession.IsClosing
 
-                processRawBytes = False
+                myProcessRawBytes = False
 
 
                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
@@ -307,19 +307,19 @@ Public Class IPReceiveThread
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
-                                                        message = New IPMessage(ipMessageParams)
-                                                        message.AddBytes(decrBytes)
+                                                        myIPMessage = New IPMessage(ipMessageParams)
+                                                        myIPMessage.AddBytes(decrBytes)
 
-                                                        PushReceivedData(message, True)
+                                                        PushReceivedData(myIPMessage, True)
                                                     End If
                                                 End If
                                             Else
                                                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 message length:" + CStr(decrBytes.Length))
                                                 End If
-                                                message = New IPMessage(ipMessageParams)
-                                                message.AddBytes(decrBytes)
-                                                PushReceivedData(message, False)
+                                                myIPMessage = New IPMessage(ipMessageParams)
+                                                myIPMessage.AddBytes(decrBytes)
+                                                PushReceivedData(myIPMessage, False)
                                             End If
 
                                         End If
@@ -329,8 +329,8 @@ Public Class IPReceiveThread
                                     'clean up buffer
 
 
-                                    processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
-                                    'processRawBytes is true if bytes are left in buffer - frame end is end of this packages and the starting 2 chars 
+                                    myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
+                                    'myProcessRawBytes is true if bytes are left in buffer - frame end is end of this packages and the starting 2 chars 
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V1 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -385,19 +385,19 @@ Public Class IPReceiveThread
                                                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "Buffering message")
                                                         End If
                                                         ' buffer message until connection established
-                                                        message = New IPMessage(ipMessageParams)
-                                                        message.AddBytes(decrBytes)
+                                                        myIPMessage = New IPMessage(ipMessageParams)
+                                                        myIPMessage.AddBytes(decrBytes)
 
-                                                        PushReceivedData(message, True)
+                                                        PushReceivedData(myIPMessage, True)
                                                     End If
                                                 End If
                                             Else
                                                 If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                                     myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 message length:" + CStr(decrBytes.Length))
                                                 End If
-                                                message = New IPMessage(ipMessageParams)
-                                                message.AddBytes(decrBytes)
-                                                PushReceivedData(message, False)
+                                                myIPMessage = New IPMessage(ipMessageParams)
+                                                myIPMessage.AddBytes(decrBytes)
+                                                PushReceivedData(myIPMessage, False)
                                             End If
 
                                         End If
@@ -405,7 +405,7 @@ Public Class IPReceiveThread
                                         myIPConnectionDelegate.EventExceptionError(mySession.ID, "Exception decrypting V2:" + ex.ToString())
                                     End Try
 
-                                    processRawBytes = RemoveBytesUntilNewPackage(msgLen)
+                                    myProcessRawBytes = RemoveBytesUntilNewPackage(msgLen)
 
                                     wait = False
 
@@ -427,7 +427,7 @@ Public Class IPReceiveThread
                                 End If
                                 If msgLen > 16777216 And ipMessageParams.ProtocolType = PROTOCOL_TYPE.V2 Then
                                     'remove everything until next start chr
-                                    processRawBytes = RemoveBytesUntilNewPackage(-1)
+                                    myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V2 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -451,7 +451,7 @@ Public Class IPReceiveThread
                                 Dim v3Len As Long = (CLng(myReceiveBuffer(1)) * 256 * 256 * 256) + (CLng(myReceiveBuffer(2)) * 256 * 256) + (CLng(myReceiveBuffer(3)) * 256) + CLng(myReceiveBuffer(4))
                                 If v3Len > 16777216 Then
                                     'remove everything until next start chr
-                                    processRawBytes = RemoveBytesUntilNewPackage(-1)
+                                    myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 cleared buffer until stx - new length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -514,10 +514,10 @@ Public Class IPReceiveThread
                                                         myAutoResetEvent.WaitOne()
 
                                                     End If
-                                                    message = New IPMessage(ipMessageParams)
-                                                    message.AddBytes(payload)
+                                                    myIPMessage = New IPMessage(ipMessageParams)
+                                                    myIPMessage.AddBytes(payload)
 
-                                                    PushReceivedData(message, False)
+                                                    PushReceivedData(myIPMessage, False)
                                                 End If
                                             Else
                                                 myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.WRONG_CRC)
@@ -536,7 +536,7 @@ Public Class IPReceiveThread
                                     Catch ex As Exception
                                         myIPConnectionDelegate.EventExceptionError(mySession.ID, "Exception decrypting V3:" + ex.ToString())
                                     End Try
-                                    processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 10)
+                                    myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 10)
                                     If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                         myIPConnectionDelegate.EventLogMessage(mySession.ID, "V3 new buffer length:" + CStr(myReceiveBuffer.Length))
                                     End If
@@ -554,11 +554,11 @@ Public Class IPReceiveThread
                         If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                             myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW " + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                         End If
-                        message = New IPMessage(ipMessageParams)
-                        message.AddBytes(myReceiveBuffer)
+                        myIPMessage = New IPMessage(ipMessageParams)
+                        myIPMessage.AddBytes(myReceiveBuffer)
 
-                        PushReceivedData(message, False)
-                        processRawBytes = RemoveBytesUntilNewPackage(rawByteLen)
+                        PushReceivedData(myIPMessage, False)
+                        myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen)
                     Case PROTOCOL_TYPE.RAW_FRAME
                         frameEnd = Array.IndexOf(myReceiveBuffer, CByte(3))
 
@@ -571,26 +571,26 @@ Public Class IPReceiveThread
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "RAW_FRAME" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 
-                            message = New IPMessage(ipMessageParams)
-                            message.AddBytes(payload)
+                            myIPMessage = New IPMessage(ipMessageParams)
+                            myIPMessage.AddBytes(payload)
 
-                            PushReceivedData(message, False)
+                            PushReceivedData(myIPMessage, False)
 
-                            processRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
+                            myProcessRawBytes = RemoveBytesUntilNewPackage(rawByteLen + 2)
                         End If
                     Case PROTOCOL_TYPE.CUSTOM
-                        message = myCustomProtocol.BytesReceived(myReceiveBuffer, ipMessageParams)
-                        If message.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
+                        myIPMessage = myCustomProtocol.BytesReceived(myReceiveBuffer, ipMessageParams)
+                        If myIPMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.FRAME_OK Then
 
                             If myIPConnectionDelegate.DebugType >= DEBUG_TYPE.DEBUG_BYTES Then
                                 myIPConnectionDelegate.EventLogMessage(mySession.ID, "<-" + IPMessage.ByteLog(myReceiveBuffer, True, 200))
                             End If
 
-                            PushReceivedData(message, False)
-                            processRawBytes = RemoveBytesUntilNewPackage(message.Length())
+                            PushReceivedData(myIPMessage, False)
+                            myProcessRawBytes = RemoveBytesUntilNewPackage(myIPMessage.Length())
 
                         Else
-                            If message.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.CHECKSUM_ERROR Then
+                            If myIPMessage.StatusCode = IIPProtocol.IPPROTOCOL_STATUS_CODE.CHECKSUM_ERROR Then
                                 myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.WRONG_CRC)
                                 mySession.ShouldRemove = True
                             End If
@@ -600,7 +600,7 @@ Public Class IPReceiveThread
                     Case Else
                         myIPConnectionDelegate.EventCommunicationError(mySession.ID, COMMUNICATION_ERROR.UNKNOWN_PROTOCOL_TYPE)
                         'unknown protocol
-                        processRawBytes = RemoveBytesUntilNewPackage(-1)
+                        myProcessRawBytes = RemoveBytesUntilNewPackage(-1)
                 End Select
             Loop
 
